@@ -1,0 +1,34 @@
+Imports Autodesk.AutoCAD.Runtime
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports PRINENEX.Core
+Imports QuikAccessManager
+Imports Toolbox
+
+#Region "AutoCAD setup"
+
+#Region "Loads"
+
+Public Class StartUp_Class_0
+    Implements IExtensionApplication
+
+
+    ''' <summary>
+    ''' Runs when the assembly is loaded into AutoCAD. The patch is applied before
+    ''' StartUp_Class_1.Init, so it is in effect while Init runs.
+    ''' </summary>
+    Public Sub Initialize() Implements IExtensionApplication.Initialize
+        SharedAssemblyLoadingPatch.Patch(Nothing, Nothing)
+
+        StartUp_Class_1.Init()
+
+    End Sub
+
+    Public Sub Terminate() Implements IExtensionApplication.Terminate
+        StartUp_Class_1.Terminate()
+    End Sub
+
+End Class
+
+#End Region
+
+#End Region
