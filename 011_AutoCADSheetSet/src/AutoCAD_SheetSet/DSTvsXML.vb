@@ -125,7 +125,7 @@ Namespace AutoCAD_SheetSet
                     ' for writing.
                     Dim stream = New FileStream(unlockedPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim reader = New StreamReader(stream)
-                    Using stream, reader
+                    Using reader
                         Dim line_ As [String] = reader.ReadLine()
                         While Not reader.EndOfStream
                             If line_ <> "" Then
@@ -161,7 +161,7 @@ Namespace AutoCAD_SheetSet
             ' reaches the caller.
             s2 = New FileStream(unlockedPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
             sw2 = New StreamWriter(s2)
-            Using s2, sw2
+            Using sw2
                 sw2.WriteLine("本檔案已經解鎖。" & System.Environment.NewLine & "解鎖人:" & System.Environment.UserName)
                 sw2.WriteLine(System.Environment.NewLine)
                 sw2.WriteLine("解鎖電腦:" & System.Environment.MachineName)

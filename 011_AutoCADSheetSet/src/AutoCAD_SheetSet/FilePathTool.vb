@@ -26,8 +26,8 @@ Public Class FilePathTool
             Return False
         End If
 
-        Return path Like "?:*" Or 'drive letter like "C:"
-            path Like "\*" Or 'root path
+        Return Not (path Like "?:*" Or 'drive letter like "C:"
+            path Like "\*") And 'root path
             path.Substring(1, 1) <> ":"
     End Function
 

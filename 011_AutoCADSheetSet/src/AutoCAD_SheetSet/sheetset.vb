@@ -7,7 +7,7 @@ Public Class SheetSet
   Implements IDisposable
   Public Tag As String
   Friend Shared IsActivated As Boolean
-  Friend Shared MessageBoxTitle As String = ResourceStrings.i()
+  Friend Shared MessageBoxTitle As String = ResourceStrings.i_()
   ''' <summary>
   ''' A wrong password leaves the state unchanged. The title is replaced only when MsgBoxTitle
   ''' differs from E().
@@ -41,7 +41,7 @@ Public Class SheetSet
   Public Function SubSetsCount() As Integer
     Dim sc As Integer = 0
     For Each item As Object In AllItems.Values
-      If TypeName(item) = ResourceStrings.j() Then sc += 1
+      If TypeName(item) = ResourceStrings.j_() Then sc += 1
     Next
     Return sc
   End Function
@@ -125,21 +125,21 @@ Public Class SheetSet
   ''' nodes back; no node is created.
   ''' </summary>
   Private Sub ReadProperties()
-    Dim nl As XmlNodeList = _root.GetXmlNode().SelectNodes(ResourceStrings.k()), i As XmlNode
+    Dim nl As XmlNodeList = _root.GetXmlNode().SelectNodes(ResourceStrings.k_()), i As XmlNode
     For Each i In nl
       Select Case i.Attributes(ResourceStrings.L()).Value
-        Case ResourceStrings.l()
+        Case ResourceStrings.l_()
           ProjectMilestone = i.InnerText
         Case ResourceStrings.M()
           ProjectName = i.InnerText
-        Case ResourceStrings.m()
+        Case ResourceStrings.m_()
           ProjectNumber = i.InnerText
         Case ResourceStrings.N()
           ProjectPhase = i.InnerText
       End Select
     Next
     SheetCustomProps = CustomProp.LoadFromNode(_root.GetXmlNode(), SheetSetCustomProps)
-    nl = _root.GetXmlNode().SelectNodes(ResourceStrings.n())
+    nl = _root.GetXmlNode().SelectNodes(ResourceStrings.n_())
     If nl IsNot Nothing AndAlso nl.Count > 0 Then
       ' Only the first n() node is used for OutputFolderPath.
       Dim nod As XmlNode = nl.Item(0).SelectSingleNode(ResourceStrings.O()), ofl As FileReference
@@ -150,14 +150,14 @@ Public Class SheetSet
     End If
   End Sub
   Private Sub WriteProperties()
-    Dim nl As XmlNodeList = _root.GetXmlNode().SelectNodes(ResourceStrings.k()), i As XmlNode
+    Dim nl As XmlNodeList = _root.GetXmlNode().SelectNodes(ResourceStrings.k_()), i As XmlNode
     For Each i In nl
       Select Case i.Attributes(ResourceStrings.L()).Value
-        Case ResourceStrings.l()
+        Case ResourceStrings.l_()
           i.InnerText = ProjectMilestone
         Case ResourceStrings.M()
           i.InnerText = ProjectName
-        Case ResourceStrings.m()
+        Case ResourceStrings.m_()
           i.InnerText = ProjectNumber
         Case ResourceStrings.N()
           i.InnerText = ProjectPhase
@@ -171,7 +171,7 @@ Public Class SheetSet
     Next
   End Sub
   Private Sub ReadSelectionSets()
-    _selSetsNode = _root.GetXmlNode().SelectSingleNode(ResourceStrings.o())
+    _selSetsNode = _root.GetXmlNode().SelectSingleNode(ResourceStrings.o_())
     If _selSetsNode Is Nothing Then Exit Sub
     Dim nl As XmlNodeList = _selSetsNode.SelectNodes(ResourceStrings.P())
     For Each c As XmlNode In nl
@@ -194,7 +194,7 @@ Public Class SheetSet
   Public Callouts As List(Of FileReference)
   Public ModelViews As List(Of FileReference)
   Private Sub ReadFileReferences()
-    _calloutsNode = _root.GetXmlNode().SelectSingleNode(ResourceStrings.p())
+    _calloutsNode = _root.GetXmlNode().SelectSingleNode(ResourceStrings.p_())
     If _calloutsNode IsNot Nothing Then
       Callouts = New List(Of FileReference)
       Dim nl As XmlNodeList = _calloutsNode.SelectNodes(ResourceStrings.Q())
@@ -203,10 +203,10 @@ Public Class SheetSet
         Callouts.Add(co)
       Next
     End If
-    _modelViewsNode = SelectSingleNodeWithPropName(_root.GetXmlNode(), ResourceStrings.q(), ResourceStrings.R())
+    _modelViewsNode = SelectSingleNodeWithPropName(_root.GetXmlNode(), ResourceStrings.q_(), ResourceStrings.R())
     If _modelViewsNode IsNot Nothing Then
       ModelViews = New List(Of FileReference)
-      Dim nl As XmlNodeList = _modelViewsNode.SelectNodes(ResourceStrings.r())
+      Dim nl As XmlNodeList = _modelViewsNode.SelectNodes(ResourceStrings.r_())
       For Each i As XmlNode In nl
         Dim mv As New FileReference(Me, i, False)
         ModelViews.Add(mv)
@@ -216,7 +216,7 @@ Public Class SheetSet
     If LabelViewNode IsNot Nothing Then
       LabelView = New FileReference(Me, LabelViewNode, False)
     End If
-    Dim PageSetupOverrideNode As XmlNode = SelectSingleNodeWithPropName(_root.GetXmlNode(), ResourceStrings.r(), ResourceStrings.s())
+    Dim PageSetupOverrideNode As XmlNode = SelectSingleNodeWithPropName(_root.GetXmlNode(), ResourceStrings.r_(), ResourceStrings.s_())
     If PageSetupOverrideNode IsNot Nothing Then
       PageSetupOverride = New FileReference(Me, PageSetupOverrideNode, False)
     End If
@@ -247,7 +247,7 @@ Public Class SheetSet
     If LabelView IsNot Nothing Then LabelView.Remap(Clone, find, replace)
     If PageSetupOverride IsNot Nothing Then PageSetupOverride.Remap(Clone, find, replace)
     If Callouts IsNot Nothing Then
-      If RemapLog IsNot Nothing Then RemapLog.Add(ResourceStrings.t())
+      If RemapLog IsNot Nothing Then RemapLog.Add(ResourceStrings.t_())
       For Each co As FileReference In Callouts
         co.Remap(Clone, find, replace)
       Next
@@ -280,7 +280,7 @@ Public Class SheetSet
         _xmlDoc.Save(xw)
       End Using
     Catch ex As Exception
-      merrMsg = ResourceStrings.u() & FileIO.FileSystem.GetName(_xmlPath)
+      merrMsg = ResourceStrings.u_() & FileIO.FileSystem.GetName(_xmlPath)
       Return False
     End Try
     ' A failed backup only records merrMsg and does not stop the save, so True can be returned
@@ -290,7 +290,7 @@ Public Class SheetSet
       Try
         FileIO.FileSystem.CopyFile(_path, bak, True)
       Catch ex As Exception
-        merrMsg = ResourceStrings.v() & FileIO.FileSystem.GetName(bak) & ResourceStrings.W()
+        merrMsg = ResourceStrings.v_() & FileIO.FileSystem.GetName(bak) & ResourceStrings.W()
       End Try
     End If
     Try
@@ -305,13 +305,13 @@ Public Class SheetSet
       Catch
       End Try
       If r <> ResourceStrings.E() Then
-        merrMsg &= ResourceStrings.w() & r
+        merrMsg &= ResourceStrings.w_() & r
         Return False
       Else
         Return True
       End If
     Catch ex As Exception
-      merrMsg &= ResourceStrings.w() & Err.Description
+      merrMsg &= ResourceStrings.w_() & Err.Description
       Try
         File.Delete(_xmlPath)
       Catch
@@ -365,7 +365,7 @@ Public Class SheetSet
 
     DSTvsXML.InitLookup()
     If Not FileIO.FileSystem.FileExists(DstPath) Then
-      ErrMsg = ResourceStrings.x() & DstPath
+      ErrMsg = ResourceStrings.x_() & DstPath
       Return False
     End If
     ' The counter starts at 1 and rises until neither temp name exists, so an earlier run's
@@ -373,7 +373,7 @@ Public Class SheetSet
     Dim tmpfol As String = IO.Path.GetTempPath(), tmpFileName As String, i As Integer
     Do
       i += 1
-      OutDSTpath = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.y())
+      OutDSTpath = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.y_())
       tmpFileName = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.Z())
     Loop While FileIO.FileSystem.FileExists(OutDSTpath) OrElse FileIO.FileSystem.FileExists(tmpFileName)
     ' The converter works on a copy, so the source file is never touched. The copy is made
@@ -385,7 +385,7 @@ Public Class SheetSet
     ' and delete. Only the copied input is deleted here.
     Dim r As String = DSTvsXML.DSTtoXML(tmpFileName, OutDSTpath)
     If Not FileIO.FileSystem.FileExists(OutDSTpath) OrElse r <> ResourceStrings.E() Then
-      ErrMsg = ResourceStrings.z() & DstPath & ResourceStrings.aA() & OutDSTpath
+      ErrMsg = ResourceStrings.z_() & DstPath & ResourceStrings.aA() & OutDSTpath
       FileIO.FileSystem.DeleteFile(tmpFileName)
       Return False
     Else
@@ -400,7 +400,7 @@ Public Class SheetSet
   ''' </summary>
   Friend Shared Function CloneSheetNode(ByVal fromnode As XmlNode, ByVal propname As String) As XmlNode
     Dim nodDoc As XmlDocument = fromnode.OwnerDocument
-    Dim nodNewCustomProp As XmlNode, nl As XmlNodeList = fromnode.SelectNodes(ResourceStrings.k())
+    Dim nodNewCustomProp As XmlNode, nl As XmlNodeList = fromnode.SelectNodes(ResourceStrings.k_())
     nodNewCustomProp = nl(0).Clone
     nodNewCustomProp.Attributes(ResourceStrings.L()).Value = propname
     nodNewCustomProp.InnerText = ResourceStrings.E()
@@ -414,10 +414,10 @@ Public Class SheetSet
   ''' </summary>
   Friend Shared Function CloneSubSetNode(ByVal fromnode As XmlNode, ByVal propname As String) As XmlNode
     Dim nodDoc As XmlDocument = fromnode.OwnerDocument
-    Dim nodNewSubSetProp As XmlNode, nl As XmlNodeList = fromnode.SelectNodes(ResourceStrings.aa())
+    Dim nodNewSubSetProp As XmlNode, nl As XmlNodeList = fromnode.SelectNodes(ResourceStrings.aa_())
     nodNewSubSetProp = nl(0).Clone
     nodNewSubSetProp.Attributes(ResourceStrings.L()).Value = propname
-    nodNewSubSetProp.SelectNodes(ResourceStrings.k()).Item(1).InnerText = ResourceStrings.E()
+    nodNewSubSetProp.SelectNodes(ResourceStrings.k_()).Item(1).InnerText = ResourceStrings.E()
     nodDoc.ImportNode(nodNewSubSetProp, True)
     fromnode.InsertAfter(nodNewSubSetProp, nl(nl.Count - 1))
     Return nodNewSubSetProp
@@ -456,10 +456,10 @@ Public Class SheetSet
     If clear Then tv.Nodes.Clear()
     If tv.ImageList Is Nothing Then tv.ImageList = New ImageList
     If Not tv.ImageList.Images.ContainsKey(ResourceStrings.I()) Then tv.ImageList.Images.Add(ResourceStrings.I(), SheetIcon)
-    If Not tv.ImageList.Images.ContainsKey(ResourceStrings.j()) Then tv.ImageList.Images.Add(ResourceStrings.j(), SubSetIcon)
+    If Not tv.ImageList.Images.ContainsKey(ResourceStrings.j_()) Then tv.ImageList.Images.Add(ResourceStrings.j_(), SubSetIcon)
     If Not tv.ImageList.Images.ContainsKey(ResourceStrings.b()) Then tv.ImageList.Images.Add(ResourceStrings.b(), SheetSetIcon)
     If Not tv.ImageList.Images.ContainsKey(ResourceStrings.H()) Then tv.ImageList.Images.Add(ResourceStrings.H(), dsdSet.dsdIcon)
-    If Not tv.ImageList.Images.ContainsKey(ResourceStrings.h()) Then tv.ImageList.Images.Add(ResourceStrings.h(), dsdSet.dwgIcon)
+    If Not tv.ImageList.Images.ContainsKey(ResourceStrings.h_()) Then tv.ImageList.Images.Add(ResourceStrings.h_(), dsdSet.dwgIcon)
     tv.CheckBoxes = Not singleselect
   End Sub
   Public Shared Sub ShowOnTreeView(ByVal sheetset As SheetSet, _
@@ -481,7 +481,7 @@ Public Class SheetSet
       Dim p As TreeNode = Nothing
       If item IsNot sheetset.Root Then
         ' item is Object, so Owner and Title are resolved late-bound at run time.
-        ssh = item.Owner
+        ssh = item.Parent
         Try
           p = GetNodeFromItem(ssh, tv)
         Catch
@@ -492,7 +492,7 @@ Public Class SheetSet
         iKey = ResourceStrings.I()
         currentSheet = CType(item, Sheet)
       Else
-        iKey = ResourceStrings.j()
+        iKey = ResourceStrings.j_()
         ssh = CType(item, SubSet)
         currentSheet = Nothing
       End If
@@ -556,7 +556,7 @@ Public Class SheetSet
     Public Sub New(ByVal iOwner As SheetSet, ByVal nod As XmlNode)
       _owner = iOwner
       _node = nod
-      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k()), i As XmlNode
+      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k_()), i As XmlNode
       For Each i In nl
         Select Case i.Attributes(ResourceStrings.L()).Value
           Case ResourceStrings.aI()
@@ -569,7 +569,7 @@ Public Class SheetSet
       ' missing from AllItems throws and is swallowed, so that entry is dropped.
       Dim nls As XmlNodeList = _node.SelectNodes(ResourceStrings.Be())
       For Each ss As XmlNode In nls
-        nl = ss.SelectNodes(ResourceStrings.k())
+        nl = ss.SelectNodes(ResourceStrings.k_())
         For Each i In nl
           Select Case i.Attributes(ResourceStrings.L()).Value
             Case ResourceStrings.BF()
@@ -629,20 +629,20 @@ Public Class SheetSet
       _owner = iOwner
       _node = nod
       If forWrite Then Exit Sub
-      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k()), st As String = ResourceStrings.E(), st2 As String = ResourceStrings.E()
+      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k_()), st As String = ResourceStrings.E(), st2 As String = ResourceStrings.E()
       For Each de As XmlNode In nl
         Select Case de.Attributes(ResourceStrings.L()).Value
-          Case ResourceStrings.Bf()
+          Case ResourceStrings.Bf_()
             Handle = de.InnerText
           Case ResourceStrings.ah()
             Name = de.InnerText
           Case ResourceStrings.BG()
             FilePath = de.InnerText
-          Case ResourceStrings.Bg()
+          Case ResourceStrings.Bg_()
             FilePath_Relative = de.InnerText
           Case ResourceStrings.BH()
             FilePath_UNC = de.InnerText
-          Case ResourceStrings.Bh()
+          Case ResourceStrings.Bh_()
             st = de.InnerText
           Case ResourceStrings.BI()
             st2 = de.InnerText
@@ -653,16 +653,16 @@ Public Class SheetSet
       ' expanded. If both candidates exist, st is checked last and wins.
       If Not IO.File.Exists(FilePath) Then
         If st2 <> ResourceStrings.E() Then
-          st2 = st2.Replace(ResourceStrings.Bi(), System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments))
+          st2 = st2.Replace(ResourceStrings.Bi_(), System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments))
           st2 = st2.Replace(ResourceStrings.BJ(), System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles))
           If IO.File.Exists(st2) Then
             FilePath = st2
           End If
         End If
         If st <> ResourceStrings.E() Then
-          st = st.Replace(ResourceStrings.Bj(), Environment.ExpandEnvironmentVariables(ResourceStrings.Bj()))
+          st = st.Replace(ResourceStrings.Bj_(), Environment.ExpandEnvironmentVariables(ResourceStrings.Bj_()))
           st = st.Replace(ResourceStrings.BK(), Environment.ExpandEnvironmentVariables(ResourceStrings.BK()))
-          st = st.Replace(ResourceStrings.Bk(), Environment.ExpandEnvironmentVariables(ResourceStrings.Bk()))
+          st = st.Replace(ResourceStrings.Bk_(), Environment.ExpandEnvironmentVariables(ResourceStrings.Bk_()))
           If IO.File.Exists(st) Then
             FilePath = st
           End If
@@ -737,16 +737,16 @@ Public Class SheetSet
     ''' </summary>
     Public Sub Save()
       If _node Is Nothing Then Exit Sub
-      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k())
+      Dim nl As XmlNodeList = _node.SelectNodes(ResourceStrings.k_())
       For Each de As XmlNode In nl
         Select Case de.Attributes(ResourceStrings.L()).Value
-          Case ResourceStrings.Bf()
+          Case ResourceStrings.Bf_()
             de.InnerText = Handle
           Case ResourceStrings.ah()
             de.InnerText = Name
           Case ResourceStrings.BG()
             de.InnerText = FilePath
-          Case ResourceStrings.Bg()
+          Case ResourceStrings.Bg_()
             de.InnerText = FilePath_Relative
           Case ResourceStrings.BH()
             de.InnerText = FilePath_UNC

@@ -1,0 +1,79 @@
+' String table of part 011 (AutoCAD_SheetSet, SheetSetResources). Each member returns its own name, except
+' where the project's own code fixes the value (comment names the line). Lower-case twins carry a trailing _.
+Friend NotInheritable Class ResourceStrings
+    Public Shared ReadOnly Property aA As String = "aA"
+    Public Shared ReadOnly Property aa_ As String = "aa_"
+    Public Shared ReadOnly Property ah As String = "ah"
+    Public Shared ReadOnly Property aI As String = "aI"
+    Public Shared ReadOnly Property ar As String = "ar"
+    Public Shared ReadOnly Property b As String = "b"
+    Public Shared ReadOnly Property Be As String = "Be"
+    Public Shared ReadOnly Property BF As String = "BF"
+    Public Shared ReadOnly Property Bf_ As String = "Bf_"
+    Public Shared ReadOnly Property BG As String = "BG"
+    Public Shared ReadOnly Property Bg_ As String = "Bg_"
+    Public Shared ReadOnly Property BH As String = "BH"
+    Public Shared ReadOnly Property Bh_ As String = "Bh_"
+    Public Shared ReadOnly Property BI As String = "BI"
+    Public Shared ReadOnly Property Bi_ As String = "Bi_"
+    Public Shared ReadOnly Property BJ As String = "BJ"
+    Public Shared ReadOnly Property Bj_ As String = "Bj_"
+    Public Shared ReadOnly Property BK As String = "BK"
+    Public Shared ReadOnly Property Bk_ As String = "Bk_"
+    Public Shared ReadOnly Property CrossSectionChar As String = "C" ' one character: Substr(s, 0, 1), dsdSet.vb:57
+    Public Shared ReadOnly Property DsdIconName As String = "DsdIconName"
+    Public Shared ReadOnly Property DsdImageKey As String = "H" ' = H(): the key PrepareTreeView adds the dsd icon under, sheetset.vb:461
+    Public Shared ReadOnly Property DwgIconName As String = "DwgIconName"
+    Public Shared ReadOnly Property DwgImageKey As String = "h_" ' = h_(): the key PrepareTreeView adds the dwg icon under, sheetset.vb:462
+    Public Shared ReadOnly Property DwgNameKey As String = "DWGN" ' four upper-case characters: Substr(s, 0, 4).ToUpper, dsdSet.vb:88
+    Public Shared ReadOnly Property E As String = "" ' compared with the "" that DSTvsXML returns on success, sheetset.vb:307, 356, 387
+    Public Shared ReadOnly Property EmptyText As String = "EmptyText"
+    Public Shared ReadOnly Property EqualSign As String = "=" ' one character: IndexOf(EqualSign()) + 1, dsdSet.vb:92, 100, 111
+    Public Shared ReadOnly Property FolderImageKey As String = "FolderImageKey"
+    Public Shared ReadOnly Property H As String = "H"
+    Public Shared ReadOnly Property h_ As String = "h_"
+    Public Shared ReadOnly Property I As String = "Sheet" ' compared with TypeName(item) of a Sheet, sheetset.vb:37, 491
+    Public Shared ReadOnly Property i_ As String = "i_"
+    Public Shared ReadOnly Property J As String = "J"
+    Public Shared ReadOnly Property j_ As String = "SubSet" ' compared with TypeName(item) of a SubSet, sheetset.vb:44
+    Public Shared ReadOnly Property K As String = "K"
+    Public Shared ReadOnly Property k_ As String = "k_"
+    Public Shared ReadOnly Property L As String = "L"
+    Public Shared ReadOnly Property l_ As String = "l_"
+    Public Shared ReadOnly Property M As String = "M"
+    Public Shared ReadOnly Property m_ As String = "m_"
+    Public Shared ReadOnly Property N As String = "N"
+    Public Shared ReadOnly Property n_ As String = "n_"
+    Public Shared ReadOnly Property NewNameKey As String = "NEWNAME" ' seven upper-case characters: Substr(s, 0, 7).ToUpper, dsdSet.vb:97
+    Public Shared ReadOnly Property O As String = "O"
+    Public Shared ReadOnly Property o_ As String = "o_"
+    Public Shared ReadOnly Property P As String = "P"
+    Public Shared ReadOnly Property p_ As String = "p_"
+    Public Shared ReadOnly Property ProjectsMarker As String = "CPROJECTSMARKER" ' upper case (compared with ToUpper, dsdSet.vb:80) and begins with CrossSectionChar, which closes the previous section (:57)
+    Public Shared ReadOnly Property Q As String = "Q"
+    Public Shared ReadOnly Property q_ As String = "q_"
+    Public Shared ReadOnly Property R As String = "R"
+    Public Shared ReadOnly Property r_ As String = "r_"
+    Public Shared ReadOnly Property S As String = "S"
+    Public Shared ReadOnly Property s_ As String = "s_"
+    Public Shared ReadOnly Property SavedTextKey As String = "SavedText" ' the settings property it indexes, Settings.Designer.vb:20
+    Public Shared ReadOnly Property SheetIconAlternateName As String = "SheetIconAlternateName"
+    Public Shared ReadOnly Property SheetIconName As String = "SheetIconName"
+    Public Shared ReadOnly Property SubSetIconName As String = "SubSetIconName"
+    Public Shared ReadOnly Property SubSetsMarker As String = "CSUBSETSMARKER" ' upper case (compared with ToUpper, dsdSet.vb:83) and begins with CrossSectionChar (:57)
+    Public Shared ReadOnly Property T As String = "T"
+    Public Shared ReadOnly Property t_ As String = "t_"
+    Public Shared ReadOnly Property TargetTypeKey As String = "TARGE" ' five upper-case characters: Substr(s, 0, 5).ToUpper, dsdSet.vb:107
+    Public Shared ReadOnly Property U As String = "U"
+    Public Shared ReadOnly Property u_ As String = "u_"
+    Public Shared ReadOnly Property V As String = "V"
+    Public Shared ReadOnly Property v_ As String = "v_"
+    Public Shared ReadOnly Property W As String = "W"
+    Public Shared ReadOnly Property w_ As String = "w_"
+    Public Shared ReadOnly Property X As String = "X"
+    Public Shared ReadOnly Property x_ As String = "x_"
+    Public Shared ReadOnly Property Y As String = "Y"
+    Public Shared ReadOnly Property y_ As String = "y_"
+    Public Shared ReadOnly Property Z As String = "Z"
+    Public Shared ReadOnly Property z_ As String = "z_"
+End Class
