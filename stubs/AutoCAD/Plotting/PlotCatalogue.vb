@@ -66,6 +66,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return If(d Is Nothing, "", d.Media(0).Canonical)
         End Function
 
+        ' Width and height in mm of a medium, looked up on all devices; 0 x 0 when unknown.
+        Public Function PaperSize(canonical As String) As Double()
+            For Each d As PlotDevice In Devices
+                Dim m As PlotMedia = d.FindMedia(canonical)
+                If m IsNot Nothing Then Return {m.Width, m.Height}
+            Next
+            Return {0.0, 0.0}
+        End Function
+
         Public Function ToCollection(items As IEnumerable(Of String)) As StringCollection
             Dim c As New StringCollection
             c.AddRange(items.ToArray())

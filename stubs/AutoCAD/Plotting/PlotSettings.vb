@@ -1,4 +1,5 @@
 ' Stand-in for the CAD host's API (not the real program): named plot settings (page setups).
+Imports Autodesk.AutoCAD.Geometry
 Imports Newtonsoft.Json.Linq
 
 Namespace Autodesk.AutoCAD.DatabaseServices
@@ -96,6 +97,22 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property PlotViewName As String
             Get
                 Return S.ViewName
+            End Get
+        End Property
+        Public ReadOnly Property PlotPaperSize As Point2d
+            Get
+                Dim size As Double() = PlotCatalogue.PaperSize(S.Media)
+                Return New Point2d(size(0), size(1))
+            End Get
+        End Property
+        Public ReadOnly Property PlotWindowArea As Extents2d
+            Get
+                Return New Extents2d(New Point2d(S.Window(0), S.Window(1)), New Point2d(S.Window(2), S.Window(3)))
+            End Get
+        End Property
+        Public ReadOnly Property PlotOrigin As Point2d
+            Get
+                Return New Point2d(S.Origin(0), S.Origin(1))
             End Get
         End Property
 
