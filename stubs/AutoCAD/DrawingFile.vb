@@ -37,7 +37,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     db.Add(btr, H(o))
                     bt.Add(btr)
                     For Each a As JObject In Items(o("attdefs"))
-                        Dim def As New AttributeDefinition With {.Tag = CStr(a("tag")), .Prompt = If(CStr(a("prompt")), ""), .TextString = If(CStr(a("text")), "")}
+                        Dim def As New AttributeDefinition With {.Tag = CStr(a("tag")), .Prompt = If(CStr(a("prompt")), ""), .TextString = If(CStr(a("text")), ""), .Constant = Bool(a("constant"))}
                         db.Add(def, H(a))
                         btr.AppendEntity(def)
                     Next
@@ -138,7 +138,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim o As New JObject From {{"name", btr.Name}, {"handle", btr.Handle.ToString()}, {"isXref", btr.mXref And Not btr.mOverlay},
                     {"isOverlay", btr.mOverlay}, {"isAnonymous", btr.IsAnonymous}, {"dynamicOf", btr.mDynamicOf}}
                 o("attdefs") = New JArray(btr.Select(Function(id) id.Target()).OfType(Of AttributeDefinition)().
-                    Select(Function(d) New JObject From {{"tag", d.Tag}, {"prompt", d.Prompt}, {"text", d.TextString}, {"handle", d.Handle.ToString()}}))
+                    Select(Function(d) New JObject From {{"tag", d.Tag}, {"prompt", d.Prompt}, {"text", d.TextString}, {"constant", d.Constant}, {"handle", d.Handle.ToString()}}))
                 o("dynamicProps") = New JArray(btr.mDynProps.Select(Function(p) New JObject From {{"name", p.Name}, {"units", p.Units.ToString()},
                     {"value", ToToken(p.Value)}, {"allowed", New JArray(p.Allowed.Select(AddressOf ToToken))}}))
                 blocks.Add(o)

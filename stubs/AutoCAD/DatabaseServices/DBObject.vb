@@ -33,12 +33,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property OwnerId As ObjectId
-            Get
-                Return mOwnerId
-            End Get
-        End Property
-
         Public ReadOnly Property IsErased As Boolean
             Get
                 Return mErased
@@ -56,7 +50,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub [Erase]()
+            Touch()
             mErased = True
+        End Sub
+
+        ''' <summary>Lets the open transaction of this object's database keep its state before a change made from inside the stand-in.</summary>
+        Friend Sub Touch()
+            If mDb IsNot Nothing AndAlso mDb.mTx.Count > 0 Then mDb.mTx(mDb.mTx.Count - 1).Keep(Me)
         End Sub
 
         Public ReadOnly Property HasFields As Boolean
@@ -69,8 +69,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return If(HasFields, mFieldId, ObjectId.Null)
         End Function
 
-        Public Function SetField(fld As Field) As ObjectId
+        Friend Function SetField(fld As Field) As ObjectId
             If HasFields Then mFieldId.Target().Erase()
+            Touch()
             fld.mOwnerId = ObjectId
             mFieldId = mDb.Add(fld)
             Return mFieldId

@@ -4,7 +4,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Enum FileOpenMode
@@ -74,12 +73,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function TryGetObjectId(h As Handle, ByRef id As ObjectId) As Boolean
             id = If(mObjects.ContainsKey(h.Value), New ObjectId(Me, h.Value), ObjectId.Null)
             Return Not id.IsNull
-        End Function
-
-        Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
-            Dim id As ObjectId
-            If Not TryGetObjectId(objHandle, id) Then Throw New Runtime.Exception("eUnknownHandle")
-            Return id
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -196,8 +189,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If o Is Nothing Then Throw New Runtime.Exception(If(id.IsNull, "eNullObjectId", "eWasErased"))
             If o.IsErased AndAlso Not openErased Then Throw New Runtime.Exception("eWasErased")
             If Not mSaved.ContainsKey(o) Then
-                mSaved.Add(o, o.Snapshot())
                 If Not id.Database.mTx.Any(Function(t) t IsNot Me AndAlso t.mSaved.ContainsKey(o)) Then o.mWrite = False
+                Keep(o)
             End If
             If mode = OpenMode.ForWrite Then o.mWrite = True
             Return o
@@ -205,6 +198,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
             If add AndAlso Not mNew.Contains(obj) AndAlso Not mDb.mTx.Any(Function(t) t.mNew.Contains(obj)) Then mNew.Add(obj)
+        End Sub
+
+        Friend Sub Keep(o As DBObject)
+            If Not mSaved.ContainsKey(o) Then mSaved.Add(o, o.Snapshot())
         End Sub
 
         Friend Sub Created(o As DBObject)

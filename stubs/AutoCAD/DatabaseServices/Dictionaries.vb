@@ -40,6 +40,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>Adds the object to the database when it is not in it yet, and files it under the key.</summary>
         Public Function SetAt(key As String, value As DBObject) As ObjectId
+            Touch()
             Dim id As ObjectId = mDb.Add(value)
             value.mOwnerId = ObjectId
             Dim i As Integer = IndexOf(key)

@@ -42,7 +42,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>Attributes of a clone, added to the database with it.</summary>
         Friend mCloneAtts As List(Of AttributeReference)
 
-        Public Sub New(position As Point3d, blockTableRecord As ObjectId)
+        Friend Sub New(position As Point3d, blockTableRecord As ObjectId)
             mPosition = position
             mBlockId = blockTableRecord
         End Sub
@@ -72,7 +72,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         ''' <summary>The dynamic block this reference shows: for an anonymous variant, the block it was made from.</summary>
-        Public ReadOnly Property DynamicBlockTableRecord As ObjectId
+        Friend ReadOnly Property DynamicBlockTableRecord As ObjectId
             Get
                 Dim btr As BlockTableRecord = DirectCast(mBlockId.Target(), BlockTableRecord)
                 Dim bt As BlockTable = DirectCast(mDb.BlockTableId.Target(), BlockTable)
@@ -153,6 +153,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Function AppendAttribute(att As AttributeReference) As ObjectId
+            mRef.Touch()
             Dim id As ObjectId = mRef.mDb.Add(att)
             att.mOwnerId = mRef.ObjectId
             mRef.mAttIds.Add(id)
@@ -177,6 +178,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>Drops the field; the text keeps its current value.</summary>
         Public Sub ConvertFieldToText()
             If HasFields Then mFieldId.Target().Erase()
+            Touch()
             mFieldId = ObjectId.Null
         End Sub
 
@@ -196,6 +198,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Property Tag As String = ""
         Public Property Prompt As String = ""
+        Public Property Constant As Boolean
 
         Friend Overrides Function DxfName() As String
             Return "ATTDEF"
@@ -218,6 +221,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
+        ''' <summary>MTextAttribute writes the text at once.</summary>
+        Public Sub UpdateMTextAttribute()
+        End Sub
+
         Public Sub SetAttributeFromBlock(def As AttributeDefinition, blockTransform As Matrix3d)
             Tag = def.Tag
             TextString = def.TextString
@@ -235,7 +242,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private ReadOnly mCode As String
 
-        Public Sub New(fieldCode As String)
+        Friend Sub New(fieldCode As String)
             mCode = fieldCode
         End Sub
 
@@ -255,6 +262,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend mBlockId As ObjectId
         Friend mValues As New Dictionary(Of Long, String)
+
+        ''' <summary>Block content when the leader names a block, else text.</summary>
+        Public ReadOnly Property ContentType As ContentType
+            Get
+                Return If(mBlockId.IsNull, ContentType.MTextContent, ContentType.BlockContent)
+            End Get
+        End Property
 
         Public ReadOnly Property BlockContentId As ObjectId
             Get
@@ -277,6 +291,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return "MULTILEADER"
         End Function
     End Class
+
+    Public Enum ContentType
+        NoneContent = 0
+        BlockContent = 1
+        MTextContent = 2
+    End Enum
 
     Public Enum DynamicBlockReferencePropertyUnitsType
         NoUnits = 0

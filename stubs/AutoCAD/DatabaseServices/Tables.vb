@@ -29,6 +29,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function Add(record As SymbolTableRecord) As ObjectId
             If Has(record.Name) Then Throw New Runtime.Exception("eDuplicateRecordName")
+            Touch()
             Dim id As ObjectId = mDb.Add(record)
             record.mOwnerId = ObjectId
             mIds.Add(id)
@@ -136,7 +137,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        Public ReadOnly Property IsDynamicBlock As Boolean
+            Get
+                Return mDynProps.Count > 0
+            End Get
+        End Property
+
         Public Function AppendEntity(ent As Entity) As ObjectId
+            Touch()
             Dim id As ObjectId = mDb.Add(ent)
             ent.mOwnerId = ObjectId
             mIds.Add(id)
