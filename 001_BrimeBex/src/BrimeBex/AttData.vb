@@ -294,7 +294,7 @@ Public Class AttData
          mValue = mValue.Replace(StringTable.LookupString10(), StringTable.LookupString5())
          hasformat = AcadAttributeCommons.TextStringHasFormat(attref.MTextAttribute.Contents)
       Else ' not mtext but text
-         mtextCode = mValue
+         mtextCode = attref.TextString
          Dim attribtext = CType(attref, DBText)
          If attref.HasFields Then
             Dim FieldId As ObjectId = attref.GetField

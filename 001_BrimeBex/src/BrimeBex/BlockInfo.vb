@@ -8,7 +8,7 @@ Public Class BlockInfo
     Property BlockId As ObjectId
 
     ''' <summary>
-    ''' Tag and value
+    ''' Attribute handle and value
     ''' </summary>
     Property Attributes As New Dictionary(Of String, String)
 

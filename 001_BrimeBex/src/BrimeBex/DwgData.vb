@@ -506,7 +506,7 @@ Public Class DwgData
                     If BdefDataCollection.ContainsKey(btr.Name) Then Continue For
                     ' Like is case-insensitive under Option Compare Text and accepts *, ? and #
                     ' patterns.
-                    Dim match As Boolean = btr.Name.ToUpper Like blockName.Trim
+                    Dim match As Boolean = wcbnames.Any(Function(n) btr.Name.ToUpper Like n.Trim)
                     If match Then LogEvent.Invoke(StringTable.LookupString112() & btr.Name, False)
                     Dim AB As New AcadBlock(btr, acadDwg)
                     Dim bdef As New BdefData(AB, Me)
@@ -699,7 +699,7 @@ Public Class DwgData
                                     If attRef Is Nothing Then Continue For
                                     If TextFieldsOrMtextsWithCode(attRef) Then Continue For
                                     If Not attRef.IsWriteEnabled Then Continue For
-                                    info.Attributes.Add(attRef.Tag, attRef.TextString)
+                                    info.Attributes.Add(attRef.Handle.ToString, attRef.TextString)
                                     attRef.TextString = String.Empty
                                 End If
                             Next
@@ -742,7 +742,7 @@ Public Class DwgData
                                             If attRef Is Nothing Then Continue For
                                             If TextFieldsOrMtextsWithCode(attRef) Then Continue For
                                             If Not attRef.IsWriteEnabled Then Continue For
-                                            info.Attributes.Add(attRef.Tag, attRef.TextString)
+                                            info.Attributes.Add(attRef.Handle.ToString, attRef.TextString)
                                             attRef.TextString = String.Empty
                                         End If
                                     Next
@@ -793,10 +793,10 @@ Public Class DwgData
                         For Each attId As ObjectId In blockRef.AttributeCollection
                             If Not attId.IsErased Then
                                 Dim attRef = TryCast(trx.GetObject(attId, OpenMode.ForWrite), AttributeReference)
-                                ' Values are restored by tag, and an attribute whose tag was not
+                                ' Values are restored by handle, and an attribute that was not
                                 ' captured keeps its current text.
-                                If Not attRef Is Nothing AndAlso info.Attributes.ContainsKey(attRef.Tag) Then
-                                    attRef.TextString = info.Attributes(attRef.Tag)
+                                If Not attRef Is Nothing AndAlso info.Attributes.ContainsKey(attRef.Handle.ToString) Then
+                                    attRef.TextString = info.Attributes(attRef.Handle.ToString)
                                 End If
                             End If
                         Next

@@ -1,0 +1,56 @@
+' String table of part 001 (StringTables.StringTable). Each member returns its own name, except where the
+' project's own code fixes the value (comment names the line).
+Namespace Global.StringTables
+Public Module StringTable
+    ' = "": the empty name skipped before Substring(0, 1), DwgData.vb:504-505; strips the marker, DwgData.vb:235
+    Public ReadOnly Property LookupString3 As String = ""
+    Public ReadOnly Property LookupString4 As String = "LookupString4"
+    Public ReadOnly Property LookupString5 As String = "LookupString5"
+    Public ReadOnly Property LookupString10 As String = "LookupString10"
+    Public ReadOnly Property LookupString13 As String = "LookupString13"
+    Public ReadOnly Property LookupString25 As String = "LookupString25"
+    Public ReadOnly Property LookupString30 As String = "LookupString30"
+    ' = "*": the one-char wildcard of the Like pattern the first load applies (DwgData.vb:509), marker on a repeat load, DwgData.vb:233,265
+    Public ReadOnly Property LookupString45 As String = "*"
+    Public ReadOnly Property LookupString47 As String = "LookupString47"
+    ' = "(": layout wrapper stripped by 010 frmDSTPublish.2.vb:40,151
+    Public ReadOnly Property LookupString51 As String = "("
+    Public ReadOnly Property LookupString86 As String = "LookupString86"
+    Public ReadOnly Property LookupString87 As String = "LookupString87"
+    Public ReadOnly Property LookupString88 As String = "LookupString88"
+    Public ReadOnly Property LookupString89 As String = "LookupString89"
+    ' = ")": layout wrapper stripped by 010 frmDSTPublish.2.vb:40,151
+    Public ReadOnly Property LookupString90 As String = ")"
+    Public ReadOnly Property LookupString91 As String = "LookupString91"
+    Public ReadOnly Property LookupString92 As String = "LookupString92"
+    Public ReadOnly Property LookupString93 As String = "LookupString93"
+    Public ReadOnly Property LookupString94 As String = "LookupString94"
+    Public ReadOnly Property LookupString95 As String = "LookupString95"
+    Public ReadOnly Property LookupString96 As String = "LookupString96"
+    Public ReadOnly Property LookupString97 As String = "LookupString97"
+    Public ReadOnly Property LookupString98 As String = "LookupString98"
+    Public ReadOnly Property LookupString99 As String = "LookupString99"
+    Public ReadOnly Property LookupString100 As String = "LookupString100"
+    Public ReadOnly Property LookupString101 As String = "LookupString101"
+    Public ReadOnly Property LookupString102 As String = "LookupString102"
+    Public ReadOnly Property LookupString103 As String = "LookupString103"
+    Public ReadOnly Property LookupString104 As String = "LookupString104"
+    Public ReadOnly Property LookupString105 As String = "LookupString105"
+    Public ReadOnly Property LookupString106 As String = "LookupString106"
+    Public ReadOnly Property LookupString107 As String = "LookupString107"
+    Public ReadOnly Property LookupString108 As String = "LookupString108"
+    Public ReadOnly Property LookupString109 As String = "LookupString109"
+    Public ReadOnly Property LookupString110 As String = "LookupString110"
+    Public ReadOnly Property LookupString111 As String = "LookupString111"
+    Public ReadOnly Property LookupString112 As String = "LookupString112"
+    Public ReadOnly Property LookupString113 As String = "LookupString113"
+    Public ReadOnly Property LookupString114 As String = "LookupString114"
+    Public ReadOnly Property LookupString115 As String = "LookupString115"
+    Public ReadOnly Property LookupString116 As String = "LookupString116"
+    Public ReadOnly Property LookupString117 As String = "LookupString117"
+    Public ReadOnly Property LookupString118 As String = "LookupString118"
+    Public ReadOnly Property LookupString119 As String = "LookupString119"
+    Public ReadOnly Property LookupString120 As String = "LookupString120"
+    Public ReadOnly Property LookupString121 As String = "LookupString121"
+End Module
+End Namespace
