@@ -40,7 +40,7 @@ Public Module Plot
     Public Function GetPlotStyleNames(Optional stb As Boolean = False) As String()
 
         Dim ps As PlotSettingsValidator = PlotSettingsValidator.Current
-        Dim pslst As String() = ps.GetPlotStyleSheetList
+        Dim pslst As Specialized.StringCollection = ps.GetPlotStyleSheetList
         Dim l As List(Of String) = New List(Of String)
         For Each s As String In pslst
             ' The extension test ignores case. With stb False, every sheet that is not an STB is

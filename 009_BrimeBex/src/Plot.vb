@@ -64,7 +64,7 @@ Public Module Plot
         Dim CopySet As PlotSettings
         Dim Layout As Layout
         Try
-            For Each Entry In tran.GetObject(Cdrwg.Database.PlotSettingsDictionaryId, OpenMode.ForRead)
+            For Each Entry In CType(tran.GetObject(Cdrwg.Database.PlotSettingsDictionaryId, OpenMode.ForRead), DBDictionary)
                 PlotSet = tran.GetObject(Entry.Value, OpenMode.ForRead)
                 ' With nocopy, the returned objects are the ones opened in tran. When tran was
                 ' created here, it is disposed before returning.
