@@ -28,7 +28,7 @@ Public Module Plot
         If db Is Nothing OrElse db = Commons1.ThisDatabase Then
             Try
                 Dim st As String = Application.GetSystemVariable("PSTYLEMODE").ToString
-                mb = st <> "0"
+                mb = st = "0"
             Catch
                 mb = False
             End Try
