@@ -307,7 +307,7 @@ Friend Class DrawingTreeController : Implements IDisposable
             For Each aObj As DrawingObject In file.DrawingObjects
                 Dim objNode As TreeNode = subNode.Nodes.Add(aObj.Name)
                 objNode.Tag = aObj
-                objNode.ImageKey = mSelectTreeView.selectOpts.ObjectImageKey
+                If mSelectTreeView IsNot Nothing Then objNode.ImageKey = mSelectTreeView.selectOpts.ObjectImageKey
                 objNode.SelectedImageKey = objNode.ImageKey
 
                 If mSelectTreeView IsNot Nothing Then

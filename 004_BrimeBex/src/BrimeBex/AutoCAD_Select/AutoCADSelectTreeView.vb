@@ -146,7 +146,7 @@ Public Class AutoCADSelectTreeView
     Private Sub TreeView1_CheckedSelectionChanging(sender As Object, e As EventArgs)
         ' Each AfterCheck on an unopened drawing resets the timestamp, so a burst of ticks is
         ' batched and the drawings are opened together once checking pauses, not once per click.
-        If (Now - mTrView_CheckedSelectionChangingTime).Milliseconds > 500 Then
+        If (Now - mTrView_CheckedSelectionChangingTime).TotalMilliseconds > 500 Then
             mTrView_CheckedSelectionChangingTimer.Stop()
             If mTrView_CheckedSelectionChangingColl.Count > 0 Then
                 Toolbox.MessageBoxX.StartProgressionBarX(StringResources.ReadString12(), StringResources.ReadString5(), mTrView_CheckedSelectionChangingColl.Count)

@@ -242,11 +242,11 @@ Public Class Commons
                 Using trx
                     Dim index = New AcadDrawing(DWDB, trx)
                     For Each set2 In sheetset.Root.SubSets
-                        For Each sh2 In subSetItem.Sheets
+                        For Each sh2 In set2.Sheets
                             ' Only sheets pointing to the file just opened get their layout
                             ' resolved from it.
                             If sheetItem.FilePath <> sh2.FilePath Then Continue For
-                            res.Add(sheetItem)
+                            res.Add(sh2)
                             FindLayout(sh2, index)
                         Next
                     Next
