@@ -240,6 +240,9 @@ Namespace AcCoreConsole
                 Case "SETVAR"
                     Dim varName = NextArg("Enter variable name: ")
                     SetVar(varName, NextArg("Enter new value for " & varName & ": "))
+                Case "QSAVE"
+                    Dim doc = Acad.DocumentManager.MdiActiveDocument
+                    doc.Database.SaveAs(doc.Name)
                 Case "QUIT", "EXIT"
                     mQuit = True
                 Case Else

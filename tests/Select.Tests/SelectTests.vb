@@ -112,8 +112,9 @@ Public Class SelectTests
     <Fact>
     Public Sub LispGetAssociatedSheetSetPath_ReadsAndRewrites()
         Dim d = Dwg("set.dwg", "{'dictionaries':{'" & StringResources.ReadString53 & "':{'" & StringResources.ReadString54 & "':[[1,'/sets/old.dst'],[70,3]]}}}")
-        Dim out = RunConsole({"/i", d}, "(l+GetAssociatedSheetSetPath)", "(l+GetAssociatedSheetSetPath ""/sets/new.dst"")", "(l+GetAssociatedSheetSetPath)")
+        Dim out = RunConsole({"/i", d}, "(l+GetAssociatedSheetSetPath)", "(l+GetAssociatedSheetSetPath ""/sets/new.dst"")", "(l+GetAssociatedSheetSetPath)", "QSAVE")
         Assert.Equal({"""/sets/old.dst""", """/sets/old.dst""", """/sets/new.dst"""}, Results(out))
+        Assert.Contains("/sets/new.dst", IO.File.ReadAllText(d))
 
         Dim doc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
         Assert.Equal("", Commons.GetAssociatedSheetSetPath(BrimeBex.Commons1.OpenDwgAsHiddenDatabase(dwgB, doc))) ' no entry
