@@ -140,6 +140,7 @@ Friend Class BatchPublisher
                         ' NOT EMPTY
                         ' merge the files with this name
                         Dim fileresult = System.IO.Path.Combine(sheet.outputfolder, sheet.pdfDestination)
+                        If Not fileresult.EndsWith(StringTable.GetString27()) Then fileresult += StringTable.GetString27()
                         ' The comparison ignores case, so destinations that differ only in case go
                         ' into one file.
                         If fileresult.ToUpper = fileDestination.ToUpper Then
@@ -289,6 +290,7 @@ Friend Class BatchPublisher
                 If dataOutput.done Then
                     dataInput.errMsg = dataOutput.errMsg
                     dataInput.sheets = dataOutput.sheets
+                    dataInput.errMsg_PageSetup = dataOutput.errMsg_PageSetup
                     If Not dataInput.errMsg = StringTable.GetString10() Then
                         Me.drawingLog.AddContent(dataInput.errMsg, False)
                         ' Later status assignments overwrite earlier ones. A sheet error beats a

@@ -255,7 +255,7 @@ Public Class clsRun2Core
                 plotsheet.logs.Add(StringTable.GetString10() & ex.Message)
             End Try
 
-        ElseIf Me.pageSetupSettings.ModelType <> RR.ModelType Then
+        ElseIf Me.pageSetupSettings.ModelType <> RR.ModelType Or plotsheet.titleblockhandle <> StringTable.GetString5() Then
             pso = BrimeBex.Plot.ClonePlotsetting(Me.pageSetupSettings, RR, False, True)
         Else
             ' This is the same object for every sheet, so changes made to pso further down carry
