@@ -777,7 +777,7 @@ Public Class clsRun
                             End Try
                             If deleteSourceFiles Then
                                 Try
-                                    IO.File.Delete(fpdf)
+                                    System.IO.File.Delete(fpdf)
                                 Catch ex As Exception
                                     mLogDwg.AddContent("Can't delete pdf file: " & fpdf & " >>> " & ex.Message, False)
                                 End Try

@@ -349,7 +349,7 @@ Partial Public Class frmDSTPublish
                         End If
 
                         ' Any non-null tag is counted, an empty list included.
-                        If Not bDatas Is Nothing Then
+                        If Not bDatas Is Nothing AndAlso bDatas.Count > 0 Then
                             Me.total_titleblock_found += 1
                         End If
                     End If

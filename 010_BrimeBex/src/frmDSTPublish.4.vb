@@ -83,7 +83,7 @@ Partial Public Class frmDSTPublish
 
     Private Sub ShowCurrentSheetSet()
         'In case there isn't any sheet set. We will add an sheet set of current drawing
-        Dim thefile = Commons2.GetAssociatedSheetSetPath(Commons1.ThisDatabase(), Nothing)
+        Dim thefile = AutoCAD_Select.Commons.GetAssociatedSheetSetPath(Commons1.ThisDatabase(), Nothing)
         ' An empty path means the current drawing has no sheet set, so nothing is shown.
         If thefile <> "" Then
             If File.Exists(thefile) Then
@@ -165,6 +165,7 @@ Partial Public Class frmDSTPublish
     End Sub
 
     Private Sub cbDwgForPageSetup_Add(filepath As String)
+        Dim oldfreeze As Boolean = freeze
         freeze = True
         If filepath = "" Then
             cbDwgForPageSetup.SelectedIndex = 0
@@ -177,7 +178,7 @@ Partial Public Class frmDSTPublish
             cbDwgForPageSetup.Items.Insert(1, filepath)
             cbDwgForPageSetup.Text = filepath
         End If
-        freeze = False
+        freeze = oldfreeze
         ' Page setups are loaded once, explicitly, after freeze is cleared.
         pUpdate_cbPageSetups()
         SaveUIToText_DwgForPageSetup()

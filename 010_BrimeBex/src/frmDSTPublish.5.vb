@@ -308,13 +308,13 @@ Partial Public Class frmDSTPublish
             ' cbOutputFolder_Fill.
             Dim folders() = My.Settings.OutputFolders.Split("|")
             For Each f In folders
-                If f <> "" Then cbOutputFolder.Items.Add(f)
+                If f <> "" AndAlso Not cbOutputFolder.Items.Contains(f) Then cbOutputFolder.Items.Add(f)
             Next
         End If
 
         If My.Settings.DrawingPathForPageSetup <> "" Then
             Dim Paths = My.Settings.DrawingPathForPageSetup.Split("|")
-            For Each p In Paths
+            For Each p In Paths.Reverse()
                 Call cbDwgForPageSetup_Add(p)
             Next
 
@@ -334,7 +334,7 @@ Partial Public Class frmDSTPublish
 
         ' Only one option of each radio pair is restored from text, and its partner is derived
         ' from it.
-        opSheetsInDwgName.Checked = Not opSheetsInSubSet.Checked
+        opSheetsInDwgName.Checked = Not (opSheetsInSubSet.Checked Or opSheetsInShSet.Checked)
 
         opLayoutsInDwgName.Checked = Not opLayoutsInFolderName.Checked
 
@@ -646,6 +646,7 @@ Partial Public Class frmDSTPublish
                 DocsControls.ActiveDocument.Modified = False
             End If
             DocsControls.CloseAll()
+            Call LoadUIFromText()
             btnNew.PerformClick()
             Exit Sub
 

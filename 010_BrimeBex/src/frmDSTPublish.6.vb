@@ -398,7 +398,7 @@ Partial Public Class frmDSTPublish
         values = ShowProperties_Get(item)
 
         Me.txProperties.Items.Clear()
-        For Each pv In values
+        For Each pv As KeyValuePair(Of String, String) In values
             ShowProperties(pv.Key, pv.Value)
         Next
 
@@ -657,7 +657,7 @@ Partial Public Class frmDSTPublish
         ' Each key is replaced both as written and upper-cased. Once a placeholder is replaced
         ' it is gone, so when keys repeat the first one in list order wins. Unknown fields
         ' stay in brackets.
-        For Each pv In pvs
+        For Each pv As KeyValuePair(Of String, String) In pvs
             If ShowProperties_FieldIsSeparator(pv.Key) Then Continue For
             fvalue = fvalue.Replace("[" & pv.Key & "]", pv.Value)
             ' A sheet supplies Subset and a drawing supplies Folder. Both fill the shared
