@@ -92,7 +92,7 @@ Public Class PluginTests
         Throw New TimeoutException()
     End Function
 
-    ' Through a control of the form: under Mono a Form's own InvokeRequired is False on any thread.
+    ' Through a control of the form: under Mono the form's own Invoke ran the call on the test's thread.
     Private Sub UI(a As Action)
         f.cmdCancel.Invoke(a)
     End Sub
@@ -203,6 +203,7 @@ Public Class PluginTests
         ' Set: 1 sheet of A; A, D, B (folder): 2 layouts each; DSD: 2 sheets of B
         Assert.Equal("  Publish: 9 sheet(s) selected | 3 dwg(s)", UI(Function() f.cmdPublish.Text))
         Assert.True(UI(Function() f.cmdPublish.Enabled))
+        Shot("plugin_tree.png")
         UI(Sub() Node("D").Checked = False)
         Assert.Equal("  Publish: 7 sheet(s) selected | 2 dwg(s)", UI(Function() f.cmdPublish.Text))
         UI(Sub() f.CheckUncheckALLToolStripMenuItem.PerformClick()) ' the first root is checked: unchecks all
@@ -242,6 +243,11 @@ Public Class PluginTests
                Assert.Equal({"A - A-101", "A - A-102"}, Node("A").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                Assert.Equal("A - A-101", Node("Set", "Arch", "A - A-101").Text)
                Assert.True(AllNodes().All(Function(n) n.ForeColor <> Drawing.Color.Red))
+               f.txFormula.Text = "[NUMBER]" ' typing re-previews after a pause
+           End Sub)
+        WaitFor(Function() If(UI(Function() Node("A").Nodes(0).Text) = "A-101", "", Nothing))
+        UI(Sub()
+               Assert.Equal("[NUMBER]", Node("A").Nodes(1).Text) ' A-102 has no title block
                f.chPreviewFilename.Checked = False
                ' title-block mode lists the title blocks per layout
                f.chPlotTitleBlock.Checked = True
