@@ -281,7 +281,7 @@ Public Class clsRun
     Private Sub pRunDwg_Open(dwg As KeyValuePair(Of String, List(Of Object)))
         Try
             Dim doc As Document
-            Dim filename As String = dwg.Key.ToUpper
+            Dim filename As String = dwg.Key
             sheets = dwg.Value
             ' exists is passed to OpenDocument; when it stays False, pRunDwg closes the drawing
             ' after plotting.
@@ -486,7 +486,7 @@ Public Class clsRun
                     retStr = Path.Combine(retstr_folder, retStr)
                     ' Collapses doubled separators left by Combine when the parts already carry
                     ' them.
-                    retStr = retStr.Replace("\\", "\")
+                    retStr = If(retStr.StartsWith("\\"), "\", "") & retStr.Replace("\\", "\")
                 End If
 
                 '----- Plot -----

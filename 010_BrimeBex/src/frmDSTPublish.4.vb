@@ -607,7 +607,7 @@ Partial Public Class frmDSTPublish
                             If sheet IsNot Nothing Then
                                 plfile.pdfDestination = sheet.Owner.Name & ".pdf"
                             ElseIf dsdsheet IsNot Nothing Then
-                                plfile.pdfDestination = dsdsheet.Parent.Title
+                                plfile.pdfDestination = dsdsheet.Parent.Title & ".pdf"
                             End If
                         ElseIf DocsControls.ActiveDocument.Data.groupSheetUnderSubSet Then
                             If sheet IsNot Nothing Then

@@ -11,10 +11,22 @@ Public Module md_Commands
     ''' <summary>The foreground run waiting for its queued JTBBATCHPUBLISH (clsRun async mode).</summary>
     Public async_clsRun As clsRun
 
-    ''' <summary>Opens the Batch Publish form modeless; cmdPublish hides and re-shows it.</summary>
+    ''' <summary>
+    ''' Opens the Batch Publish form modeless; cmdPublish hides and re-shows it. While an async run is
+    ''' set, each call takes its next step; the last ends the run and re-shows the hidden form.
+    ''' </summary>
     <CommandMethod(GroupName, "JTBBATCHPUBLISH", CommandFlags.Session)>
     Public Sub BatchPublish()
-        ThisApplication.ShowModelessDialog(New frmDSTPublish)
+        If async_clsRun Is Nothing Then
+            ThisApplication.ShowModelessDialog(New frmDSTPublish)
+        ElseIf async_clsRun.async_done = False Then
+            async_clsRun.RunDwgNext()
+        Else
+            async_clsRun.RunEnds()
+            If Commons1.suppressedUI = False Then async_clsRun.mLogs.Show(ThisAssemblyInfo.ProductName & " Logs", False)
+            Application.OpenForms.OfType(Of frmDSTPublish)().FirstOrDefault()?.Show()
+            async_clsRun = Nothing
+        End If
     End Sub
 
     Public Function CheckValidFileName(filepath As String) As Boolean
