@@ -281,7 +281,7 @@ Public Class clsRun
     Private Sub pRunDwg_Open(dwg As KeyValuePair(Of String, List(Of Object)))
         Try
             Dim doc As Document
-            Dim filename As String = dwg.Key
+            Dim filename As String = dwg.Key.ToUpper
             sheets = dwg.Value
             ' exists is passed to OpenDocument; when it stays False, pRunDwg closes the drawing
             ' after plotting.

@@ -97,6 +97,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
         ''' <summary>Reads the drawing file into a new document and makes it the active one.</summary>
         Public Function Open(fileName As String, forReadOnly As Boolean) As Document
+            fileName = FindFile(fileName)
             Dim db As New Database(False, True)
             Try
                 db.ReadDwgFile(fileName, FileOpenMode.OpenForReadAndAllShare, False, "")
@@ -105,6 +106,18 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Throw
             End Try
             Return Add(New Document(db, IO.Path.GetFullPath(fileName), True))
+        End Function
+
+        ''' <summary>The host's file system ignores case: the file's real path, whatever the case of the given one.</summary>
+        Private Shared Function FindFile(fileName As String) As String
+            Dim found = IO.Path.GetFullPath(fileName)
+            If IO.File.Exists(found) Then Return found
+            Dim path = IO.Path.GetPathRoot(found)
+            For Each part In found.Substring(path.Length).Split(IO.Path.DirectorySeparatorChar)
+                If Not IO.Directory.Exists(path) Then Return found
+                path = If(IO.Directory.GetFileSystemEntries(path).FirstOrDefault(Function(e) String.Equals(IO.Path.GetFileName(e), part, StringComparison.OrdinalIgnoreCase)), IO.Path.Combine(path, part))
+            Next
+            Return path
         End Function
 
         Friend Function Add(doc As Document) As Document
