@@ -22,12 +22,12 @@ Public Class AppMsgWatcherTests
         AddHandler w.Logging, Sub(t) logs.Enqueue(t)
         AddHandler w.ConnectedDone, Sub() connected = True
         Assert.False(w.ConnectToCADApp("NoSuchCAD.Application", Nothing, Nothing, "nosuchcad*", "", Nothing))
+        Dim first = logs.Count
         w.Application = New IntPtr(1)
-        Thread.Sleep(4700)
+        Assert.True(SpinWait.SpinUntil(Function() logs.Count > first, 30000)) ' the timer's reconnect, ~4.2 s on
         w.StopControl()
         Dim n = logs.Count
         Thread.Sleep(4500)
-        Assert.True(n >= 2)
         Assert.Equal(n, logs.Count)
         Assert.False(connected)
         Assert.Null(w.Process)
