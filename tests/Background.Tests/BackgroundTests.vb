@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Threading
 Imports AcCoreConsole
 Imports BrimeBex
 Imports Newtonsoft.Json.Linq
@@ -17,21 +16,15 @@ Imports Acad = Autodesk.AutoCAD.ApplicationServices.Core.Application
 ''' results.json and removes the lock. Mono: the app folder is relative to the working directory the processes share.
 ''' </summary>
 Public Class BackgroundTests
-    Implements IDisposable
+    Inherits PluginConsoleTest
 
     Private Shared ReadOnly Bin As String = Path.GetDirectoryName(GetType(frmDSTPublish).Assembly.Location)
-    Private Shared ReadOnly NetLoad As String = "(command ""._netload"" """ & GetType(frmDSTPublish).Assembly.Location & """)"
     Private ReadOnly mStartDir As String = Environment.CurrentDirectory
     Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "bgtests", Guid.NewGuid().ToString("N"))
     Private ReadOnly mApp As String
-    Private console As Thread
-    Private f As frmDSTPublish
 
     Shared Sub New()
         Toolbox.Commons1.suppressedUI = True
-        Dim settings = GetType(frmDSTPublish).Assembly.GetType("BrimeBex.My.MySettings").GetProperty("Default").GetValue(Nothing)
-        settings.StartUpNewSession = True
-        settings.MainForm2Text = ""
     End Sub
 
     Public Sub New()
@@ -40,8 +33,8 @@ Public Class BackgroundTests
         mApp = Path.GetFullPath(clsRun2Core.GetAppFolderPath())
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseForm()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Environment.CurrentDirectory = mStartDir
         Directory.Delete(mDir, True)
     End Sub
@@ -59,45 +52,9 @@ Public Class BackgroundTests
         Return p
     End Function
 
-    ''' <summary>A control or menu item of the form (Friend there).</summary>
-    Private Function C(name As String) As Object
-        Return GetType(frmDSTPublish).GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)
-    End Function
-
-    ''' <summary>A control of the form: calls through it run on the console's thread, which pumps the form.</summary>
-    Private Function Pump() As Control
-        Return CType(C("cmdCancel"), Control)
-    End Function
-
-    Private Sub UI(a As Action)
-        Pump().Invoke(a)
-    End Sub
-
-    Private Sub CloseForm()
-        If f IsNot Nothing AndAlso Not f.IsDisposed Then UI(Sub() f.Close())
-        If console IsNot Nothing Then console.Join(30000)
-    End Sub
-
-    Private Shared Function WaitFor(Of T)(fn As Func(Of T), Optional seconds As Integer = 30) As T
-        For i = 1 To seconds * 10
-            Try
-                Dim r = fn()
-                If r IsNot Nothing AndAlso Not r.Equals(False) Then Return r
-            Catch ex As Exception ' e.g. a file still being written
-            End Try
-            Thread.Sleep(100)
-        Next
-        Throw New TimeoutException()
-    End Function
-
     ''' <summary>JTBBATCHPUBLISH in the console on drawing a, b opened too; both added and checked, merged per drawing, in the background.</summary>
     Private Sub StartAndCheckAll(a As String, b As String)
-        Dim out As New StringWriter
-        console = New Thread(Sub() HostConsole.Run({"/i", a}, New StringReader(NetLoad & vbLf & "JTBBATCHPUBLISH" & vbLf & "(getvar ""FILEDIA"")"), out))
-        console.SetApartmentState(ApartmentState.STA)
-        console.Start()
-        WaitFor(Function() out.ToString().Contains("(getvar"))
-        f = Application.OpenForms.OfType(Of frmDSTPublish)().Single(Function(x) x.Visible)
+        Start(a)
         UI(Sub()
                Acad.DocumentManager.Open(b, False)
                C("tsmAddAllCurrentDwgs").PerformClick()

@@ -1,30 +1,21 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
-Imports AcCoreConsole
 Imports BrimeBex
-Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports Xunit
 Imports Acad = Autodesk.AutoCAD.ApplicationServices.Core.Application
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The plug-in started as a user starts it: the console netloads it and runs JTBBATCHPUBLISH; the form is then
-' driven on the console's thread (Invoke) while the console pumps it.
 Public Class PluginTests
-    Implements IDisposable
+    Inherits PluginConsoleTest
 
-    Private Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "plugintests")
+    Private Shared ReadOnly Dir As String = NewFolder("plugintests")
     Private Shared ReadOnly DwgA As String = Path.Combine(Dir, "A.dwg"), DwgB As String = Path.Combine(Dir, "sub", "B.dwg")
     Private Shared ReadOnly DwgC As String = Path.Combine(Dir, "C.dwg"), DwgD As String = Path.Combine(Dir, "D.dwg")
     Private Shared ReadOnly Dst As String = Path.Combine(Dir, "set.dst"), Dsd As String = Path.Combine(Dir, "list.dsd")
-    Private Shared ReadOnly NetLoad As String = "(command ""._netload"" """ & GetType(frmDSTPublish).Assembly.Location & """)"
-    Private out As StringWriter
-    Private console As Thread
-    Private f As frmDSTPublish
 
     Shared Sub New()
-        If Directory.Exists(Dir) Then Directory.Delete(Dir, True)
         Directory.CreateDirectory(Path.Combine(Dir, "sub"))
         Dim assoc = """dictionaries"": { ""ReadString53"": { ""ReadString54"": [ [1, """ & Dst.Replace("\", "\\") & """] ] } }, "
         File.WriteAllText(DwgA, Dwg("A", assoc))
@@ -38,20 +29,8 @@ Public Class PluginTests
             "<KeyNode_SubSetProps L=""NodeVal_LayoutFileReference""><k_ L=""ah"">A-101</k_><k_ L=""Bf_"">1F</k_><k_ L=""BG"">" & DwgA & "</k_></KeyNode_SubSetProps></NodeName_Sheet></NodeName_SubSet></K>")
         Assert.Equal("", AutoCAD_SheetSet.DSTvsXML.XMLtoDST(xml, Dst))
         File.WriteAllLines(Dsd, {"CPROJECTSMARKER1", "DWGN=" & DwgB, "NEWNAME=B-201", "CPROJECTSMARKER2", "DWGN=" & DwgB, "NEWNAME=B-202", "CSUBSETSMARKER", "TARGE=6"})
-        Toolbox.Commons1.suppressedUI = True
-        HostConsole.Run({"/i", DwgA}, New StringReader(NetLoad), TextWriter.Null) ' its start-up activations refuse
-        ' the state the passed activation checks leave
-        For Each t In {GetType(AutoCAD_SheetSet.SheetSet), GetType(AutoCAD_Select.Commons), GetType(Plot)}
-            t.GetField(If(t Is GetType(Plot), "_isActive", "IsActivated"), BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, True)
-        Next
-        dgvAttributesSpreadsheet.DBPRO_LICENCED = True
-        dgvAttributesSpreadsheet.be = True
-        dgvAttributesSpreadsheet.TableLayoutDone = True
+        LoadBehindTheChecks(DwgA)
     End Sub
-
-    Private Shared Function G(name As String, value As String) As String
-        Return "<NodeName_Generic AttributeName_Name=""" & name & """>" & value & "</NodeName_Generic>"
-    End Function
 
     ' Two layouts; the first holds the title block TB-A3 whose NUMBER is the layout name.
     Private Shared Function Dwg(n As String, extra As String) As String
@@ -59,53 +38,6 @@ Public Class PluginTests
             "{ ""name"": """ & n & "-101"", ""tabOrder"": 1, ""entities"": [ { ""type"": ""BlockReference"", ""block"": ""TB-A3"", ""layer"": ""0"", ""position"": [0,0,0], ""extents"": [0,0,420,297]," &
             """attributes"": [ { ""tag"": ""NUMBER"", ""text"": """ & n & "-101"" } ] } ] }, { ""name"": """ & n & "-102"", ""tabOrder"": 2, ""entities"": [] } ]," &
             """pageSetups"": [ { ""name"": ""PDF A3"", ""device"": ""DWG To PDF.pc3"", ""media"": ""ISO_full_bleed_A3_(420.00_x_297.00_MM)"", ""styleSheet"": ""monochrome.ctb"" } ] }"
-    End Function
-
-    ''' <summary>Starts the console with the plug-in's command and returns once the form is shown.</summary>
-    Private Sub Start(Optional newSession As Boolean = True, Optional savedFormula As String = "")
-        If newSession Then
-            With Global.BrimeBex.My.MySettings.Default
-                .StartUpNewSession = True
-                .MainForm2Text = ""
-                .OutputFolders = ""
-                .SavedFormulas = savedFormula
-                .DrawingPathForPageSetup = ""
-            End With
-        End If
-        out = New StringWriter
-        console = New Thread(Sub() HostConsole.Run({"/i", DwgA}, New StringReader(NetLoad & vbLf & "JTBBATCHPUBLISH" & vbLf & "(getvar ""FILEDIA"")"), out))
-        console.SetApartmentState(ApartmentState.STA)
-        console.Start()
-        WaitFor(Function() If(out.ToString().Contains("(getvar"), "", Nothing)) ' the next line runs once the command is done
-        f = Application.OpenForms.OfType(Of frmDSTPublish)().Single(Function(x) x.Visible)
-    End Sub
-
-    Private Shared Function WaitFor(Of T As Class)(fn As Func(Of T)) As T
-        For i = 1 To 300
-            Try
-                Dim r = fn()
-                If r IsNot Nothing Then Return r
-            Catch ex As InvalidOperationException
-            End Try
-            Thread.Sleep(100)
-        Next
-        Throw New TimeoutException()
-    End Function
-
-    ' Through a control of the form: under Mono the form's own Invoke ran the call on the test's thread.
-    Private Sub UI(a As Action)
-        f.cmdCancel.Invoke(a)
-    End Sub
-
-    Private Function UI(Of T)(fn As Func(Of T)) As T
-        Return CType(f.cmdCancel.Invoke(fn), T)
-    End Function
-
-    ''' <summary>A private member of the form: what a handler does after its browse dialog.</summary>
-    Private Function Priv(name As String, ParamArray args As Object()) As Object
-        Const flags = BindingFlags.NonPublic Or BindingFlags.Instance
-        If args.Length = 0 AndAlso GetType(frmDSTPublish).GetProperty(name, flags) IsNot Nothing Then Return GetType(frmDSTPublish).GetProperty(name, flags).GetValue(f)
-        Return GetType(frmDSTPublish).GetMethod(name, flags).Invoke(f, args)
     End Function
 
     ''' <summary>Clicks an item that opens a file dialog and picks the file in the dialog (a form under Mono).</summary>
@@ -171,14 +103,9 @@ Public Class PluginTests
            End Sub)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If f IsNot Nothing AndAlso Not f.IsDisposed Then UI(Sub() f.Close())
-        If console IsNot Nothing Then console.Join(30000)
-    End Sub
-
     <Fact>
     Public Sub TreeAddsSheetSetDrawingsFolderDsdAndOpenDrawingsThenRemovesChecksCountsExpandsAndOpens()
-        Start()
+        Start(DwgA)
         Pick(Node("Set"))
         UI(Sub() f.RemoveSelectedItemPrimaryItemOnlyToolStripMenuItem.PerformClick())
         Assert.Empty(Roots())
@@ -190,8 +117,8 @@ Public Class PluginTests
                Acad.DocumentManager.Open(DwgD, False)
                f.tsmAddAllCurrentDwgs.PerformClick() ' A is listed already
                ' the folder dialog's path, as tsmAddFolder_Click passes it on
-               Assert.True(CBool(CType(Priv("treeviewAcadSelect"), AutoCAD_Select.AutoCADSelectTreeView).ShowFolder(Path.Combine(Dir, "sub"), filter:={".dwg", ".dxf"})))
-               Priv("pEnableControlsUponFilesAdded")
+               Assert.True(CBool(CType(C("treeviewAcadSelect"), AutoCAD_Select.AutoCADSelectTreeView).ShowFolder(Path.Combine(Dir, "sub"), filter:={".dwg", ".dxf"})))
+               C("pEnableControlsUponFilesAdded")
            End Sub)
         ClickAndPick(f.tsmAddDsd, Dsd)
         Assert.Equal({"Set", "A", "C", "D", "sub", "list"}, Roots())
@@ -220,12 +147,12 @@ Public Class PluginTests
 
     <Fact>
     Public Sub TitleBlocksFormulaPreviewAndPropertiesOfTheSelectedItem()
-        Start(savedFormula:="[SHEET NUMBER] [SHEET TITLE]" & vbCrLf & "[DRAWING NAME]")
+        Start(DwgA, savedFormula:="[SHEET NUMBER] [SHEET TITLE]" & vbCrLf & "[DRAWING NAME]")
         UI(Sub()
                f.tsmAddCurrent.PerformClick()
                f.tsmExpandAll.PerformClick() ' opens the drawings
                f.txTitleBlockName.Text = "TB*"
-               Priv("txTitleBlockName_KeyPress", f.txTitleBlockName, New KeyPressEventArgs(ChrW(13)))
+               C("txTitleBlockName_KeyPress", f.txTitleBlockName, New KeyPressEventArgs(ChrW(13)))
                ' A-101 of A.dwg and its sheet in the set carry the title block, A-102 does not
                Assert.Equal("2 layouts with titleblocks found.", f.lbDesc.Text)
                f.trvDST.SelectedNode = Node("A", "A-101")
@@ -245,7 +172,7 @@ Public Class PluginTests
                Assert.True(AllNodes().All(Function(n) n.ForeColor <> Drawing.Color.Red))
                f.txFormula.Text = "[NUMBER]" ' typing re-previews after a pause
            End Sub)
-        WaitFor(Function() If(UI(Function() Node("A").Nodes(0).Text) = "A-101", "", Nothing))
+        WaitFor(Function() UI(Function() Node("A").Nodes(0).Text) = "A-101")
         UI(Sub()
                Assert.Equal("[NUMBER]", Node("A").Nodes(1).Text) ' A-102 has no title block
                f.chPreviewFilename.Checked = False
@@ -258,7 +185,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub SessionSavedAsSspChangedAndOpenedAgain()
-        Start()
+        Start(DwgA)
         UI(Sub()
                f.tsmAddCurrent.PerformClick()
                f.chMergePDF.Checked = True
@@ -287,7 +214,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub PlotStampAndPdfShxGoToTheHostAndClosingKeepsTheSession()
-        Start()
+        Start(DwgA)
         UI(Sub()
                f.chPDFSHX.Checked = False
                Assert.Equal(0S, Acad.GetSystemVariable("PDFSHX"))
@@ -297,7 +224,7 @@ Public Class PluginTests
                f.cmdPlotStamp.Visible = True
                f.cmdPlotStamp.PerformClick()
            End Sub)
-        WaitFor(Function() If(out.ToString().Contains("Plot stamp: ON"), "", Nothing)) ' -PLOTSTAMP ON, then PLOTSTAMP, run by the host
+        WaitFor(Function() Output.ToString().Contains("Plot stamp: ON")) ' -PLOTSTAMP ON, then PLOTSTAMP, run by the host
         UI(Sub()
                f.tsmAddCurrent.PerformClick()
                f.txFormula.Text = "[LAYOUT]"
@@ -310,7 +237,7 @@ Public Class PluginTests
             Assert.False(.StartUpNewSession)
             Assert.Contains("txFormula=[LAYOUT]", .MainForm2Text)
         End With
-        Start(False)
+        Start(DwgA, False)
         Assert.Equal({"Set", "A"}, Roots())
         Assert.Equal("[LAYOUT]", UI(Function() f.txFormula.Text))
     End Sub
@@ -324,7 +251,7 @@ Public Class PluginTests
             .DrawingPathForPageSetup = DwgC & "|" & DwgB & "|"
             .SavedFormulas = ""
         End With
-        Start(False)
+        Start(DwgA, False)
         UI(Sub()
                Dim ctls = GetType(frmDSTPublish).GetProperties(BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Where(Function(p) GetType(Control).IsAssignableFrom(p.PropertyType) AndAlso Not GetType(ContextMenuStrip).IsAssignableFrom(p.PropertyType)).Select(Function(p) CType(p.GetValue(f), Control)).ToList()
                Assert.True(ctls.Count > 60)

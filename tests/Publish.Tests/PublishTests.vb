@@ -1,9 +1,6 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Threading
-Imports AcCoreConsole
 Imports BrimeBex
-Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports PdfSharp.Pdf
 Imports PdfSharp.Pdf.IO
 Imports Xunit
@@ -11,24 +8,18 @@ Imports Acad = Autodesk.AutoCAD.ApplicationServices.Core.Application
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The foreground Publish (clsRun) as a user runs it: the console netloads the plug-in, JTBBATCHPUBLISH opens the
-' form, the form is driven on the console's thread (Invoke) while the console pumps it, and Publish is clicked.
+' The foreground Publish (clsRun) as a user runs it: from the plug-in's form in the console, Publish is clicked.
 ' Each test names its files with its own tag (formula "<tag>[LAYOUT]", output folder "out<tag>"); lists show them without it.
 Public Class PublishTests
-    Implements IDisposable
+    Inherits PluginConsoleTest
 
-    Private Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "publishtests")
+    Private Shared ReadOnly Dir As String = NewFolder("publishtests")
     Private Shared ReadOnly DwgA As String = Path.Combine(Dir, "A.dwg"), DwgB As String = Path.Combine(Dir, "sub", "B.dwg")
     Private Shared ReadOnly DwgC As String = Path.Combine(Dir, "bad", "C.dwg"), Dsd As String = Path.Combine(Dir, "list.dsd")
-    Private Shared ReadOnly NetLoad As String = "(command ""._netload"" """ & GetType(frmDSTPublish).Assembly.Location & """)"
     Private ReadOnly Tag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly Out As String = Path.Combine(Dir, "out" & Tag)
-    Private ReadOnly output As New StringWriter
-    Private console As Thread
-    Private f As frmDSTPublish
 
     Shared Sub New()
-        If Directory.Exists(Dir) Then Directory.Delete(Dir, True)
         Directory.CreateDirectory(Path.Combine(Dir, "sub"))
         Directory.CreateDirectory(Path.Combine(Dir, "bad"))
         Dim dst = Path.Combine(Dir, "set.dst"), xml = Path.Combine(Dir, "set.xml"), pdf = "DWG To PDF.pc3"
@@ -42,20 +33,12 @@ Public Class PublishTests
         Assert.Equal("", AutoCAD_SheetSet.DSTvsXML.XMLtoDST(xml, dst))
         File.WriteAllLines(Dsd, {"CPROJECTSMARKER1", "DWGN=" & DwgB, "NEWNAME=B-101", "CPROJECTSMARKER2", "DWGN=" & DwgB, "NEWNAME=B-102", "CSUBSETSMARKER", "TARGE=6"})
         File.WriteAllText(Path.Combine(Dir, "prep.lsp"), "(setvar ""FILEDIA"" 0)")
-        Toolbox.Commons1.suppressedUI = True
-        HostConsole.Run({"/i", DwgA}, New StringReader(NetLoad), TextWriter.Null) ' its start-up activations refuse
-        ' the state the passed activation checks leave
-        For Each t In {GetType(AutoCAD_SheetSet.SheetSet), GetType(AutoCAD_Select.Commons), GetType(Plot)}
-            t.GetField(If(t Is GetType(Plot), "_isActive", "IsActivated"), BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, True)
-        Next
-        dgvAttributesSpreadsheet.DBPRO_LICENCED = True
-        dgvAttributesSpreadsheet.be = True
-        dgvAttributesSpreadsheet.TableLayoutDone = True
+        LoadBehindTheChecks(DwgA)
     End Sub
 
-    Private Shared Function G(name As String, value As String) As String
-        Return "<NodeName_Generic AttributeName_Name=""" & name & """>" & value & "</NodeName_Generic>"
-    End Function
+    Public Sub New()
+        Directory.CreateDirectory(Out)
+    End Sub
 
     Private Shared Function SubSet(name As String, sheets As String) As String
         Return "<NodeName_SubSet AttributeName_Handle=""" & name & """>" & G("nodeValue_SubSetSet_Name", name) & sheets & "</NodeName_SubSet>"
@@ -72,54 +55,6 @@ Public Class PublishTests
         Return "{ " & extra & """blocks"": [ { ""name"": ""TB-A3"", ""attdefs"": [ { ""tag"": ""NUMBER"" } ] } ], ""layouts"": [ { ""name"": ""Model"", ""entities"": [] }," &
             "{ ""name"": """ & n & "-101"", " & plot & ", ""entities"": [ { ""type"": ""BlockReference"", ""block"": ""TB-A3"", ""position"": [10,10,0], ""extents"": [10,10,200,287], ""attributes"": [ { ""tag"": ""NUMBER"", ""text"": """ & n & "-101"" } ] } ] }," &
             "{ ""name"": """ & n & "-102"", " & plot.Replace(device, "DWG To PDF.pc3") & ", ""entities"": [ ] } ] }"
-    End Function
-
-    ''' <summary>Starts the console with the plug-in's command and returns once the form is shown.</summary>
-    Private Sub Start()
-        With GetType(frmDSTPublish).Assembly.GetType("BrimeBex.My.MySettings").GetProperty("Default").GetValue(Nothing)
-            .StartUpNewSession = True
-            .MainForm2Text = ""
-            .OutputFolders = ""
-            .SavedFormulas = ""
-            .DrawingPathForPageSetup = ""
-        End With
-        Directory.CreateDirectory(Out)
-        console = New Thread(Sub() HostConsole.Run({"/i", DwgA}, New StringReader(NetLoad & vbLf & "JTBBATCHPUBLISH" & vbLf & "(getvar ""FILEDIA"")"), output))
-        console.SetApartmentState(ApartmentState.STA)
-        console.Start()
-        WaitFor(Function() output.ToString().Contains("(getvar"))
-        f = Application.OpenForms.OfType(Of frmDSTPublish)().Single(Function(x) x.Visible)
-    End Sub
-
-    Private Shared Sub WaitFor(fn As Func(Of Boolean))
-        For i = 1 To 300
-            If fn() Then Return
-            Thread.Sleep(100)
-        Next
-        Throw New TimeoutException()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If f IsNot Nothing AndAlso Not f.IsDisposed Then UI(Sub() f.Close())
-        If console IsNot Nothing Then console.Join(30000)
-    End Sub
-
-    Private Sub UI(a As Action)
-        C("cmdCancel").Invoke(a)
-    End Sub
-
-    Private Function UIf(Of T)(fn As Func(Of T)) As T
-        Return CType(C("cmdCancel").Invoke(fn), T)
-    End Function
-
-    ''' <summary>A control or private member of the form.</summary>
-    Private Function C(name As String, ParamArray args As Object()) As Object
-        Const flags = BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
-        Dim p = GetType(frmDSTPublish).GetProperty(name, flags)
-        If p IsNot Nothing Then Return p.GetValue(f)
-        Dim fi = GetType(frmDSTPublish).GetField(name, flags)
-        If fi IsNot Nothing Then Return fi.GetValue(f)
-        Return GetType(frmDSTPublish).GetMethod(name, flags).Invoke(f, args)
     End Function
 
     Private Function Node(ParamArray path As String()) As TreeNode
@@ -187,7 +122,7 @@ Public Class PublishTests
 
     <Fact>
     Public Sub PublishesCheckedLayoutsOfTwoDrawingsToTheChosenFolderNamedByTheFormula()
-        Start()
+        Start(DwgA)
         Add(DwgA, DwgB)
         Publish(Sub() C("pAddOutputFolder", Out), "A", "B")
         Assert.Equal({"out/A-101.PDF", "out/A-102.PDF", "out/B-101.PDF", "out/B-102.PDF"}, Files())
@@ -202,7 +137,7 @@ Public Class PublishTests
         Assert.Contains("B.dwg [Done]", text)
         Assert.Equal({DwgA}, Acad.DocumentManager.Select(Function(d) d.Name)) ' B was opened for the run and closed
         Assert.Equal(2S, Acad.GetSystemVariable("BACKGROUNDPLOT")) ' 0 for the run, then restored
-        Assert.True(UIf(Function() f.Visible))
+        Assert.True(UI(Function() f.Visible))
     End Sub
 
     <Theory>
@@ -210,7 +145,7 @@ Public Class PublishTests
     <InlineData("1", "A,sub/B", "sub/A-101.PDF,sub/A-102.PDF,sub/B-101.PDF,sub/B-102.PDF")> ' the first drawing's folder (folders come first)
     <InlineData("subsets", "Set/Arch,sub", "out/Set/Arch/A-101.PDF,out/Set/Arch/A-102.PDF,out/sub/B-101.PDF,out/sub/B-102.PDF")>
     Public Sub OutputFolderRules(folder As String, nodes As String, expected As String)
-        Start()
+        Start(DwgA)
         Add(DwgA, Path.GetDirectoryName(DwgB))
         Publish(Sub()
                     C("pAddOutputFolder", If(folder = "subsets", Out, folder))
@@ -226,7 +161,7 @@ Public Class PublishTests
     <InlineData("opSheetsInDwgName", "Set", "A.pdf=2: 420x297,420x297|A-101,A-102;B.pdf=1: 297x210|")>
     <InlineData("opLayoutsInFolderName", "A,B", "publishtests.pdf=2: 420x297,420x297|A-101,A-102;sub.pdf=2: 297x210,297x210|B-101,B-102")>
     Public Sub MergesThePlottedSheetsAsTheMergeOptionsSayAndRemovesTheSingleOnes(opt As String, nodes As String, expected As String)
-        Start()
+        Start(DwgA)
         Add(DwgA, DwgB)
         Publish(Sub()
                     C("pAddOutputFolder", Out)
@@ -240,7 +175,7 @@ Public Class PublishTests
 
     <Fact>
     Public Sub TitleBlockModePlotsTheWindowOfTheTitleBlock()
-        Start()
+        Start(DwgA)
         Add(DwgA)
         Publish(Sub()
                     C("pAddOutputFolder", Out)
@@ -255,7 +190,7 @@ Public Class PublishTests
 
     <Fact>
     Public Sub WithALispFileTheRunGoesDrawingByDrawingThroughTheCommand()
-        Start()
+        Start(DwgA)
         Add(DwgA, DwgB)
         Dim lsp = Path.Combine(Dir, "prep.lsp")
         Publish(Sub()
@@ -263,12 +198,12 @@ Public Class PublishTests
                     GetType(frmDSTPublish).GetField("mLispFilePath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, lsp)
                 End Sub, "A", "B")
         WaitFor(Function() md_Commands.async_clsRun Is Nothing)
-        Dim cmds = output.ToString().Split({vbCrLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("Command: ")).Select(Function(l) l.Substring(9)).Skip(3)
+        Dim cmds = Output.ToString().Split({vbCrLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("Command: ")).Select(Function(l) l.Substring(9)).Skip(3)
         Dim load = "(load """ & lsp & """)"
         Assert.Equal({load, "JTBBATCHPUBLISH", "JTBBATCHPUBLISH", load, "JTBBATCHPUBLISH", "JTBBATCHPUBLISH", "JTBBATCHPUBLISH"}, cmds)
         Assert.Equal({"out/A-101.PDF", "out/A-102.PDF", "out/B-101.PDF", "out/B-102.PDF"}, Files())
         Assert.Contains("B.dwg [Done]", Log())
-        Assert.True(UIf(Function() f.Visible))
+        Assert.True(UI(Function() f.Visible))
         Assert.Equal({DwgA}, Acad.DocumentManager.Select(Function(d) d.Name))
     End Sub
 
@@ -276,7 +211,7 @@ Public Class PublishTests
     <InlineData("C", "", "out/C-102.PDF", "C.dwg [1 error(s) occured.]", "Plottername not found! (Gone.pc3)")> ' a plotter the host refuses
     <InlineData("Set", "Set/Arch", "out/Set/Arch,out/Set/Str/B-101.PDF", "A.dwg [2 error(s) occured.]", "B.dwg [Done]")> ' a folder that can't be made
     Public Sub AFailingSheetIsLoggedAndTheRestGoOn(node As String, blocker As String, expected As String, status As String, logged As String)
-        Start()
+        Start(DwgA)
         Add(DwgC)
         If blocker <> "" Then
             Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Out, blocker)))
@@ -294,7 +229,7 @@ Public Class PublishTests
 
     <Fact>
     Public Sub InTheBackgroundJobADsdSheetGroupedBySheetSetGetsAPdfMergeTarget()
-        Start()
+        Start(DwgA)
         Add(Dsd)
         UI(Sub()
                Node("list").Checked = True
