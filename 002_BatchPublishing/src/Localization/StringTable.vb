@@ -3,7 +3,7 @@
 Namespace Localization
 
 Public Module StringTable
-    ' = "": compared as empty, BatchPublisher.vb:86,268,292
+    ' = "": compared as empty, BatchPublisher.vb:86,269,294
     Public ReadOnly Property GetString10 As String = ""
     Public ReadOnly Property GetString21 As String = "GetString21"
     Public ReadOnly Property GetString22 As String = "GetString22"
@@ -11,7 +11,7 @@ Public Module StringTable
     Public ReadOnly Property GetString24 As String = "GetString24"
     Public ReadOnly Property GetString25 As String = "GetString25"
     Public ReadOnly Property GetString26 As String = "GetString26"
-    ' = ".pdf": the merge target's extension, 010 frmDSTPublish.4.vb:602 adds ".pdf" to pdfDestination
+    ' = ".pdf": the merge target's extension, 010 frmDSTPublish.4.vb:603 adds ".pdf" to pdfDestination
     Public ReadOnly Property GetString27 As String = ".pdf"
     Public ReadOnly Property GetString28 As String = "GetString28"
     Public ReadOnly Property GetString29 As String = "GetString29"
@@ -58,7 +58,7 @@ Public Module StringTable
     Public ReadOnly Property GetString60 As String = "(command ""._netload"" ""{0}"")"
     ' = vbCrLf: the script's line end, 010 clsRun2.vb:112
     Public ReadOnly Property GetString61 As String = vbCrLf
-    ' = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf: the engine's command, 003 md_Commands0.vb:17, and the last line of 010 clsRun2.vb:113-114
+    ' = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf: the engine's command, 003 md_Commands0.vb:17, then the last line of 010 clsRun2.vb:114
     Public ReadOnly Property GetString62 As String = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf
     ' = "script.scr": 010 clsRun2.vb:116
     Public ReadOnly Property GetString63 As String = "script.scr"
