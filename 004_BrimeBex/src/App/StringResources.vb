@@ -38,7 +38,7 @@ Namespace App.Text
         Public ReadOnly Property ReadString37 As String = "ReadString37"
         Public ReadOnly Property ReadString38 As String = "ReadString38"
         Public ReadOnly Property ReadString39 As String = "1|" ' type 1 (folder) + one separator char: FromString reads Val(Substring(0,1)) and Substring(2), AutoCADSelectTreeView.vb:873-882
-        Public ReadOnly Property ReadString40 As String = vbCrLf ' line separator: ToString writes it, FromString splits on it, AutoCADSelectTreeView.vb:762,851
+        Public ReadOnly Property ReadString40 As String = "ReadString40"
         Public ReadOnly Property ReadString41 As String = "2|" ' type 2 (drawing), AutoCADSelectTreeView.vb:873-884
         Public ReadOnly Property ReadString42 As String = "3|" ' type 3 (sheet set), AutoCADSelectTreeView.vb:873-886
         Public ReadOnly Property ReadString43 As String = "4|" ' type 4 (DSD list), AutoCADSelectTreeView.vb:873-888
@@ -64,7 +64,7 @@ Namespace App.Text
         Public ReadOnly Property ReadString63 As String = "READSTRING63" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,401
         Public ReadOnly Property ReadString64 As String = "READSTRING64" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,414
         Public ReadOnly Property ReadString65 As String = "ReadString65"
-        Public ReadOnly Property ReadString66 As String = "Folder" ' the twin form writes the literal "Folder" in its place, 008 DrawingSelectionForm.vb:114
+        Public ReadOnly Property ReadString66 As String = "ReadString66"
         Public ReadOnly Property ReadString67 As String = "Sheet" ' image key of the sheet icon; 010 sets ObjectImageKey = "Sheet", frmDSTPublish.4.vb:30
         Public ReadOnly Property ReadString68 As String = "ReadString68"
         Public ReadOnly Property ReadString69 As String = "ReadString69"
