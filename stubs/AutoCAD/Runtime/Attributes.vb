@@ -3,7 +3,6 @@ Namespace Autodesk.AutoCAD.Runtime
 
     <Flags>
     Public Enum CommandFlags
-        Modal = 0
         Session = &H200000
     End Enum
 
@@ -11,23 +10,11 @@ Namespace Autodesk.AutoCAD.Runtime
     Public NotInheritable Class CommandMethodAttribute
         Inherits Attribute
 
-        Public Sub New(globalName As String)
-            Me.New(Nothing, globalName, CommandFlags.Modal)
-        End Sub
-
-        Public Sub New(globalName As String, flags As CommandFlags)
-            Me.New(Nothing, globalName, flags)
-        End Sub
-
         Public Sub New(groupName As String, globalName As String, flags As CommandFlags)
-            Me.GroupName = groupName
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
 
-        Public ReadOnly Property GroupName As String
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property Flags As CommandFlags
     End Class
 
     <AttributeUsage(AttributeTargets.Method, AllowMultiple:=True)>
