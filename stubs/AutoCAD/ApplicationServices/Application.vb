@@ -75,12 +75,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Application
     ''' </summary>
     Public Module ApplicationMembers
 
-        Public ReadOnly Property DocumentManager As DocumentCollection
-            Get
-                Return Core.Application.DocumentManager
-            End Get
-        End Property
-
         Public Function GetSystemVariable(name As String) As Object
             Return Core.Application.GetSystemVariable(name)
         End Function

@@ -133,7 +133,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             RaiseEvent DocumentDestroyed(Me, New DocumentDestroyedEventArgs)
         End Sub
 
-        ''' <summary>The index-th open document, as clsRun.vb:227 calls it (Cast(Of Document)(0)).</summary>
+        ''' <summary>The index-th open document: Cast(Of Document)(0) is the first.</summary>
         Public Function Cast(Of TResult)(index As Integer) As TResult
             Return mDocuments.Cast(Of TResult)().ElementAt(index)
         End Function
