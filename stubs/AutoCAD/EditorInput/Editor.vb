@@ -1,12 +1,9 @@
-' Stand-in for the CAD host's API (not the real program): the editor (command-line output, current view).
+' Stand-in for the CAD host's API (not the real program): the editor (command-line output).
 Imports Autodesk.AutoCAD.DatabaseServices
 
 Namespace Autodesk.AutoCAD.EditorInput
 
     Public NotInheritable Class Editor
-
-        ''' <summary>The view last set by SetCurrentView.</summary>
-        Friend CurrentView As ViewTableRecord
 
         Friend Sub New()
         End Sub
@@ -17,8 +14,8 @@ Namespace Autodesk.AutoCAD.EditorInput
             ApplicationServices.Core.Application.WriteText(message)
         End Sub
 
+        ''' <summary>The console shows no view to change.</summary>
         Public Sub SetCurrentView(value As ViewTableRecord)
-            CurrentView = value
         End Sub
 
     End Class
