@@ -7,10 +7,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum FileOpenMode
-        OpenForReadAndReadShare = 1
-        OpenForReadAndWriteNoShare = 2
         OpenForReadAndAllShare = 3
-        OpenTryForReadShare = 4
     End Enum
 
     ''' <summary>Drawing file versions, oldest first.</summary>

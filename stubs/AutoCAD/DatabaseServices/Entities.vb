@@ -293,7 +293,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Enum ContentType
-        NoneContent = 0
         BlockContent = 1
         MTextContent = 2
     End Enum

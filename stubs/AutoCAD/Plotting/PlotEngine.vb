@@ -8,7 +8,6 @@ Namespace Autodesk.AutoCAD.PlottingServices
 
     Public Enum ProcessPlotState
         NotPlotting = 0
-        BackgroundPlotting = 1
         ForegroundPlotting = 2
     End Enum
 

@@ -9,16 +9,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum PlotPaperUnit
-        Inches = 0
         Millimeters = 1
-        Pixels = 2
     End Enum
 
     Public Enum PlotType
-        Display = 0
         Extents = 1
-        Limits = 2
-        View = 3
         Window = 4
         Layout = 5
     End Enum
@@ -29,19 +24,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum ShadePlotResLevel
-        Draft = 0
-        Preview = 1
         Normal = 2
-        Presentation = 3
-        Maximum = 4
-        Custom = 5
     End Enum
 
     Public Enum PlotSettingsShadePlotType
         AsDisplayed = 0
-        Wireframe = 1
-        Hidden = 2
-        Rendered = 3
     End Enum
 
     Public Class CustomScale
