@@ -16,13 +16,10 @@ Public Module Commons1
     End Sub
 
     ''' <summary>The same value as Toolbox.Commons1.suppressedUI.</summary>
-    Public Property suppressedUI As Boolean
+    Public ReadOnly Property suppressedUI As Boolean
         Get
             Return Toolbox.Commons1.suppressedUI
         End Get
-        Set(value As Boolean)
-            Toolbox.Commons1.suppressedUI = value
-        End Set
     End Property
 
     Public Function ThisDocument() As Document

@@ -6,32 +6,27 @@ Public NotInheritable Class TreeImages
     Private Sub New()
     End Sub
 
-    Public Shared ReadOnly Property FolderImage As Image = Draw(Sub(g)
-                                                                    g.FillRectangle(Brushes.Goldenrod, 1, 3, 6, 3)
-                                                                    g.FillRectangle(Brushes.Goldenrod, 1, 5, 14, 9)
-                                                                    g.DrawRectangle(Pens.DarkGoldenrod, 1, 5, 14, 9)
-                                                                End Sub)
+    Public Shared ReadOnly Property FolderImage As Image = Toolbox.Icons.Draw(
+        Sub(g)
+            g.FillRectangle(Brushes.Goldenrod, 1, 3, 6, 3)
+            g.FillRectangle(Brushes.Goldenrod, 1, 5, 14, 9)
+            g.DrawRectangle(Pens.DarkGoldenrod, 1, 5, 14, 9)
+        End Sub)
 
-    Public Shared ReadOnly Property FileImage As Image = Draw(Sub(g)
-                                                                  g.FillRectangle(Brushes.White, 3, 1, 10, 14)
-                                                                  g.DrawRectangle(Pens.Gray, 3, 1, 10, 14)
-                                                                  For y As Integer = 4 To 12 Step 3
-                                                                      g.DrawLine(Pens.SteelBlue, 5, y, 11, y)
-                                                                  Next
-                                                              End Sub)
+    Public Shared ReadOnly Property FileImage As Image = Toolbox.Icons.Draw(
+        Sub(g)
+            g.FillRectangle(Brushes.White, 3, 1, 10, 14)
+            g.DrawRectangle(Pens.Gray, 3, 1, 10, 14)
+            For y As Integer = 4 To 12 Step 3
+                g.DrawLine(Pens.SteelBlue, 5, y, 11, y)
+            Next
+        End Sub)
 
-    Public Shared ReadOnly Property PendingImage As Image = Draw(Sub(g)
-                                                                     For x As Integer = 2 To 12 Step 5
-                                                                         g.FillEllipse(Brushes.Gray, x, 7, 3, 3)
-                                                                     Next
-                                                                 End Sub)
-
-    Private Shared Function Draw(ByVal paint As Action(Of Graphics)) As Image
-        Dim bmp As New Bitmap(16, 16)
-        Using g As Graphics = Graphics.FromImage(bmp)
-            paint(g)
-        End Using
-        Return bmp
-    End Function
+    Public Shared ReadOnly Property PendingImage As Image = Toolbox.Icons.Draw(
+        Sub(g)
+            For x As Integer = 2 To 12 Step 5
+                g.FillEllipse(Brushes.Gray, x, 7, 3, 3)
+            Next
+        End Sub)
 End Class
 End Namespace

@@ -83,13 +83,19 @@ Public NotInheritable Class Icons
 
     ''' <summary>A small drawn placeholder picture (an open folder).</summary>
     Public Shared Function GetIcon(name As IconName) As Image
+        Return Draw(Sub(g)
+                        g.FillRectangle(Brushes.Goldenrod, 1, 3, 6, 2)
+                        g.FillRectangle(Brushes.Goldenrod, 1, 4, 13, 10)
+                        g.FillPolygon(Brushes.Gold, {New Point(3, 7), New Point(15, 7), New Point(13, 14), New Point(1, 14)})
+                        g.DrawRectangle(Pens.SaddleBrown, 1, 4, 13, 10)
+                    End Sub)
+    End Function
+
+    ''' <summary>A transparent 16 x 16 picture that paint draws on.</summary>
+    Public Shared Function Draw(paint As Action(Of Graphics)) As Image
         Dim bmp As New Bitmap(16, 16)
         Using g As Graphics = Graphics.FromImage(bmp)
-            g.Clear(Color.Transparent)
-            g.FillRectangle(Brushes.Goldenrod, 1, 3, 6, 2)
-            g.FillRectangle(Brushes.Goldenrod, 1, 4, 13, 10)
-            g.FillPolygon(Brushes.Gold, {New Point(3, 7), New Point(15, 7), New Point(13, 14), New Point(1, 14)})
-            g.DrawRectangle(Pens.SaddleBrown, 1, 4, 13, 10)
+            paint(g)
         End Using
         Return bmp
     End Function

@@ -51,10 +51,8 @@ End Class
 Public MustInherit Class Document0
     Public Property Modified As Boolean
     Public Property FilePath As String = ""
-    Friend ReadOnly Parent As Object
 
     Public Sub New(filepath As String, parent As Object, lock As Boolean)
-        Me.Parent = parent
         If Not String.IsNullOrEmpty(filepath) AndAlso IO.File.Exists(filepath) AndAlso Read(filepath) Then Me.FilePath = filepath
     End Sub
 
