@@ -69,9 +69,9 @@ End Class
 
 ''' <summary>
 ''' New, Open, Save, Save As and Close of the documents. The editor shows the active document:
-''' LoadDocumentToEditor fills the editor from it, LoadEditorToDocument writes the editor back
-''' (both to be overridden). A modified document is saved on close when AutoSave is set, else
-''' the user is asked.
+''' LoadDocumentToEditor fills the editor from it (with Nothing once it is closed),
+''' LoadEditorToDocument writes the editor back (both to be overridden). A modified document
+''' is saved on close when AutoSave is set, else the user is asked.
 ''' </summary>
 Public Class Document0Controls(Of T As Document0)
     Public AutoSave As Boolean = True
@@ -150,6 +150,7 @@ Public Class Document0Controls(Of T As Document0)
             If answer = DialogResult.Yes AndAlso Not SaveDocument(doc, doc.FilePath = "") Then Return False
         End If
         mDocument0s.Remove(doc)
+        If ActiveDocument Is Nothing Then LoadDocumentToEditor()
         Return True
     End Function
 

@@ -6,6 +6,7 @@ Friend Class DrawingSelectionForm
     Private tvLayoutsCheck As Toolbox.Treeview_Check
     Private dwgFolder As DrawingFolder
     Private dwgTree As a
+    Private selectedNode As TreeNode
 
 
     Public Options As SelectDwgObjectOptions
@@ -141,6 +142,8 @@ Friend Class DrawingSelectionForm
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles OkButton.Click
         DialogResult = Windows.Forms.DialogResult.OK
+        ' Hiding clears the tree's selected node, so it is taken first for GetSelection.
+        selectedNode = LayoutTree.SelectedNode
         Hide()
     End Sub
 
@@ -155,9 +158,9 @@ Friend Class DrawingSelectionForm
         If Options.MultiSelect Then
             AddParamSets(LayoutTree.Nodes, result)
         Else
-            If LayoutTree.SelectedNode Is Nothing Then
+            If selectedNode Is Nothing Then
             Else
-                Dim node_dwgObject As DrawingObject = TryCast(LayoutTree.SelectedNode.Tag, DrawingObject)
+                Dim node_dwgObject As DrawingObject = TryCast(selectedNode.Tag, DrawingObject)
                 If node_dwgObject IsNot Nothing Then
                     Dim objectNames As New List(Of String)
                     objectNames.Add(node_dwgObject.Name)

@@ -57,9 +57,10 @@ Public Module StringTable
     Public ReadOnly Property CachedText49 As String = "CachedText49"
     Public ReadOnly Property CachedText50 As String = "CachedText50"
     Public ReadOnly Property CachedText51 As String = "CachedText51"
-    Public ReadOnly Property CachedText52 As String = "CachedText52"
-    ' = "Cache": first five characters of the CachedText52 row written at PlotSettingUI.vb:186, Substring(0, 5) at :233
-    Public ReadOnly Property CachedText53 As String = "Cache"
+    ' = "------": the separator row 006 PlotSettingUI.vb:186 writes where 009 PlotSettingUI.vb:186 writes this
+    Public ReadOnly Property CachedText52 As String = "------"
+    ' = "-----": the separator test 006 PlotSettingUI.vb:233 compares where 009 PlotSettingUI.vb:233 compares this
+    Public ReadOnly Property CachedText53 As String = "-----"
     Public ReadOnly Property CachedText54 As String = "CachedText54"
     Public ReadOnly Property CachedText55 As String = "CachedText55"
     Public ReadOnly Property CachedText56 As String = "CachedText56"

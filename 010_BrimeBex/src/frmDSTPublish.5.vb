@@ -185,6 +185,7 @@ Partial Public Class frmDSTPublish
                 For Each run As clsRun2Core In lRuns
                     run.PDFSHX = chPDFSHX.Checked
                     run.PlotStamp = chPlotStamp.Checked
+                    run.lispfilepath = DocsControls.ActiveDocument.Data.lispfilepath
 
                     ' Index 0 in these combos means no override, so the run fields stay at
                     ' their defaults unless a real entry is picked.

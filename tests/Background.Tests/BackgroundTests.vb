@@ -52,10 +52,13 @@ Public Class BackgroundTests
         Return p
     End Function
 
-    ''' <summary>JTBBATCHPUBLISH in the console on drawing a, b opened too; both added and checked, merged per drawing, in the background.</summary>
+    ''' <summary>JTBBATCHPUBLISH in the console on drawing a, b opened too; both added and checked, merged per drawing, in the background, with a LISP file.</summary>
     Private Sub StartAndCheckAll(a As String, b As String)
         Start(a)
+        Dim lsp = Path.Combine(mDir, "setup.lsp")
+        File.WriteAllText(lsp, "(princ)")
         UI(Sub()
+               GetType(frmDSTPublish).GetField("mLispFilePath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, lsp)
                Acad.DocumentManager.Open(b, False)
                C("tsmAddAllCurrentDwgs").PerformClick()
                C("CheckUncheckALLToolStripMenuItem").PerformClick()
@@ -95,11 +98,18 @@ Public Class BackgroundTests
         Dim a = Dwg("A"), b = Dwg("B")
         StartAndCheckAll(a, b)
 
+        Environment.SetEnvironmentVariable("TMPDIR", mDir) ' where the consoles' text window logs go
         UI(Sub() C("cmdPublish").PerformClick())
 
         ' the program removes the lock, then writes results.json
         Dim jobs = WaitFor(Function() If(File.Exists(AppFile("backgroundprocess.json")), Nothing, JArray.Parse(File.ReadAllText(AppFile("results.json")))), 120)
         EndProgram()
+        Environment.SetEnvironmentVariable("TMPDIR", Nothing)
+        ' each drawing's console loads the LISP file, then runs the engine's command again
+        For Each n In {"A", "B"}
+            Dim log = File.ReadAllText(Directory.GetFiles(mDir, n & "_*.log").Single())
+            Assert.Matches("Command: \(load ""[^""]+/setup.lsp""\)[^:]+Command: accoreJTBBATCHPUBLISH", log)
+        Next
         ' its console script netloads the engine from the program's folder: the plug-in's
         Assert.Contains(Path.Combine(Bin, "FENROTOR Batch Publish 0.dll"), File.ReadAllText(AppFile(Localization.StringTable.GetString63())))
         Assert.Equal({a, b}, jobs.Select(Function(j) CStr(j("drawingpath"))))

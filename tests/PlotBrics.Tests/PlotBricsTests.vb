@@ -58,6 +58,10 @@ Public Class PlotBricsTests
             Dim ps As PlotSettings = ui.SelectedPlotSetting(True)
             Assert.Equal({"Office Printer.pc3", "A3", "acad.ctb"}, {ps.PlotConfigurationName, ps.CanonicalMediaName, ps.CurrentStyleSheet})
             Assert.Equal(PlotRotation.Degrees090, ps.PlotRotation)
+
+            setups.SelectedIndex = 0 ' the top entry stays chosen: no setting
+            Assert.Equal(0, setups.SelectedIndex)
+            Assert.Null(ui.SelectedPlotSetting())
         End Using
     End Sub
 End Class

@@ -197,14 +197,12 @@ Public Class PluginTests
         ClickAndPick(Sub() f.btnSaveAs.PerformClick(), ssp)
         Assert.Equal("BrimeBex | " & ssp, UI(Function() f.Text))
         Assert.Contains("""FilenameFormula"":""[LAYOUT]""", File.ReadAllText(ssp))
-        Pick(Node("A"))
         UI(Sub()
-               f.RemoveSelectedItemPrimaryItemOnlyToolStripMenuItem.PerformClick()
                f.chMergePDF.Checked = False
                f.txFormula.Text = "[SHEET TITLE]"
                f.btnNew.PerformClick()
            End Sub)
-        Assert.Equal({"Set"}, Roots())
+        Assert.Equal({"Set"}, Roots()) ' the current drawing's sheet set, as a new session at start shows
         Assert.Equal("BrimeBex | ", UI(Function() f.Text))
         ClickAndPick(Sub() f.btnOpen.PerformClick(), ssp)
         Assert.Equal({"Set", "A"}, Roots())

@@ -135,12 +135,19 @@ Public Class SelectTests
                 Next
                 f.ConfirmButton.PerformClick()
             End Sub,
-            Sub(f) f.DismissButton.PerformClick())
+            Sub(f) f.DismissButton.PerformClick(),
+            Sub(f)
+                Dim b = Node(f.DrawingTree.Nodes, "b")
+                b.Expand()
+                f.DrawingTree.SelectedNode = Node(b.Nodes, "B-201")
+                f.ConfirmButton.PerformClick()
+            End Sub)
         Dim call1 = "(l+SelectDrawingObjects """ & dir & """ ""Layout"")"
-        Dim out = RunConsole({}, call1, call1, "(l+SelectDrawingObjects)")
+        Dim call3 = "(l+SelectDrawingObjects """ & dir & """ ""Layout"" ""*"" nil)"
+        Dim out = RunConsole({}, call1, call1, call3, "(l+SelectDrawingObjects)")
         tm.Dispose()
         Assert.Equal("a,b,bad,sub", listed)
-        Assert.Equal({"(""" & dwgA & """ (""A-101"" ""A-102""))", "nil", StringResources.ReadString52 & "nil"}, Results(out))
+        Assert.Equal({"(""" & dwgA & """ (""A-101"" ""A-102""))", "nil", "(""" & dwgB & """ (""B-201""))", StringResources.ReadString52 & "nil"}, Results(out))
     End Sub
 
     <Fact>
@@ -184,13 +191,16 @@ Public Class SelectTests
         Assert.Equal({"A-101", "", "A-102"}, ss.Root.SubSets.SelectMany(Function(s) s.Sheets).Select(Function(s) s.FoundLayoutName))
     End Sub
 
-    <Fact>
-    Public Sub TwinDialog008_ReturnsTheSameSelectionShape()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub TwinDialog008_ReturnsTheSameSelectionShape(multiSelect As Boolean)
         Using f As New DrawingSelection.DrawingSelectionForm With {.Options = New SelectDwgObjectOptions With {
-                .FolderPath = dir, .ObjectTypeName = "Layout", .ObjectNameWildCard = "", .MultiSelect = True, .NoSubFolder = True}}
+                .FolderPath = dir, .ObjectTypeName = "Layout", .ObjectNameWildCard = "", .MultiSelect = multiSelect, .NoSubFolder = True}}
             Dim tm = Drive(Of DrawingSelection.DrawingSelectionForm)(Function(x) Node(x.LayoutTree.Nodes, "A-102") IsNot Nothing,
                 Sub(x)
-                    Node(x.LayoutTree.Nodes, "A-102").Checked = True
+                    Dim n = Node(x.LayoutTree.Nodes, "A-102")
+                    If multiSelect Then n.Checked = True Else x.LayoutTree.SelectedNode = n
                     x.OkButton.PerformClick()
                 End Sub)
             Assert.Equal(DialogResult.OK, f.ShowDialog())

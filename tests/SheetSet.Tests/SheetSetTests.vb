@@ -175,6 +175,10 @@ Public Class SheetSetTests
         ' errors are reported, not thrown
         Assert.NotEqual("", DSTvsXML.DSTtoXML(dst, dst))
         Assert.True(File.Exists(dst))
+        File.Delete(xml)
+        Assert.True(DSTvsXML.ConvertDST(dst))
+        Assert.Equal(File.ReadAllBytes(back), File.ReadAllBytes(xml)) ' beside the .dst; its lock file removed
+        Assert.False(File.Exists(Path.Combine(dir, "a.midialock")))
         Dim msg As String = Nothing
         Assert.False(DSTvsXML.ConvertDST(Path.Combine(dir, "missing.dst"), msg))
         Assert.Contains("missing.dst", msg)
@@ -191,6 +195,7 @@ Public Class SheetSetTests
         Assert.False(FilePathTool.PathIsRelative(root))
         Assert.True(FilePathTool.PathIsRelative("q\x.dwg"))
         Assert.Equal(".\q\x.dwg", FilePathTool.FixPath2Relative(root & "\q\x.dwg", root))
+        Assert.Equal("..\q\x.dwg", FilePathTool.FixPath2Relative(root & "\q\x.dwg", root & "\r"))
         Assert.Equal("q\x.dwg", FilePathTool.FixPath2Relative("q\x.dwg", root))
         Assert.Equal(root & "\q\x.dwg", FilePathTool.FixRelativePath2Abs(".\q\x.dwg", root))
         Assert.True(File.Exists(FilePathTool.FixPath2Abs("..\q\x.dwg", root & "\r")))

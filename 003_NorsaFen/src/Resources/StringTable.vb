@@ -15,10 +15,13 @@ Public Module StringTable
     Public ReadOnly Property GetString4 As String = "GetString4"
     ' = "": compared as empty, clsRun2Core.vb:75,117,172
     Public ReadOnly Property GetString5 As String = ""
-    Public ReadOnly Property GetString6 As String = "GetString6"
-    Public ReadOnly Property GetString7 As String = "GetString7"
-    Public ReadOnly Property GetString8 As String = "GetString8"
-    Public ReadOnly Property GetString9 As String = "GetString9"
+    ' = "\" and "/": the swap of 010 clsRun.vb:60, before the path goes into a LISP string
+    Public ReadOnly Property GetString6 As String = "\"
+    Public ReadOnly Property GetString7 As String = "/"
+    ' = the load line of 010 clsRun.vb:190, {0} for the path
+    Public ReadOnly Property GetString8 As String = "(load ""{0}"") "
+    ' = "accoreJTBBATCHPUBLISH ": the engine's command, md_Commands0.vb:17, with the space that ends a queued command, 010 clsRun.vb:168
+    Public ReadOnly Property GetString9 As String = "accoreJTBBATCHPUBLISH "
     Public ReadOnly Property GetString10 As String = "GetString10"
     Public ReadOnly Property GetString11 As String = "GetString11"
     Public ReadOnly Property GetString12 As String = "GetString12"

@@ -13,6 +13,7 @@ Friend Class DrawingSelectForm
     '****************************
     Private tfDrawingFolder As BrimeBex.AutoCAD_Select.DrawingFolder
     Private tvlcLoader As DrawingTreeController
+    Private tnSelected As TreeNode
     '****************************************************************
 
 
@@ -157,7 +158,8 @@ Friend Class DrawingSelectForm
         'Accept
         Me.DialogResult = Windows.Forms.DialogResult.OK
         ' The form is hidden, not closed, so the caller can still read GetSelection after
-        ' ShowDialog returns.
+        ' ShowDialog returns; the selected node is taken before hiding clears it.
+        tnSelected = DrawingTree.SelectedNode
         Me.Hide()
 
     End Sub
@@ -179,10 +181,10 @@ Friend Class DrawingSelectForm
 
         If SelectOptions.MultiSelect = True Then
             GetObjectNameInTreeNodeCollection(DrawingTree.Nodes, listResult)
-        ElseIf DrawingTree.SelectedNode IsNot Nothing Then
+        ElseIf tnSelected IsNot Nothing Then
             ' In single-select mode, only a selected object node counts. A selected drawing or
             ' folder node yields nothing.
-            Dim tfObject As BrimeBex.AutoCAD_Select.DrawingObject = TryCast(DrawingTree.SelectedNode.Tag, BrimeBex.AutoCAD_Select.DrawingObject)
+            Dim tfObject As BrimeBex.AutoCAD_Select.DrawingObject = TryCast(tnSelected.Tag, BrimeBex.AutoCAD_Select.DrawingObject)
             If tfObject Is Nothing = False Then
                 Dim listNames As New List(Of String)
                 listNames.Add(tfObject.Name)

@@ -198,7 +198,7 @@ Namespace AutoCAD_SheetSet
             End If
             Dim fsSaveName As FileStream = New FileStream(sDSTconverting, FileMode.CreateNew, FileAccess.Write, FileShare.None)
             Dim swSaveName As StreamWriter = New StreamWriter(fsSaveName)
-            swSaveName.Write(("這個檔案是AutoCAD軟體轉換DST檔案時為了鎖定DST檔案所產生的臨時檔案。" & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(1) & "正在轉換。此時使用者" + System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(0) + "無法打開和修改DST檔案。"))
+            swSaveName.Write(("這個檔案是AutoCAD軟體轉換DST檔案時為了鎖定DST檔案所產生的臨時檔案。" & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c).Last() & "正在轉換。此時使用者" + System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c).First() + "無法打開和修改DST檔案。"))
             swSaveName.Flush()
             swSaveName.Close()
             IO.File.SetAttributes(sDSTconverting, File.GetAttributes(sDSTconverting) Or FileAttributes.Hidden)
