@@ -485,7 +485,7 @@ Public Class clsRun
 
                     retStr = Path.Combine(retstr_folder, retStr)
                     ' Collapses doubled separators left by Combine when the parts already carry
-                    ' them.
+                    ' them; the leading "\\" of a UNC path is kept.
                     retStr = If(retStr.StartsWith("\\"), "\", "") & retStr.Replace("\\", "\")
                 End If
 

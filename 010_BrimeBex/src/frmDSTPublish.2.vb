@@ -348,7 +348,7 @@ Partial Public Class frmDSTPublish
                             End If
                         End If
 
-                        ' Any non-null tag is counted, an empty list included.
+                        ' Only a tag that holds at least one title block is counted.
                         If Not bDatas Is Nothing AndAlso bDatas.Count > 0 Then
                             Me.total_titleblock_found += 1
                         End If

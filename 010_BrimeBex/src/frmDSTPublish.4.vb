@@ -179,7 +179,7 @@ Partial Public Class frmDSTPublish
             cbDwgForPageSetup.Text = filepath
         End If
         freeze = oldfreeze
-        ' Page setups are loaded once, explicitly, after freeze is cleared.
+        ' Page setups are loaded once, explicitly, after freeze is restored.
         pUpdate_cbPageSetups()
         SaveUIToText_DwgForPageSetup()
         My.Settings.Save()

@@ -333,8 +333,8 @@ Partial Public Class frmDSTPublish
         tooltip.SetToolTip(cbOutputFolder, cbOutputFolder.Text)
         Call pUpdate_cbPageSetups()
 
-        ' Only one option of each radio pair is restored from text, and its partner is derived
-        ' from it.
+        ' The options restored from text decide the default option of each radio group: it is
+        ' checked when none of the others is.
         opSheetsInDwgName.Checked = Not (opSheetsInSubSet.Checked Or opSheetsInShSet.Checked)
 
         opLayoutsInDwgName.Checked = Not opLayoutsInFolderName.Checked
@@ -640,8 +640,8 @@ Partial Public Class frmDSTPublish
         End If
         DocsControls.Form = Me
 
-        ' A new session starts when the setting asks for it or nothing is loaded. btnNew loads
-        ' the UI itself, so LoadUIFromText is not repeated on that path.
+        ' A new session starts when the setting asks for it or nothing is loaded. The saved UI is
+        ' loaded first on that path too, so btnNew saves it back unchanged.
         If My.Settings.StartUpNewSession OrElse DocsControls.ActiveDocument Is Nothing Then
             If DocsControls.ActiveDocument IsNot Nothing Then
                 DocsControls.ActiveDocument.Modified = False

@@ -24,7 +24,6 @@ Namespace AcCoreConsole
         ''' <summary>Command-line items waiting to run: the rest of the current line and queued strings.</summary>
         Private Shared ReadOnly Items As New LinkedList(Of String)
         Private Shared mLines As BlockingCollection(Of String)
-        Private Shared mQuit As Boolean
 
         Private Sub New()
         End Sub
@@ -53,7 +52,6 @@ Namespace AcCoreConsole
                 If String.Equals(args(i), "/s", StringComparison.OrdinalIgnoreCase) Then script = args(i + 1)
             Next
             Acad.Output = TextWriter.Synchronized(output)
-            mQuit = False
             Items.Clear()
             Acad.DocumentManager.Pending.Clear()
             Try
@@ -80,7 +78,7 @@ Namespace AcCoreConsole
             End Try
         End Function
 
-        ''' <summary>Runs items and lines until the input ends and no form is left open, or QUIT.</summary>
+        ''' <summary>Runs items and lines until the input ends and no form is left open.</summary>
         Private Shared Sub Pump(input As TextReader)
             Dim lines As New BlockingCollection(Of String)
             mLines = lines
@@ -94,7 +92,7 @@ Namespace AcCoreConsole
                     lines.CompleteAdding()
                 End Sub) With {.IsBackground = True}
             reader.Start()
-            Do Until mQuit
+            Do
                 Dim line As String = Nothing
                 TakePending() ' queued strings run after the current command, before the rest of the input
                 If Items.Count > 0 Then
@@ -226,8 +224,6 @@ Namespace AcCoreConsole
                     NetLoad(NextArg("Assembly file name: ", True))
                 Case "LOGFILEON"
                     Acad.SetSystemVariable("LOGFILEMODE", 1)
-                Case "LOGFILEOFF"
-                    Acad.SetSystemVariable("LOGFILEMODE", 0)
                 Case "PLOTSTAMP"
                     Acad.WriteText("Plot stamp: " & If(Acad.PlotStampOn, "ON", "OFF") & vbCrLf)
                 Case "-PLOTSTAMP"
@@ -237,14 +233,9 @@ Namespace AcCoreConsole
                     Else
                         Acad.WriteText("Invalid option keyword." & vbCrLf)
                     End If
-                Case "SETVAR"
-                    Dim varName = NextArg("Enter variable name: ")
-                    SetVar(varName, NextArg("Enter new value for " & varName & ": "))
                 Case "QSAVE"
                     Dim doc = Acad.DocumentManager.MdiActiveDocument
                     doc.Database.SaveAs(doc.Name)
-                Case "QUIT", "EXIT"
-                    mQuit = True
                 Case Else
                     If Commands.TryGetValue(name, method) Then
                         Invoke(method, {})
@@ -318,7 +309,7 @@ Namespace AcCoreConsole
 
         ''' <summary>
         ''' One call (name arg ...) with atom arguments: "text", integers, reals, nil, T (other symbols are unbound: nil).
-        ''' command, load (recorded, no LISP is run), setvar, getvar and getkword are the host's; the rest are registered LISP functions.
+        ''' command, load (recorded, no LISP is run) and getkword are the host's; the rest are registered LISP functions.
         ''' </summary>
         Private Shared Function EvalLisp(expr As String) As Object
             Dim name As String = Nothing
@@ -339,11 +330,6 @@ Namespace AcCoreConsole
                     If Not IO.File.Exists(file) Then Throw New LispError("LOAD failed: """ & file & """")
                     Acad.WriteText("Loaded " & file & " (recorded; the stand-in runs no LISP)" & vbCrLf)
                     Return Nothing
-                Case "SETVAR"
-                    SetVar(CStr(args(0).Value), args(1).Value)
-                    Return Acad.GetSystemVariable(CStr(args(0).Value))
-                Case "GETVAR"
-                    Return Acad.GetSystemVariable(CStr(args(0).Value))
                 Case "GETKWORD"
                     Return Nothing
             End Select

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Threading
 Imports BrimeBex
 Imports Xunit
 Imports Acad = Autodesk.AutoCAD.ApplicationServices.Core.Application
@@ -88,21 +87,6 @@ Public Class PluginTests
         UI(Sub() f.trvDST.SelectedNode = n)
     End Sub
 
-    ''' <summary>The form as it shows on the (Xvfb) screen, to look at.</summary>
-    Private Sub Shot(name As String)
-        For i = 1 To 10
-            UI(Sub() Application.DoEvents())
-            Thread.Sleep(50)
-        Next
-        UI(Sub()
-               Dim r = Drawing.Rectangle.Intersect(f.Bounds, Screen.PrimaryScreen.Bounds)
-               Using bmp As New Drawing.Bitmap(r.Width, r.Height), g = Drawing.Graphics.FromImage(bmp)
-                   g.CopyFromScreen(r.Location, Drawing.Point.Empty, r.Size)
-                   bmp.Save(Path.Combine(Path.GetTempPath(), name))
-               End Using
-           End Sub)
-    End Sub
-
     <Fact>
     Public Sub TreeAddsSheetSetDrawingsFolderDsdAndOpenDrawingsThenRemovesChecksCountsExpandsAndOpens()
         Start(DwgA)
@@ -130,7 +114,6 @@ Public Class PluginTests
         ' Set: 1 sheet of A; A, D, B (folder): 2 layouts each; DSD: 2 sheets of B
         Assert.Equal("  Publish: 9 sheet(s) selected | 3 dwg(s)", UI(Function() f.cmdPublish.Text))
         Assert.True(UI(Function() f.cmdPublish.Enabled))
-        Shot("plugin_tree.png")
         UI(Sub() Node("D").Checked = False)
         Assert.Equal("  Publish: 7 sheet(s) selected | 2 dwg(s)", UI(Function() f.cmdPublish.Text))
         UI(Sub() f.CheckUncheckALLToolStripMenuItem.PerformClick()) ' the first root is checked: unchecks all
@@ -277,6 +260,5 @@ Public Class PluginTests
                Assert.Contains(f.cbPapersize.Items.Cast(Of Object)(), Function(o) o.ToString().Contains("A3"))
                Assert.Contains("DWG To PDF.pc3", f.lbPlotterDesc.Text)
            End Sub)
-        Shot("plugin_form.png")
     End Sub
 End Class

@@ -61,10 +61,10 @@ Public MustInherit Class PluginConsoleTest
         End If
         Dim o As New StringWriter
         Output = o
-        console = New Thread(Sub() HostConsole.Run({"/i", drawing}, New StringReader(NetLoad & vbLf & "JTBBATCHPUBLISH" & vbLf & "(getvar ""FILEDIA"")"), o))
+        console = New Thread(Sub() HostConsole.Run({"/i", drawing}, New StringReader(NetLoad & vbLf & "JTBBATCHPUBLISH" & vbLf & "(getkword)"), o))
         console.SetApartmentState(ApartmentState.STA)
         console.Start()
-        WaitFor(Function() o.ToString().Contains("(getvar")) ' the next line runs once the command is done
+        WaitFor(Function() o.ToString().Contains("(getkword)")) ' the next line runs once the command is done
         f = Application.OpenForms.OfType(Of frmDSTPublish)().Single(Function(x) x.Visible)
     End Sub
 

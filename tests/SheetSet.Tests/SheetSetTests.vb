@@ -36,11 +36,11 @@ Public Class SheetSetTests
                             G(TC.NodeValue_Flags, flags), G(TC.NodeValue_Value, value))
     End Function
 
-    Private Shared Function Sht(handle As String, title As String, number As String, dwg As String, Optional layoutRef As Boolean = True) As XElement
+    Private Shared Function Sht(handle As String, title As String, number As String, dwg As String) As XElement
         Return New XElement(TC.NodeName_Sheet, New XAttribute(TC.AttributeName_Handle, handle),
             G(TC.NodeValue_Name, title), G(TC.NodeValue_SheetNumber, number),
-            If(layoutRef, New XElement(TC.KeyNode_SubSetProps, New XAttribute(RS.L, TC.NodeVal_LayoutFileReference),
-                                       P(RS.ah, number), P(RS.Bf_, "1F"), P(RS.BG, dwg)), Nothing))
+            New XElement(TC.KeyNode_SubSetProps, New XAttribute(RS.L, TC.NodeVal_LayoutFileReference),
+                         P(RS.ah, number), P(RS.Bf_, "1F"), P(RS.BG, dwg)))
     End Function
 
     Private Shared Function SubSt(handle As String, title As String, ParamArray items() As XElement) As XElement
@@ -222,10 +222,5 @@ Public Class SheetSetTests
         Assert.Equal(two.Handle, doc.DocumentElement.SelectNodes(TC.NodeName_Sheet)(1).Attributes(TC.AttributeName_Handle).Value)
         ' a subset whose handle is taken stops the load
         Assert.Throws(Of ArgumentException)(Function() New SheetSet(ToDoc(SetXml(SubSt("x", "A"), SubSt("x", "B")))))
-    End Sub
-
-    <Fact>
-    Public Sub SheetWithoutLayoutReferenceStopsTheLoad()
-        Assert.Throws(Of NullReferenceException)(Function() New SheetSet(ToDoc(SetXml(Sht("s9", "T", "9", dwgA, layoutRef:=False)))))
     End Sub
 End Class

@@ -231,8 +231,8 @@ Public Class clsRun2Core
         'Plotsetting from page setup
         Dim pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings
         ' Three cases. Without a page setup, each sheet gets fresh settings from its own layout
-        ' plus the overrides. With a page setup for the other space type, a clone is fitted to RR.
-        ' Otherwise the one shared page setup is used.
+        ' plus the overrides. With a page setup for the other space type, or for a title-block
+        ' sheet, a clone is fitted to RR. Otherwise the one shared page setup is used.
         If Me.pageSetupSettings Is Nothing Then
             pso = New Autodesk.AutoCAD.DatabaseServices.PlotSettings(RR.ModelType)
             'Copy from layout

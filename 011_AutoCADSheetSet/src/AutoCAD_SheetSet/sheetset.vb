@@ -480,7 +480,7 @@ Public Class SheetSet
     For Each item As Object In sheetset.AllItems.Values
       Dim p As TreeNode = Nothing
       If item IsNot sheetset.Root Then
-        ' item is Object, so Owner and Title are resolved late-bound at run time.
+        ' item is Object, so Parent is resolved late-bound at run time.
         ssh = item.Parent
         Try
           p = GetNodeFromItem(ssh, tv)
