@@ -35,6 +35,7 @@ Public Class BackgroundTests
 
     Public Overrides Sub Dispose()
         MyBase.Dispose()
+        Environment.SetEnvironmentVariable("TMPDIR", Nothing)
         Environment.CurrentDirectory = mStartDir
         Directory.Delete(mDir, True)
     End Sub
@@ -104,7 +105,6 @@ Public Class BackgroundTests
         ' the program removes the lock, then writes results.json
         Dim jobs = WaitFor(Function() If(File.Exists(AppFile("backgroundprocess.json")), Nothing, JArray.Parse(File.ReadAllText(AppFile("results.json")))), 120)
         EndProgram()
-        Environment.SetEnvironmentVariable("TMPDIR", Nothing)
         ' each drawing's console loads the LISP file, then runs the engine's command again
         For Each n In {"A", "B"}
             Dim log = File.ReadAllText(Directory.GetFiles(mDir, n & "_*.log").Single())
