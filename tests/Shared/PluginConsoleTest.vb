@@ -34,6 +34,9 @@ Public MustInherit Class PluginConsoleTest
     ''' <summary>Loads the plug-in (its start-up activations refuse), then sets the state the passed activation checks leave.</summary>
     Protected Shared Sub LoadBehindTheChecks(drawing As String)
         Toolbox.Commons1.suppressedUI = True
+        ' Mono's file dialog falls back to the desktop when the folder it remembers is gone, and shows a modal error
+        ' (that no test can answer) in front of the dialog where the home has no Desktop folder.
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         HostConsole.Run({"/i", drawing}, New StringReader(NetLoad), TextWriter.Null)
         For Each t In {GetType(AutoCAD_SheetSet.SheetSet), GetType(AutoCAD_Select.Commons), GetType(Plot)}
             t.GetField(If(t Is GetType(Plot), "_isActive", "IsActivated"), BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, True)
