@@ -200,15 +200,30 @@ Public Class BatchTests
         Assert.Equal(jobs(1).sheets(0).outputresult, CStr(ReadResults()(1)("sheets")(0)("outputresult")))
     End Sub
 
+    ''' <summary>A merged file that cannot be saved (a folder holds its name): the sheets' PDFs stay.</summary>
+    <Fact>
+    Public Sub Program_MergeThatCannotBeSaved_KeepsTheSheetPdfs()
+        Dim a = Dwg("a.dwg", "A-101", "A-102")
+        Dim jobs As New List(Of clsRun2Core) From {RunEngine(Job(a, Sheet(1, "A-101", "set"), Sheet(2, "A-102", "set")))}
+        jobs(0).accoreconsole = "/bin/true"
+        Directory.CreateDirectory(Path.Combine(mDir, "out", "set.pdf"))
+
+        RunProgram(jobs)
+
+        Assert.All(jobs(0).sheets, Sub(s) Assert.True(File.Exists(s.outputresult)))
+    End Sub
+
     Public Shared Iterator Function Resolvers() As IEnumerable(Of Object())
-        Yield {"002", Localization.StringTable.GetString71()}
-        Yield {"003", Resources.StringTable.GetString43()}
+        For Each simpleName In {False, True}
+            Yield {"002", Localization.StringTable.GetString71(), simpleName}
+            Yield {"003", Resources.StringTable.GetString43(), simpleName}
+        Next
     End Function
 
-    ''' <summary>A DLL that is not beside the program is loaded from a folder the resolver's list file names.</summary>
+    ''' <summary>A DLL that is not beside the program is loaded from a folder the resolver's list file names, asked for by full or by simple name.</summary>
     <Theory>
     <MemberData(NameOf(Resolvers))>
-    Public Sub Resolver_LoadsAReferencedDllFromAListedFolder(part As String, listFileName As String)
+    Public Sub Resolver_LoadsAReferencedDllFromAListedFolder(part As String, listFileName As String, simpleName As Boolean)
         Dim name = "batchprobe" & part & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim folder = Path.Combine(mDir, "lib" & part)
         Directory.CreateDirectory(folder)
@@ -225,7 +240,7 @@ Public Class BatchTests
                 Call New StartUp_Class_0().Initialize()
             End If
 
-            Dim loaded = Assembly.Load(name & ", Version=0.0.0.0, Culture=neutral, PublicKeyToken=null")
+            Dim loaded = Assembly.Load(If(simpleName, name, name & ", Version=0.0.0.0, Culture=neutral, PublicKeyToken=null"))
 
             Assert.Equal(Path.Combine(folder, name & ".dll"), loaded.Location)
         Finally

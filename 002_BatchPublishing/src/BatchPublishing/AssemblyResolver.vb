@@ -36,13 +36,14 @@ Module AssemblyResolver
 
     Private Function ResolveAssembly(sender As Object, args As ResolveEventArgs) As Assembly
 
-        ' Only the short name is used, so version and culture in the requested name are ignored.
-        Dim shortName = args.Name.Substring(0, args.Name.IndexOf(StringTable.GetString67()))
+        ' Only the short name is used, so version and culture in the requested name are ignored; a
+        ' name without them is the short name itself.
+        Dim shortName = args.Name.Split({StringTable.GetString67()}, StringSplitOptions.None)(0)
         ' Returning Nothing for these names leaves the runtime's own handling in place.
         If shortName.EndsWith(StringTable.GetString68()) Then Return Nothing
         If shortName.EndsWith(StringTable.GetString69()) Then Return Nothing
 
-        Dim exe_folder = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
+        Dim exe_folder = System.IO.Path.GetDirectoryName(exe_assembly.Location)
         Dim ProgramData As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
 
         Dim dllFilePath As String

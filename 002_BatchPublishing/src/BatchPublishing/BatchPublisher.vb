@@ -104,6 +104,7 @@ Friend Class BatchPublisher
                     Next
                 Loop While oneLeft
             Catch ex As System.Exception
+                Me.summaryLog.AddContent(StringTable.GetString36() & ex.Message, False)
             End Try
         End If
         MessageBoxX.CloseProgressBar()
@@ -180,6 +181,7 @@ Friend Class BatchPublisher
                         Optional ByVal doDeleteFiles As Boolean = True) As Boolean
         Dim targetDoc As New PdfDocument
         Dim listofUniqueNames As New List(Of String)
+        Dim mergedFiles As New List(Of String)
         Try
             Using targetDoc
                 For Each mergeItem As plotSheet In pdfListMerge
@@ -207,16 +209,10 @@ Friend Class BatchPublisher
                                         listofUniqueNames.Add(leftFileName)
                                     Next
                                 End Using
+                                mergedFiles.Add(importFile)
                             Catch ex As System.Exception
                                 Me.LogPDFMerge.AddContent(StringTable.GetString39() & importFile & StringTable.GetString38() & ex.Message, False)
                             End Try
-                            If doDeleteFiles Then
-                                Try
-                                    File.Delete(importFile)
-                                Catch ex As System.Exception
-                                    Me.LogPDFMerge.AddContent(StringTable.GetString40() & importFile & StringTable.GetString38() & ex.Message, False)
-                                End Try
-                            End If
                         End If
                     Else
                         ' A missing source file is logged, not treated as fatal.
@@ -226,6 +222,18 @@ Friend Class BatchPublisher
                 AddBookmarks(targetDoc, listofUniqueNames)
                 targetDoc.Save(fileDestination)
             End Using
+            ' Sources are removed only after the merged file is saved, and only those whose pages
+            ' it holds; a source with the merged file's own name is that file now and stays.
+            If doDeleteFiles Then
+                For Each importFile As String In mergedFiles
+                    If importFile.ToUpper = fileDestination.ToUpper Then Continue For
+                    Try
+                        File.Delete(importFile)
+                    Catch ex As System.Exception
+                        Me.LogPDFMerge.AddContent(StringTable.GetString40() & importFile & StringTable.GetString38() & ex.Message, False)
+                    End Try
+                Next
+            End If
             Return True
         Catch ex As System.Exception
             Throw ex
@@ -382,13 +390,14 @@ Friend Class BatchPublisher
         startInfo.StandardOutputEncoding = Encoding.Unicode
         startInfo.Arguments = String.Format(StringTable.GetString64(), dataInput.drawingpath, startfilename)
         Try
-            Dim myProcess As Process = Process.Start(startInfo)
-            Me.MainForm.txConsole.Clear()
-            ' Standard output is read to the end before WaitForExit so a full output pipe cannot
-            ' block the child process.
-            Dim result As String = myProcess.StandardOutput.ReadToEnd()
-            myProcess.WaitForExit()
-            AppendConsoleText(result)
+            Using myProcess As Process = Process.Start(startInfo)
+                Me.MainForm.txConsole.Clear()
+                ' Standard output is read to the end before WaitForExit so a full output pipe cannot
+                ' block the child process.
+                Dim result As String = myProcess.StandardOutput.ReadToEnd()
+                myProcess.WaitForExit()
+                AppendConsoleText(result)
+            End Using
         Catch ex As System.Exception
             ' A start failure is only shown, not thrown. RunBatch then reads the job file back and
             ' relies on its done flag.

@@ -40,16 +40,16 @@ Friend Module AssemblyResolver
     Private Function ResolveAssembly(sender As Object, args As ResolveEventArgs) As Assembly
         targetAssembly.GetReferencedAssemblies()
         Dim result As Assembly
-        ' args.Name must contain the GetString39 text, otherwise Substring throws. The simple name
-        ' is the text before it.
-        Dim name As String = args.Name.Substring(0, args.Name.IndexOf(StringTable.GetString39()))
+        ' The simple name is the text before the GetString39 text, or the whole name when it has
+        ' none.
+        Dim name As String = args.Name.Split({StringTable.GetString39()}, StringSplitOptions.None)(0)
         ' Names with these two endings are never resolved here.
         If name.EndsWith(StringTable.GetString40()) Then
             result = Nothing
         ElseIf name.EndsWith(StringTable.GetString41()) Then
             result = Nothing
         Else
-            Dim assemblyFolder As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
+            Dim assemblyFolder As String = Path.GetDirectoryName(targetAssembly.Location)
             Dim commonAppData As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             Dim appData As String
             Dim programFiles As String = GetProgramFilesPath()
