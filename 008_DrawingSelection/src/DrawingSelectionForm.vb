@@ -129,6 +129,7 @@ Friend Class DrawingSelectionForm
             LayoutTree.Nodes.Clear()
             FolderLabel.Text = Controls_Text.SelectForm_Status_FolderNotExist
             dwgFolder = Nothing
+            If dwgTree IsNot Nothing Then dwgTree.Dispose()
             dwgTree = Nothing
         End If
     End Sub

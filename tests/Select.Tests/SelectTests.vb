@@ -184,6 +184,36 @@ Public Class SelectTests
     End Sub
 
     <Fact>
+    Public Sub SelectTreeView_CheckedDrawingOpensAtTheFirstTickAfterAPause()
+        Dim opts As New SelectDwgObjectOptions With {.MultiSelect = True, .ObjectTypeName = "Layout", .ObjectNameWildCard = "", .OpenDrawingLater = True}
+        Using f As New Form
+            Dim tv As New TreeView With {.Parent = f}
+            Dim sel As New AutoCADSelectTreeView(tv, opts)
+            Assert.True(sel.ShowDwg(dwgB, , False))
+            Dim b = Node(tv.Nodes, "b")
+            b.Checked = True
+            Threading.Thread.Sleep(1100) ' busy past the timer's first tick
+            Dim pumpUntil = Now.AddMilliseconds(300)
+            While Now < pumpUntil
+                Application.DoEvents()
+            End While
+            Assert.True(DirectCast(b.Tag, DrawingFile).DoneOpen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SubfoldersKeepTheFilterAndCleanEmptiesTheTree()
+        Dwg(Path.Combine("sub", "e.dxf"), "{'layouts':[{'name':'E-1'}]}")
+        Dim folder As New DrawingFolder(dir, Nothing, "Layout", "", True, True, {".dwg", ".dxf"})
+        Assert.Equal({"c", "e"}, folder.SubFolders.Single().DrawingFiles.Select(Function(x) x.Name).OrderBy(Function(s) s))
+        Using tv As New TreeView
+            Dim df As New DrawingFile(dwgB, Nothing, "Layout", "", False)
+            Dim first As New DrawingTreeController(df, tv, Nothing, True), second As New DrawingTreeController(df, tv, Nothing, True)
+            Assert.Same(second.GetRootNode, tv.Nodes.Cast(Of TreeNode).Single())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FindLayouts_SetsEachSheetsLayoutByHandle()
         Dim ss As New SheetSet(WriteDst(SubSt("ss1", "Arch", Sht("s1", "Plan", dwgA, "1F"), Sht("s3", "Site", dwgB, "99")),
                                         SubSt("ss2", "Str", Sht("s2", "Frame", dwgA, "2F"))))

@@ -149,6 +149,7 @@ Friend Class DrawingSelectForm
             FolderLabel.Text = StringResources.ReadString91()
             tfDrawingFolder = Nothing
 
+            If tvlcLoader IsNot Nothing Then tvlcLoader.Dispose()
             tvlcLoader = Nothing
 
         End If

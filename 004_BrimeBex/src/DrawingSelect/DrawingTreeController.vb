@@ -92,6 +92,7 @@ Friend Class DrawingTreeController : Implements IDisposable
 		mSelectTreeView = aCADSelectTV
 		AddHandler mFile.WildCardChanged, AddressOf Me.RefreshTree
 		AddHandler file.OpenDrawingsDone, AddressOf Me.OnOpenDrawingsDone
+		If clean Then tv.Nodes.Clear()
 		EnsureImages()
 
 		Dim blockImageKey As String = StringResources.ReadString19()

@@ -69,47 +69,49 @@ Public Class AutoCADSelectTreeView
         ' Lock and Release are paired around the loop; Cancel stops after the current path.
         Toolbox.MessageBoxX.StartProgressionBarX(StringResources.ReadString4(), StringResources.ReadString5(), mFileDrops.Count, , , TreeView.FindForm)
         Dim msg As String
-        For Each sFilePath In mFileDrops
-            msg = StringResources.ReadString5()
+        Try
+            For Each sFilePath In mFileDrops
+                msg = StringResources.ReadString5()
 
-            If IO.Directory.Exists(sFilePath) Then
-                Toolbox.MessageBoxX.mProgBar.ProgressDescription = StringResources.ReadString6() & sFilePath
-                ' This writes to the shared options, so later ShowFolder calls also include
-                ' subfolders until something sets NoSubFolder back.
-                selectOpts.NoSubFolder = False
-                ShowFolder(sFilePath, msg)
-            Else
-                Toolbox.MessageBoxX.mProgBar.ProgressDescription = StringResources.ReadString7() & sFilePath
-                ' The extension is uppercased before it is compared with the resource strings
-                ' below.
-                Dim ext As String = IO.Path.GetExtension(sFilePath).ToUpper
-                Try
-                    Select Case ext
-                        Case StringResources.ReadString8()
-                            ShowDwg(sFilePath, msg)
-                        Case StringResources.ReadString9()
-                            ShowSheetSet(sFilePath, msg)
-                        Case StringResources.ReadString10()
-                            ShowDsdSet(sFilePath, msg)
-                    End Select
-                Catch ex As Exception
-                    msg = StringResources.ReadString11() & ex.Message
-                End Try
-                ' A message is shown only when a Show method or the Catch replaced the initial
-                ' value of msg.
-                If msg <> StringResources.ReadString5() Then
-                    Toolbox.MessageBoxX.Show(msg)
+                If IO.Directory.Exists(sFilePath) Then
+                    Toolbox.MessageBoxX.mProgBar.ProgressDescription = StringResources.ReadString6() & sFilePath
+                    ' This writes to the shared options, so later ShowFolder calls also include
+                    ' subfolders until something sets NoSubFolder back.
+                    selectOpts.NoSubFolder = False
+                    ShowFolder(sFilePath, msg)
+                Else
+                    Toolbox.MessageBoxX.mProgBar.ProgressDescription = StringResources.ReadString7() & sFilePath
+                    ' The extension is uppercased before it is compared with the resource strings
+                    ' below.
+                    Dim ext As String = IO.Path.GetExtension(sFilePath).ToUpper
+                    Try
+                        Select Case ext
+                            Case StringResources.ReadString8()
+                                ShowDwg(sFilePath, msg)
+                            Case StringResources.ReadString9()
+                                ShowSheetSet(sFilePath, msg)
+                            Case StringResources.ReadString10()
+                                ShowDsdSet(sFilePath, msg)
+                        End Select
+                    Catch ex As Exception
+                        msg = StringResources.ReadString11() & ex.Message
+                    End Try
+                    ' A message is shown only when a Show method or the Catch replaced the initial
+                    ' value of msg.
+                    If msg <> StringResources.ReadString5() Then
+                        Toolbox.MessageBoxX.Show(msg)
+                    End If
                 End If
-            End If
 
-            Toolbox.MessageBoxX.NextStepForward()
-            If Toolbox.MessageBoxX.mProgBar.CancelClicked Then
-                Exit For
-            End If
-        Next
-
-        Toolbox.MessageBoxX.CloseProgressBar()
-        Toolbox.MessageBoxX.Release()
+                Toolbox.MessageBoxX.NextStepForward()
+                If Toolbox.MessageBoxX.mProgBar.CancelClicked Then
+                    Exit For
+                End If
+            Next
+        Finally
+            Toolbox.MessageBoxX.CloseProgressBar()
+            Toolbox.MessageBoxX.Release()
+        End Try
         RaiseEvent DragDropped()
     End Sub
 
@@ -841,7 +843,7 @@ Public Class AutoCADSelectTreeView
     End Sub
 
 
-    Public Sub FromString(text As String, Optional errMsg As String = "")
+    Public Sub FromString(text As String, Optional ByRef errMsg As String = "")
         ' An empty text leaves the current tree as it is; any other text clears it before loading.
         If text = StringResources.ReadString5() Then Exit Sub
         Dim stringsToLoop As String()

@@ -98,8 +98,10 @@ Public Class Commons
             ' The selection is read before Close so the form still holds it.
             Dim DrawObjects = wd.GetSelection
             wd.Close()
+            wd.Dispose()
             Return DrawObjects
         Else
+            wd.Dispose()
             Return Nothing
         End If
     End Function

@@ -424,6 +424,7 @@ Public Class DrawingFile
                             ' A failure leaves whatever was added before the exception, and stores
                             ' the message.
                             mErrorMessage = ex.Message
+                            If doc Is Nothing AndAlso acadDatabase IsNot Nothing Then acadDatabase.Dispose()
                         End Try
                         ' This runs after the Try, so a failed or partial read is cached along
                         ' with its error. Later opens of the same type and path get that result

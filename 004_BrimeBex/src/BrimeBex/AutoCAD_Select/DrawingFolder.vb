@@ -144,8 +144,8 @@ Public Class DrawingFolder
 
         Dim drwgs As New List(Of String)
         For Each file As String In IO.Directory.GetFiles(folderPath, StringResources.ReadString57(), IO.SearchOption.TopDirectoryOnly)
-            ' GetExtension includes the leading dot, and Contains compares case-sensitively.
-            If filter.Contains(IO.Path.GetExtension(file)) Then
+            ' GetExtension includes the leading dot; the case of the extension does not matter.
+            If filter.Contains(IO.Path.GetExtension(file), StringComparer.OrdinalIgnoreCase) Then
                 drwgs.Add(file)
             End If
         Next
@@ -165,7 +165,7 @@ Public Class DrawingFolder
                 Try
                     ' Subfolders always get OpenDrawingLater True, so only the root opens
                     ' drawings, in one pass over the whole tree.
-                    Dim f As New DrawingFolder(Folder, Me, ObjectTypeName, objectnamewildcard, IncludeSubFolders, True)
+                    Dim f As New DrawingFolder(Folder, Me, ObjectTypeName, objectnamewildcard, IncludeSubFolders, True, filter)
                     folders.Add(f)
                 Catch ex As Exception
                     ' Toegang tot het pad 'F:\Recycle.Bin' is geweigerd.
