@@ -59,7 +59,8 @@ Public Class SheetSetTests
     End Function
 
     Private Function MakeSet() As XElement
-        Return SetXml(SubSt("ss1", "Arch", Sht("s1", "Plan", "A-101", dwgA)), Sht("s2", "Site", "A-001", Path.Combine(dir, "B.dwg")))
+        Return SetXml(SubSt("ss1", "Arch", G(TC.NodeValue_SubSetDoNotPlot, TC.attrValue_False), Sht("s1", "Plan", "A-101", dwgA)),
+                      Sht("s2", "Site", "A-001", Path.Combine(dir, "B.dwg")))
     End Function
 
     Private Function WriteDst(x As XElement) As String
@@ -120,6 +121,7 @@ Public Class SheetSetTests
         ss.ProjectName = "Tower B"
         ss.Root.SubSets(0).Sheets(0).Title = "Plan L1"
         ss.Root.SubSets(0).Sheets(0).Revision = "C"
+        ss.Root.SubSets(0).DoNotPlot = True
         ss.SheetCustomProps("Client").propValue = "Globex"
         Assert.True(ss.Save(), ss.merrMsg)
         Assert.True(File.Exists(dst & RS.V))
@@ -127,6 +129,7 @@ Public Class SheetSetTests
         Dim s1 As Sheet = back.Root.SubSets(0).Sheets(0)
         Assert.Equal({"Tower B", "Plan L1", "C", "Globex"}, {back.ProjectName, s1.Title, s1.Revision, back.SheetCustomProps("Client").propValue})
         Assert.Equal(dwgA, s1.FilePath)
+        Assert.True(back.Root.SubSets(0).DoNotPlot)
     End Sub
 
     <Fact>
@@ -196,9 +199,19 @@ Public Class SheetSetTests
         Assert.True(FilePathTool.PathIsRelative("q\x.dwg"))
         Assert.Equal(".\q\x.dwg", FilePathTool.FixPath2Relative(root & "\q\x.dwg", root))
         Assert.Equal("..\q\x.dwg", FilePathTool.FixPath2Relative(root & "\q\x.dwg", root & "\r"))
+        Assert.Equal("..\q\x.dwg", FilePathTool.FixPath2Relative("C:\p\q\x.dwg", "C:\p\r\A.dwg"))
         Assert.Equal("q\x.dwg", FilePathTool.FixPath2Relative("q\x.dwg", root))
         Assert.Equal(root & "\q\x.dwg", FilePathTool.FixRelativePath2Abs(".\q\x.dwg", root))
         Assert.True(File.Exists(FilePathTool.FixPath2Abs("..\q\x.dwg", root & "\r")))
+    End Sub
+
+    <Fact>
+    Public Sub SheetOnUnreachableShareKeepsItsSavedPath()
+        ' the search for the file climbs the saved path to its top and ends there
+        Dim ss As New SheetSet(WriteDst(SetXml(Sht("s1", "Plan", "A-101", "\\srv\share\A.dwg"))))
+        Dim found = Task.Run(Function() ss.Root.Sheets(0).FoundFilePath())
+        Assert.True(found.Wait(20000))
+        Assert.Equal("\\srv\share\A.dwg", found.Result)
     End Sub
 
     <Fact>

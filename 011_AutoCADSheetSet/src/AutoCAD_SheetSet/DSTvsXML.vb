@@ -74,18 +74,20 @@ Namespace AutoCAD_SheetSet
         ' convert *.xml -> *.dst (overwrites *.dst)
         Public Function XMLtoDST(sXML As String, sDST As String) As String
             If Lookup Is Nothing Then InitLookup()
+            Dim unlockedfile As String = ""
             Try
                 ' after convert dst, dst will locked by cad add-on , to solve lock problem, we need unlock firstly
-                Dim unlockedfile As String = UnlockDstFile(sDST)
+                unlockedfile = UnlockDstFile(sDST)
 
                 If sDST = sXML Then Return "XML 檔名與 DST 檔名不能相同"
                 If Not File.Exists(sXML) Then Return sXML + " 不存在"
+                ' The XML is read before the DST file is deleted, so an unreadable XML leaves the DST file.
+                Dim bBuf As Byte() = File.ReadAllBytes(sXML)
                 If File.Exists(sDST) Then
                     File.Delete(sDST)
                     ' A DST file that is still present is reported rather than overwritten.
                     If File.Exists(sDST) Then Return "不能刪除 DST 檔案 "
                 End If
-                Dim bBuf As Byte() = File.ReadAllBytes(sXML)
                 For i As Integer = 0 To bBuf.Length - 1
                     Dim j = 0
                     ' Reverse lookup: the lowest index whose entry equals the byte wins. A byte
@@ -98,17 +100,18 @@ Namespace AutoCAD_SheetSet
                     Next
                 Next
                 File.WriteAllBytes(sDST, bBuf)
-                ' convert dst finished, delete unlocked file
-                File.Delete(unlockedfile)
             Catch ex As Exception
                 Return ex.Message
+            Finally
+                ' convert dst finished or stopped, delete unlocked file
+                If unlockedfile <> "" Then File.Delete(unlockedfile)
             End Try
             Return ""
         End Function
 
         ''' <summary>
         ''' Writes "&lt;name&gt;(未解鎖).txt" beside the DST file, recording user and machine, and
-        ''' returns its path. The caller deletes it after writing the DST file.
+        ''' returns its path. The caller deletes it once the DST file is written or the write stopped.
         ''' </summary>
         Public Function UnlockDstFile(dstPath As String) As String
             Dim txtPath As String = Path.GetFileNameWithoutExtension(dstPath)

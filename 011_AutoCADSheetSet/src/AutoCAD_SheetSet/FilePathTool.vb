@@ -46,9 +46,9 @@ Public Class FilePathTool
             End If
 
             ' s_level counts the starting folder as one, plus one per parent climbed until the
-            ' path contains basePath (case-insensitive, "/" taken as "\").
+            ' path contains basePath as whole folder names (case-insensitive, "/" taken as "\").
             Dim s_level = 1
-            While Not path.Replace("/", "\").ToUpper.Contains(basePath.Replace("/", "\").ToUpper)
+            While Not (path & "\").Replace("/", "\").ToUpper.Contains(basePath.Replace("/", "\").TrimEnd("\"c).ToUpper & "\")
                 basePath = IO.Path.GetDirectoryName(basePath)
                 s_level += 1
                 If basePath Is Nothing Then

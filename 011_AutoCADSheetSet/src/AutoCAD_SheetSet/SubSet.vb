@@ -183,6 +183,12 @@ Namespace AutoCAD_SheetSet
                         Else
                             child.InnerText = TagConstants.attrValue_False
                         End If
+                    Case TagConstants.NodeValue_SubSetDoNotPlot
+                        If DoNotPlot Then
+                            child.InnerText = TagConstants.attrValue_True
+                        Else
+                            child.InnerText = TagConstants.attrValue_False
+                        End If
                 End Select
             Next
         End Sub

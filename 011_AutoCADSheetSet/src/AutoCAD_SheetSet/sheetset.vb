@@ -40,6 +40,7 @@ Public Class SheetSet
   End Function
   Public Function SubSetsCount() As Integer
     Dim sc As Integer = 0
+    If _allItems Is Nothing Then Return 0
     For Each item As Object In AllItems.Values
       If TypeName(item) = ResourceStrings.j_() Then sc += 1
     Next

@@ -63,7 +63,7 @@ Namespace SheetSetResources
                         index += 3
                     End While
                 Catch
-                    level = 0
+                    ' Fewer than three characters left end the count.
                 End Try
             End If
 
@@ -99,12 +99,15 @@ Namespace SheetSetResources
             ' "E:\b\q\x.dwg".
             Dim parent As String = relativePath
             Try
-                Dim candidate As String
+                Dim candidate As String, child As String
                 Do
+                    child = parent
                     parent = Path.GetDirectoryName(parent)
-                    ' In VB, Nothing = "" is True, so reaching the top ends the search.
-                    If parent = "" Then Exit Try
-                    candidate = folder + relativePath.Substring(parent.Length)
+                    ' In VB, Nothing = "" is True, so reaching the top ends the search; so does a
+                    ' parent equal to its child (with MONO_IOMAP the parent of "\" is "\").
+                    If parent = "" OrElse parent = child Then Exit Try
+                    ' A root parent ("D:\") ends with the separator, which stays on the tail.
+                    candidate = folder + relativePath.Substring(parent.TrimEnd("\"c, "/"c).Length)
                     If File.Exists(candidate) Then Return candidate
                 Loop Until Directory.Exists(candidate)
                 Return candidate
