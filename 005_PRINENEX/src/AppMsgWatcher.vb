@@ -48,7 +48,8 @@ Partial Public Class AppMsgWatcher
             Else
                 TimerDelegate = AddressOf TimerTask
                 ' The first callback comes after 100 ms, then every 200 ms, on a thread-pool
-                ' thread.
+                ' thread. A timer from an earlier assignment is stopped first.
+                If mThreadTimer IsNot Nothing Then mThreadTimer.Dispose()
                 mThreadTimer = New Timer(TimerDelegate, Me, 100, 200)
                 ThisControl = MainThreadControl
 
@@ -88,17 +89,16 @@ Partial Public Class AppMsgWatcher
         'window dialog sometimes showed after CAD closed. 
         If Not mHwnd = Nothing Then
             ' Subtracting 100 makes the counter negative while the clear runs, so overlapping 200
-            ' ms callbacks return early at the check above; adding 100 afterwards restores the
-            ' count.
-            TimerTaskTicks -= 100
-            CheckClearMsgNow("")
-            TimerTaskTicks += 100
+            ' ms callbacks return early at the check above, or skip the clear when they passed it
+            ' at the same time; adding 100 afterwards restores the count.
+            If Interlocked.Add(TimerTaskTicks, -100) >= -100 Then CheckClearMsgNow("")
+            Interlocked.Add(TimerTaskTicks, 100)
         End If
 
         ' Without an application object, each tick adds 1; after 21 ticks (about 4.2 s at 200 ms)
         ' the counter resets and a reconnect is attempted.
         If mApp Is Nothing Then
-            TimerTaskTicks += 1
+            Interlocked.Increment(TimerTaskTicks)
             If TimerTaskTicks > 20 Then
                 TimerTaskTicks = 0
                 ConnectToCADApp("", Nothing, Nothing, Nothing, "", Nothing)

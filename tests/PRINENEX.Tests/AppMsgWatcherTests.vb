@@ -24,6 +24,7 @@ Public Class AppMsgWatcherTests
         Assert.False(w.ConnectToCADApp("NoSuchCAD.Application", Nothing, Nothing, "nosuchcad*", "", Nothing))
         Dim first = logs.Count
         w.Application = New IntPtr(1)
+        w.Application = New IntPtr(1) ' a second assignment (as a reconnect makes) replaces the timer
         Assert.True(SpinWait.SpinUntil(Function() logs.Count > first, 30000)) ' the timer's reconnect, ~4.2 s on
         w.StopControl()
         Dim n = logs.Count
