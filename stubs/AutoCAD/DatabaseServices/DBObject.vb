@@ -45,7 +45,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>An entity on a locked layer is refused (eOnLockedLayer), as by the host.</summary>
         Public Sub UpgradeOpen()
+            If Not mWrite AndAlso TypeOf Me Is Entity AndAlso DirectCast(Me, Entity).OnLockedLayer Then Throw New Runtime.Exception("eOnLockedLayer")
             mWrite = True
         End Sub
 

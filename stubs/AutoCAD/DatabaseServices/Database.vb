@@ -189,7 +189,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If Not id.Database.mTx.Any(Function(t) t IsNot Me AndAlso t.mSaved.ContainsKey(o)) Then o.mWrite = False
                 Keep(o)
             End If
-            If mode = OpenMode.ForWrite Then o.mWrite = True
+            If mode = OpenMode.ForWrite Then o.UpgradeOpen()
             Return o
         End Function
 

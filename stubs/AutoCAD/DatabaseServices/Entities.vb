@@ -16,6 +16,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        Friend ReadOnly Property OnLockedLayer As Boolean
+            Get
+                Return mDb IsNot Nothing AndAlso Not LayerId.IsNull AndAlso DirectCast(LayerId.Target(), LayerTableRecord).IsLocked
+            End Get
+        End Property
+
         ''' <summary>The block table record that holds this entity.</summary>
         Public ReadOnly Property BlockId As ObjectId
             Get
