@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Autodesk.AutoCAD.DatabaseServices
 Imports BrimeBex
 Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports StringTables
@@ -44,6 +45,17 @@ Public Class DwgDataTests
             "{""name"":""A-102"",""tabOrder"":2,""entities"":[" & Ref("TB-A3", 30, "NUMBER=A-102", "TITLE=Sections") & "]}," &
             "{""name"":""A-101"",""tabOrder"":1,""entities"":[" & Ref("TB-A3", 10, "NUMBER=A-101", "TITLE=Plans") & "]}," &
             "{""name"":""B-201"",""tabOrder"":3,""entities"":[" & Ref("TB-A1", 50, "NOTE=first", "NOTE=second", "FILE=%<\\AcVar Filename>%") & "]}]}")
+        Return p
+    End Function
+
+    ''' <summary>On layer TB, which is locked: A-101's title block and the logo; A-102's title block on layer 0.</summary>
+    Private Function LockedDrawing() As String
+        Dim p As String = Path.Combine(mDir, "locked.dwg")
+        Dim onTB As Func(Of String, String) = Function(e) e.Replace("{""type""", "{""layer"":""TB"",""type""")
+        File.WriteAllText(p, "{""layers"":[{""name"":""TB"",""locked"":true}],""blocks"":[" &
+            "{""name"":""TB-A3"",""attdefs"":[{""tag"":""NUMBER""},{""tag"":""TITLE""}]},{""name"":""LOGO"",""attdefs"":[{""tag"":""NAME""}]}]," &
+            """layouts"":[{""name"":""A-101"",""tabOrder"":1,""entities"":[" & onTB(Ref("TB-A3", 10, "NUMBER=A-101", "TITLE=Plans")) & "," & onTB(Ref("LOGO", 0, "NAME=Firm")) & "]}," &
+            "{""name"":""A-102"",""tabOrder"":2,""entities"":[" & Ref("TB-A3", 30, "NUMBER=A-102", "TITLE=Sections") & "]}]}")
         Return p
     End Function
 
@@ -116,6 +128,58 @@ Public Class DwgDataTests
         DwgData.Clear()
         b = Refs(DwgData.LoadDrawing(p, {"TB-A1"}), "TB-A1")(0)
         Assert.Equal({"first", "changed"}, b.attDatas.Where(Function(a) a.tag = "NOTE").Select(Function(a) a.Value))
+    End Sub
+
+    <Theory>
+    <InlineData(False, False)>
+    <InlineData(False, True)>
+    <InlineData(True, False)>
+    Public Sub Apply_TitleBlockOnALockedLayer_EditsAreWrittenAndTheLayerStaysLocked(attsync As Boolean, fixBlocks As Boolean)
+        Dim p As String = LockedDrawing()
+        Dim tbs As List(Of BrefData) = Refs(DwgData.LoadDrawing(p, {"TB-A3"}), "TB-A3")
+        Assert.Equal(2, tbs.Count)
+        For Each b As BrefData In tbs
+            Dim atts As List(Of AttData) = If(attsync, b.attDatasSynced, b.attDatas)
+            atts.First(Function(a) a.tag = StringTable.LookupString99).SetValue("15", Nothing)
+            atts.First(Function(a) a.tag = "TITLE").SetValue("Title of " & b.layout, Nothing)
+        Next
+        Dim errMsg As String = ""
+        tbs(0).parent.parent.Apply(attsync, errMsg, fixBlocks)
+        Assert.Equal("", errMsg)
+        Assert.DoesNotContain(mLog, Function(m) m.StartsWith(StringTable.LookupString118) OrElse m.StartsWith(StringTable.LookupString120))
+
+        DwgData.Clear()
+        tbs = Refs(DwgData.LoadDrawing(p, {"TB-A3"}), "TB-A3")
+        Assert.Equal({15.0, 15.0}, tbs.Select(Function(b) b.Position.X))
+        Assert.Equal({"A-101", "Title of (A-101)", "A-102", "Title of (A-102)"},
+                     tbs.SelectMany(Function(b) b.attDatas.Skip(3).Select(Function(a) a.Value)))
+        Assert.Contains("""locked"": true", File.ReadAllText(p))
+    End Sub
+
+    <Fact>
+    Public Sub Apply_ReuseDrawingAlreadyDisposed_TheFileOpenedInsteadIsSaved()
+        Dim p As String = Drawing()
+        Dim db As New Database(False, True)
+        db.ReadDwgFile(p, FileOpenMode.OpenForReadAndAllShare, False, "")
+        Dim closed As New AcadDrawing(db, Nothing)
+        db.Dispose()
+        Dim d As DwgData = DwgData.LoadDrawing(p, {"TB-A3"}, reuseDwg:=closed)
+        Att(Refs(d, "TB-A3")(0), "TITLE").SetValue("Ground floor plan", Nothing)
+        Dim errMsg As String = ""
+        d.Apply(False, errMsg)
+        Assert.Equal("", errMsg)
+        Assert.Contains("Ground floor plan", File.ReadAllText(p))
+    End Sub
+
+    <Fact>
+    Public Sub AllMatchedBdefNames_SkipsDrawingsThatFailedToOpenOrAreOnlyRegistered()
+        DwgData.LoadDrawing(Drawing(), {"TB-A?"})
+        Assert.True(DwgData.LoadDrawing(Path.Combine(mDir, "missing.dwg"), {"TB-A3"}).errorOpen)
+        DwgData.LoadDrawing(Path.Combine(mDir, "later.dwg"), Nothing)
+        Assert.Equal({"TB-A1", "TB-A3"}, DwgData.AllMatchedBdefNames().OrderBy(Function(n) n))
+        Dim tags As List(Of String) = Nothing, prompts As List(Of String) = Nothing
+        DwgData.GetColumnNames(tags, prompts, False)
+        Assert.Contains("TITLE", tags)
     End Sub
 
     <Fact>

@@ -191,10 +191,13 @@ Public Class AttData
    ''' </summary>
    Public Function LoadDatabaseFromFile(filePath As String) As Database
       Dim db As New Database(False, True)
-
-      db.ReadDwgFile(filePath, FileOpenMode.OpenForReadAndAllShare, False, "")
-
-      db.CloseInput(True)
+      Try
+         db.ReadDwgFile(filePath, FileOpenMode.OpenForReadAndAllShare, False, "")
+         db.CloseInput(True)
+      Catch
+         db.Dispose()
+         Throw
+      End Try
       Return db
 
 

@@ -129,6 +129,7 @@ Public Class AttData_Ex_Double
    Public Overrides Sub Apply(att2 As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref2 As AcadBlockReference = Nothing)
       ChangeApplied()
       '---act on the blockreference---
+      unlockL.Unlock(abref2.BlockReference, mDwg.Transaction)
       abref2.BlockReference.UpgradeOpen()
       Dim pt As Point3d = abref2.BlockReference.Position
       Select Case att2.tag

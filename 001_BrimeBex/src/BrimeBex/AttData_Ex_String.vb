@@ -53,6 +53,7 @@ Public Class AttData_Ex_String
    ''' </summary>
    Public Overrides Sub Apply(att2 As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref2 As AcadBlockReference = Nothing)
       '---act on the blockreference---
+      unlockL.Unlock(abref2.BlockReference, mDwg.Transaction)
       abref2.BlockReference.UpgradeOpen()
       Dim pos As Point3d = abref2.BlockReference.Position
       abref2.GetDynProp(BrefData.TagFromDynamicProp(tag), Me.Value)

@@ -148,12 +148,17 @@ Public Class BrefData
         Dim bd As BlockTableRecord = Nothing
         bd = trans.GetObject(dwg.Blocks(OpenMode.ForRead)(BlockName), OpenMode.ForRead)
         Dim repeats As Integer
+        Dim unlockL As New UnlockLayer
         ' Two passes: the first reads the attributes as they stand into attDatas, the second runs
         ' AttributesSYNC and reads the result into attDatasSynced. With c set, only the first pass
         ' runs, so attDatasSynced gets no attribute rows.
         For repeats = 1 To 2
             If c AndAlso repeats = 2 Then Exit For
-            If repeats = 2 Then AcadAttributeCommons.AttributesSYNC(bd, b.BlockReference, trans, False)
+            If repeats = 2 Then
+                unlockL.Unlock(b.BlockReference, trans)
+                AcadAttributeCommons.AttributesSYNC(bd, b.BlockReference, trans, False)
+                unlockL.Restore()
+            End If
             Dim attrColl As AttributeCollection = b.BlockReference.AttributeCollection
             Dim doneTags As New List(Of String)
             For Each obj As ObjectId In attrColl

@@ -32,8 +32,8 @@ Public Class DwgData
 
 
     Private Sub LoadFromSpreadSheetInstance(dgv As dgvAttributesSpreadsheet, Optional visibleonly As Boolean = True)
-        ' Drawings that failed to open have no loaded data and are skipped.
-        If Me.errorOpen Then Exit Sub
+        ' Drawings that failed to open or are only registered have no loaded data and are skipped.
+        If Me.errorOpen OrElse Me.BdefDataCollection Is Nothing Then Exit Sub
 
         For Each bdef As BdefData In Me.BdefDataCollection.Values
             If bdef.matched AndAlso Not bdef.BrefDatas Is Nothing AndAlso bdef.BrefDatas.Count > 0 Then
@@ -406,6 +406,7 @@ Public Class DwgData
             If mDwg.IsDisposed Then
                 mDwg = Nothing
                 acadDoc = Nothing
+                reuseOpenDwg = Nothing
             End If
         End If
         If Not mDwg Is Nothing Then Exit Sub
@@ -686,8 +687,9 @@ Public Class DwgData
             ' write-enabled are neither captured nor blanked.
             Using trx As Transaction = mDwg.TransactionManager.StartOpenCloseTransaction()
                 Dim aRefsKey As New ObjectIdCollection
+                Dim unlockL As New UnlockLayer
                 For Each blockId As ObjectId In blockIds
-                    Dim blk As DBObject = trx.GetObject(blockId, OpenMode.ForWrite)
+                    Dim blk As DBObject = trx.GetObject(blockId, OpenMode.ForRead)
                     If TypeOf blk Is BlockReference Then
                         Dim info As New BlockInfo
                         info.BlockId = blockId
@@ -695,9 +697,11 @@ Public Class DwgData
                         If Not br.AttributeCollection Is Nothing AndAlso br.AttributeCollection.Count > 0 Then
                             For Each attId As ObjectId In br.AttributeCollection
                                 If Not attId.IsErased Then
-                                    Dim attRef As AttributeReference = TryCast(trx.GetObject(attId, OpenMode.ForWrite), AttributeReference)
+                                    Dim attRef As AttributeReference = TryCast(trx.GetObject(attId, OpenMode.ForRead), AttributeReference)
                                     If attRef Is Nothing Then Continue For
                                     If TextFieldsOrMtextsWithCode(attRef) Then Continue For
+                                    unlockL.Unlock(attRef, trx)
+                                    attRef.UpgradeOpen()
                                     If Not attRef.IsWriteEnabled Then Continue For
                                     info.Attributes.Add(attRef.Handle.ToString, attRef.TextString)
                                     attRef.TextString = String.Empty
@@ -707,6 +711,7 @@ Public Class DwgData
                         End If
                     End If
                 Next
+                unlockL.Restore()
                 trx.Commit()
             End Using
         Catch ex As System.Exception
@@ -723,10 +728,11 @@ Public Class DwgData
             ' references in all layouts.
             Using trx As Transaction = mDwg.TransactionManager.StartOpenCloseTransaction()
                 Dim aRefsKey As New ObjectIdCollection
+                Dim unlockL As New UnlockLayer
                 For Each blockId As ObjectId In blockIds
                     Dim btr As BlockTableRecord = trx.GetObject(blockId, OpenMode.ForWrite)
                     For Each bref In btr
-                        Dim blk As DBObject = trx.GetObject(bref, OpenMode.ForWrite)
+                        Dim blk As DBObject = trx.GetObject(bref, OpenMode.ForRead)
                         If TypeOf blk Is BlockReference Then
                             Dim info As New BlockInfo
                             info.BlockId = bref
@@ -738,9 +744,11 @@ Public Class DwgData
                                 If AttrCollHasErased(br.AttributeCollection) OrElse modifiedBlockIds.Contains(bref) Then
                                     For Each attId As ObjectId In br.AttributeCollection
                                         If Not attId.IsErased Then
-                                            Dim attRef As AttributeReference = TryCast(trx.GetObject(attId, OpenMode.ForWrite), AttributeReference)
+                                            Dim attRef As AttributeReference = TryCast(trx.GetObject(attId, OpenMode.ForRead), AttributeReference)
                                             If attRef Is Nothing Then Continue For
                                             If TextFieldsOrMtextsWithCode(attRef) Then Continue For
+                                            unlockL.Unlock(attRef, trx)
+                                            attRef.UpgradeOpen()
                                             If Not attRef.IsWriteEnabled Then Continue For
                                             info.Attributes.Add(attRef.Handle.ToString, attRef.TextString)
                                             attRef.TextString = String.Empty
@@ -752,6 +760,7 @@ Public Class DwgData
                         End If
                     Next
                 Next
+                unlockL.Restore()
                 trx.Commit()
             End Using
         Catch ex As System.Exception
@@ -787,21 +796,25 @@ Public Class DwgData
     Public Sub SetAttributesValues(blockInfos As List(Of BlockInfo))
         Try
             Using trx As Transaction = mDwg.TransactionManager.StartTransaction()
+                Dim unlockL As New UnlockLayer
                 For Each info In blockInfos
-                    Dim blockRef As BlockReference = trx.GetObject(info.BlockId, OpenMode.ForWrite)
+                    Dim blockRef As BlockReference = trx.GetObject(info.BlockId, OpenMode.ForRead)
                     If info.Attributes.Count > 0 Then
                         For Each attId As ObjectId In blockRef.AttributeCollection
                             If Not attId.IsErased Then
-                                Dim attRef = TryCast(trx.GetObject(attId, OpenMode.ForWrite), AttributeReference)
+                                Dim attRef = TryCast(trx.GetObject(attId, OpenMode.ForRead), AttributeReference)
                                 ' Values are restored by handle, and an attribute that was not
                                 ' captured keeps its current text.
                                 If Not attRef Is Nothing AndAlso info.Attributes.ContainsKey(attRef.Handle.ToString) Then
+                                    unlockL.Unlock(attRef, trx)
+                                    attRef.UpgradeOpen()
                                     attRef.TextString = info.Attributes(attRef.Handle.ToString)
                                 End If
                             End If
                         Next
                     End If
                 Next
+                unlockL.Restore()
                 trx.Commit()
             End Using
         Catch ex As System.Exception
@@ -855,6 +868,7 @@ Public Class DwgData
             If ATTSYNC Then
                 ' After syncing with the definition, the BrefData is rebuilt so that bdef.attDatas
                 ' lists the attributes the reference now has.
+                doc.Unlock(bref, t)
                 AcadAttributeCommons.AttributesSYNC(t.GetObject(AD.Blocks(OpenMode.ForRead)(bref.Name), OpenMode.ForWrite), bref, t, False)
                 bdef = New BrefData(B, New AcadBlockReference(bref, AD), True)
             End If
@@ -957,6 +971,7 @@ Public Class DwgData
         Dim bdefnames As New List(Of String)
         Dim s As String
         For Each dwg As DwgData In DwgDataCollection.Values
+            If dwg.BdefDataCollection Is Nothing Then Continue For
             For Each bdef As BdefData In dwg.BdefDataCollection.Values
                 If bdef.matched AndAlso bdef.BlockName.Substring(0, 1) <> StringTable.LookupString45() Then
                     ' Names are uppercased and listed only once across all drawings.
@@ -983,7 +998,7 @@ Public Class DwgData
         InitCollTagsPrompts(tags, prompts)
         Dim t As Long = 0
         For Each dwg As DwgData In DwgDataCollection.Values
-            If Not dwg.errorOpen Then
+            If Not dwg.errorOpen AndAlso Not dwg.BdefDataCollection Is Nothing Then
                 For Each bdef As BdefData In dwg.BdefDataCollection.Values
                     If bdef.matched Then
                         If bdef.BrefDatas Is Nothing Then Continue For
