@@ -24,6 +24,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return New DocumentLock(Me)
         End Function
 
+        ''' <summary>Write while a lock from LockDocument is held, else NotLocked.</summary>
+        Public Function LockMode() As DocumentLockMode
+            Return If(LockCount > 0, DocumentLockMode.Write, DocumentLockMode.NotLocked)
+        End Function
+
         ''' <summary>Queues the text for the command line; the console runs it after the current command.</summary>
         Public Sub SendStringToExecute(command As String, activate As Boolean, wrapUpInactiveDoc As Boolean, echoCommand As Boolean)
             If activate Then Core.Application.DocumentManager.MdiActiveDocument = Me
@@ -43,6 +48,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Operator
 
     End Class
+
+    Public Enum DocumentLockMode
+        NotLocked = 2
+        Write = 4
+    End Enum
 
     Public NotInheritable Class DocumentLock
         Implements IDisposable
