@@ -51,7 +51,7 @@ Public Module Plot
         Return l.ToArray
     End Function
     Public Function PlotIsInProcess() As Boolean
-        Return PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting
+        Return PlotFactory.ProcessPlotState <> ProcessPlotState.NotPlotting
     End Function
 
     Public Function GetPlotSettings(ByVal db As Database, Optional ByVal nolayouts As Boolean = False, Optional ByVal nocopy As Boolean = False, Optional tran As Transaction = Nothing) As List(Of PlotSettings)
@@ -415,7 +415,13 @@ Public Module Plot
             Dim mpl As PlotSettings = NewPlotSettings(mops, Nothing, ps.PlotConfigurationName)
             ps = ClonePlotsetting(ps, mpl)
         End If
-        Dim p_info As PlotInfo = CollectPlotInfo(ps, tran, Nothing, PlotResultsColl)
+        Dim p_info As PlotInfo
+        Try
+            p_info = CollectPlotInfo(ps, tran, Nothing, PlotResultsColl)
+        Catch
+            If cTran Is Nothing Then tran.Dispose()
+            Throw
+        End Try
         Dim pc As PlotConfig = p_info.ValidatedConfig
         ' pi is handed back before the file test, so callers get the validated info in both cases.
         pi = p_info
@@ -521,6 +527,7 @@ Public Module Plot
             Dim outputdir As String = IO.Path.GetDirectoryName(outputfilePath)
             If Not IO.Directory.Exists(outputdir) Then
                 PlotResultsColl.Add("### Ziel- oder Backgroundplotterordner existiert nicht: " & outputdir)
+                p_info.Dispose()
                 Return False
             End If
             ' The extension is appended to the given path, so callers pass the path without an
@@ -529,6 +536,7 @@ Public Module Plot
             PlotResultsColl.Add("out=" & outputfilePath)
             If FileIsNotForWrite(outputfilePath) Then
                 PlotResultsColl.Add("Die Datei kann nicht geschrieben werden.")
+                p_info.Dispose()
                 Return False
             End If
 
@@ -539,6 +547,7 @@ Public Module Plot
         If Not WaitForFreePlotter() Then
             PlotResultsColl.Add("### Plotter is blocked. No further action.")
             PlotResultsColl.Add("(even after extended waitloop)")
+            p_info.Dispose()
             Return False
         End If
         ' The state is checked again after the wait. The message at the end of the function is
@@ -546,20 +555,24 @@ Public Module Plot
         If PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting Then
             Using plotEng As PlotEngine = PlotFactory.CreatePublishEngine
                 If hidden Then
-                    ' The hidden path shows no progress dialog. Any error in the page sequence is
-                    ' swallowed, and the result is decided only by the file check below.
+                    ' The hidden path shows no progress dialog. An error in the page sequence is
+                    ' recorded and the plot fails, as on the path with the dialog.
                     plotEng.BeginPlot(Nothing, Nothing)
                     plotEng.BeginDocument(p_info, HostApplicationServices.WorkingDatabase.Filename, Nothing, copies, bmediaFound, outputfilePath)
                     Dim pageInfo As New PlotPageInfo
                     plotEng.BeginPage(pageInfo, p_info, True, Nothing)
+                    Dim docAbort As Boolean = False
                     Try
                         plotEng.BeginGenerateGraphics(Nothing)
                         plotEng.EndGenerateGraphics(Nothing)
                         plotEng.EndPage(Nothing)
                         plotEng.EndDocument(Nothing)
-                    Catch
+                    Catch ex As Exception
+                        PlotResultsColl.Add("### An error has occured while ploting: " & ex.Message & " (see also 'LogFile.txt')")
+                        docAbort = True
                     End Try
                     plotEng.EndPlot(Nothing)
+                    If docAbort Then p_info.Dispose() : Return False
                 Else
                     Dim ppd As New PlotProgressDialog(False, 1, True)
                     Using ppd
@@ -610,7 +623,7 @@ Public Module Plot
                             ppd.PlotProgressPos = 100
                             ppd.OnEndPlot()
                         End Try
-                        If docAbort Then Return False
+                        If docAbort Then p_info.Dispose() : Return False
                     End Using
                 End If
             End Using
@@ -691,8 +704,8 @@ Public Module Plot
         Return pi
     End Function
     Private Sub AdjustOutputFilePath(ByVal ps As PlotSettings, ByRef outputfilePath As String, Optional ByVal pi As PlotInfo = Nothing)
-        ' The driver name comes from the globally current config, not from ps.
-        Dim newp As String = ps.PlotConfigurationName & "_" & PlotConfigManager.CurrentConfig.DriverName
+        ' The driver name comes from the validated config of the plot info.
+        Dim newp As String = ps.PlotConfigurationName & "_" & pi.ValidatedConfig.DriverName
         newp = newp.ToUpper
 
         ' PDF is tested first, so a name containing both PDF and FILE: gets .PDF. Names that match

@@ -28,6 +28,7 @@ Public Class PlotSettingUI
     Public PageSetupForLayout As Boolean = True
 
     Dim _disposed As Boolean
+    Dim _stbList As Boolean
     ''' <summary>
     ''' Any control passed as Nothing is replaced by a hidden one, so the rest of the class never
     ''' has to null-check the fields.
@@ -64,14 +65,12 @@ Public Class PlotSettingUI
     End Sub
 
     ''' <summary>
-    ''' Item 1 is the first real style name, because item 0 is the default entry. If its extension
-    ''' already matches the requested kind, the list is not rebuilt.
+    ''' Item 1 is the first real style name, because item 0 is the default entry. If the list
+    ''' already holds the requested kind, it is not rebuilt.
     ''' </summary>
     Public Sub SetSTB_CTB(ByVal stbflag As Boolean)
         If cbCtbs.Items.Count >= 2 Then
-            Dim aa As String
-            aa = cbCtbs.Items(1).ToString
-            If aa.ToLower.EndsWith(".stb") = stbflag Then Exit Sub
+            If _stbList = stbflag Then Exit Sub
         End If
 
         Dim sa() As String = Plot.GetPlotStyleNames(stbflag)
@@ -90,6 +89,7 @@ Public Class PlotSettingUI
                 End If
             End If
         Next
+        _stbList = stbflag
         cbCtbs.SelectedIndex = 0
     End Sub
     ''' <summary>
@@ -99,8 +99,8 @@ Public Class PlotSettingUI
     ''' <returns>true if load success</returns>
     ''' <remarks></remarks>
     Public Function LoadDrawing(ByVal dwgpath As String) As Boolean
-        ' Dispose only sets this flag. After it, the public entry points throw instead of touching
-        ' the controls.
+        ' Dispose sets this flag and detaches the change handlers. After it, the public entry points
+        ' throw instead of touching the controls.
         If _disposed Then Throw New Exception("Class already DISPOSED")
         ' An empty path clears the page setups and still counts as success.
         If dwgpath = "" Then
@@ -132,6 +132,7 @@ Public Class PlotSettingUI
             MessageBox.Show("Error reading database.." & ex.Message)
             Return False
         End Try
+        If Not docs Is Nothing Then dlock.Dispose()
         Return True
     End Function
 
@@ -390,6 +391,7 @@ Public Class PlotSettingUI
                     ' PreviousPlotterSelectedIndex still points at the plotter before this change,
                     ' because the handler updates it only after this method returns.
                     Dim previousplotter As String = cbPlotters.Items(PreviousPlotterSelectedIndex).ToString
+                    If drop_pc3_in_plottername AndAlso Not plotternames.Contains(previousplotter) Then previousplotter &= ".pc3"
                     Dim pv As PlotSettingsValidator = PlotSettingsValidator.Current
                     Dim similar As String = "---"
                     Try
@@ -403,7 +405,7 @@ Public Class PlotSettingUI
 
                         pv.SetCanonicalMediaName(selected, PreviousPaperSize)
                         'get similar papersize for the current plotter
-                        similar = Plot.FindSimilarPapersizes(selected, cbPlotters.SelectedItem.ToString, True)
+                        similar = Plot.FindSimilarPapersizes(selected, pname, True)
                     Catch
 
                     End Try
@@ -413,7 +415,7 @@ Public Class PlotSettingUI
 
                             'display that similar paper size is available
                             Dim port As PlotSettings = Plot.NewPlotSettings(False, Nothing, Nothing)
-                            pv.SetPlotConfigurationName(port, cbPlotters.SelectedItem.ToString, Nothing)
+                            pv.SetPlotConfigurationName(port, pname, Nothing)
                             similar = Plot.GetPapersizeLocale(similar, port)
 
                             SelectComboString(cbPaperSizes, similar)
@@ -473,6 +475,7 @@ Public Class PlotSettingUI
 
             If cbPlotters.SelectedIndex > 0 Then
                 plotter = cbPlotters.SelectedItem.ToString
+                If drop_pc3_in_plottername AndAlso Not plotternames.Contains(plotter) Then plotter &= ".pc3"
                 If cbPaperSizes.SelectedIndex = 0 Then 'as printer
                     ' With the paper left at its default entry, the paper on the new plotter
                     ' closest to the setup's current paper is used.
@@ -491,7 +494,12 @@ Public Class PlotSettingUI
                 End If
             End If
 
-            If cbCtbs.SelectedIndex > 0 Then pv.SetCurrentStyleSheet(ps, cbCtbs.SelectedItem.ToString)
+            If cbCtbs.SelectedIndex > 0 Then
+                Dim style As String = cbCtbs.SelectedItem.ToString
+                ' A name shown without its extension is looked up in the list of the shown kind.
+                If drop_ctb_in_stylename Then style = Plot.GetPlotStyleNames(_stbList).First(Function(n) n.Split("."c)(0) = style)
+                pv.SetCurrentStyleSheet(ps, style)
+            End If
 
             If cbPaperSizes.SelectedIndex <> 0 Then
 
@@ -594,6 +602,10 @@ Public Class PlotSettingUI
     End Property
     Public Sub Dispose() Implements System.IDisposable.Dispose
         _disposed = True
+        RemoveHandler cbPageSetups.SelectedIndexChanged, AddressOf cbPageSetups_SelectedIndexChanged
+        RemoveHandler cbPaperSizes.SelectedIndexChanged, AddressOf cbPaperSizes_SelectedIndexChanged
+        RemoveHandler cbPlotters.SelectedIndexChanged, AddressOf cbPlotters_SelectedIndexChanged
+        RemoveHandler cbCtbs.SelectedIndexChanged, AddressOf cbCtbs_SelectedIndexChanged
     End Sub
 
     ''' <summary>
@@ -708,6 +720,7 @@ Public Class PlotSettingUI2
     ''' </summary>
     Public Sub TopValueUpdateFromSelection(ByVal selectedvalue As String, combo As ComboBox)
         If selectedvalue Is Nothing Then selectedvalue = PlotSettingUI.defaultTopValue
+        Dim plottername As String = selectedvalue
         If Not selectedvalue Is Nothing Then
             If combo.Items.Count > 0 Then
                 If selectedvalue <> PlotSettingUI.defaultTopValue Then selectedvalue = "[" & selectedvalue & "]"
@@ -721,7 +734,7 @@ Public Class PlotSettingUI2
                 If combo.Items.Count > 0 Then
                     Dim p As Integer = 0
                     For i As Integer = 1 To combo.Items.Count - 1
-                        If combo.Items(i).ToString = selectedvalue Then
+                        If combo.Items(i).ToString = plottername Then
                             combo.SelectedIndex = i
                             Exit Sub
                         End If
@@ -760,15 +773,15 @@ Public Class PlotSettingUI2
             Dim ploteportrate As Boolean = Plot.OriPortrait(ps)
 
             If ploteportrate <> OriPortrait.Value Then
-                ' When the orientation differs, 0 and 180 become 90, 90 becomes 0, and 270 becomes
-                ' 180.
+                ' When the orientation differs, 0 becomes 90, 90 becomes 0, 180 becomes 270, and
+                ' 270 becomes 180.
                 Select Case pr
                     Case PlotRotation.Degrees000
                         pv.SetPlotRotation(ps, PlotRotation.Degrees090)
                     Case PlotRotation.Degrees090
                         pv.SetPlotRotation(ps, PlotRotation.Degrees000)
                     Case PlotRotation.Degrees180
-                        pv.SetPlotRotation(ps, PlotRotation.Degrees090)
+                        pv.SetPlotRotation(ps, PlotRotation.Degrees270)
                     Case PlotRotation.Degrees270
                         pv.SetPlotRotation(ps, PlotRotation.Degrees180)
                 End Select

@@ -20,6 +20,7 @@ Public Class PlotTests
         """media"": ""ISO_full_bleed_A3_(420.00_x_297.00_MM)"", ""styleSheet"": ""monochrome.ctb""}," &
         "{""name"": ""Model PDF"", ""modelType"": true, ""device"": ""DWG To PDF.pc3""," &
         """media"": ""ISO_full_bleed_A4_(297.00_x_210.00_MM)"", ""styleSheet"": ""monochrome.ctb""}]}"
+    Private Shared ReadOnly NamedStyles As String = Sheets.Replace("{""layouts""", "{""plotStyleMode"": 0, ""layouts""")
 
     Public Sub New()
         Directory.CreateDirectory(dir)
@@ -33,9 +34,9 @@ Public Class PlotTests
         Directory.Delete(dir, True)
     End Sub
 
-    Private Function WriteDrawing(name As String) As String
+    Private Function WriteDrawing(name As String, Optional text As String = Sheets) As String
         Dim p As String = Path.Combine(dir, name)
-        File.WriteAllText(p, Sheets)
+        File.WriteAllText(p, text)
         Return p
     End Function
 
@@ -72,6 +73,7 @@ Public Class PlotTests
         Assert.Equal(Path.Combine(dir, "A-101.PDF"), out)
         Assert.Contains("StyleTable=" & If(ctb, "monochrome.ctb"), log)
         Assert.Equal("plotOK", log.Last())
+        Assert.False(Plot.PlotIsInProcess())
         Using pdf As PdfSharp.Pdf.PdfDocument = PdfReader.Open(out, PdfDocumentOpenMode.Import)
             Assert.Equal(1, pdf.PageCount)
             Assert.Equal(w, pdf.Pages(0).Width.Millimeter, 1)
@@ -90,6 +92,16 @@ Public Class PlotTests
         End Using
         Assert.StartsWith("### ", log.Last())
         Assert.False(Directory.Exists(Path.Combine(dir, "missing")))
+    End Sub
+
+    ' The active drawing with named plot styles (PSTYLEMODE 0) is STB; with colour-dependent ones it is not.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub IsSTB_ActiveDrawingWithNamedPlotStyles(named As Boolean)
+        Dim db As Database = AcApp.DocumentManager.Open(WriteDrawing("sheets.dwg", If(named, NamedStyles, Sheets)), False).Database
+        Assert.Equal(named, Plot.IsSTB())
+        Assert.Equal(named, Plot.IsSTB(db))
     End Sub
 
     <Fact>
@@ -162,6 +174,64 @@ Public Class PlotTests
             Dim ps As PlotSettings = ui.SelectedPlotSetting(True)
             Assert.Equal({"Office Printer.pc3", "A3", "acad.ctb"}, {ps.PlotConfigurationName, ps.CanonicalMediaName, ps.CurrentStyleSheet})
             Assert.Equal(PlotRotation.Degrees090, ps.PlotRotation) ' landscape A3 setup onto portrait A3 paper
+        End Using
+    End Sub
+
+    ' Plotter and style names shown without extensions: an STB drawing, then a CTB one; the picked plotter, its paper and style apply.
+    <Fact>
+    Public Sub PlotSettingUI_ExtensionsDropped_PickedPlotterAndStyleApply()
+        OpenDrawing("host.dwg")
+        Dim setups As New ComboBox, styles As New ComboBox, papers As New ComboBox, plotters As New ComboBox
+        Using ui As New PlotSettingUI(setups, New Label, styles, papers, plotters)
+            ui.drop_pc3_in_plottername = True
+            ui.drop_ctb_in_stylename = True
+            Assert.True(ui.LoadDrawing(WriteDrawing("named.dwg", NamedStyles)))
+            Assert.Equal({"As the last saved style", "acad", "monochrome"}, styles.Items.Cast(Of String)())
+            Assert.True(ui.LoadDrawing(WriteDrawing("sheets.dwg")))
+            Assert.Equal({"As the last saved style", "monochrome", "acad", "Grayscale"}, styles.Items.Cast(Of String)())
+
+            setups.SelectedItem = "PDF A3"
+            Assert.Equal("DWG To PDF", plotters.SelectedItem)
+            plotters.SelectedItem = "Office Printer"
+            Assert.Equal("A3", papers.SelectedItem)
+            styles.SelectedItem = "acad"
+            Dim ps As PlotSettings = ui.SelectedPlotSetting(True)
+            Assert.Equal({"Office Printer.pc3", "A3", "acad.ctb"}, {ps.PlotConfigurationName, ps.CanonicalMediaName, ps.CurrentStyleSheet})
+        End Using
+    End Sub
+
+    ' A drawing open in the host is read through its document, which is unlocked again afterwards.
+    <Fact>
+    Public Sub PlotSettingUI_LoadDrawingOpenInHost_UnlocksTheDocument()
+        Dim doc As Document = AcApp.DocumentManager.Open(WriteDrawing("sheets.dwg"), False)
+        Using ui As New PlotSettingUI(New ComboBox, New Label, New ComboBox, New ComboBox, New ComboBox)
+            Assert.True(ui.LoadDrawing(doc.Name))
+        End Using
+        Assert.Equal(DocumentLockMode.NotLocked, doc.LockMode())
+    End Sub
+
+    <Fact>
+    Public Sub PlotSettingUI2_PlotterAsTopValue_IsSelected()
+        OpenDrawing("host.dwg")
+        Dim plotters As New ComboBox
+        Using ui As New PlotSettingUI2(New ComboBox, New Label, New ComboBox, New ComboBox, plotters)
+            Assert.True(ui.LoadDrawing(WriteDrawing("sheets.dwg")))
+            ui.TopValueUpdateFromSelection("Office Printer.pc3", plotters)
+            Assert.Equal("[Office Printer.pc3]", plotters.Items(0))
+            Assert.Equal("Office Printer.pc3", plotters.SelectedItem)
+        End Using
+    End Sub
+
+    ' Turned to the other orientation, a setup at 180 degrees goes to 270, as one at 0 goes to 90.
+    <Fact>
+    Public Sub PlotSettingUI2_OtherOrientation_HalfTurnBecomesThreeQuarters()
+        OpenDrawing("host.dwg")
+        Dim setups As New ComboBox
+        Using ui As New PlotSettingUI2(setups, New Label, New ComboBox, New ComboBox, New ComboBox)
+            Assert.True(ui.LoadDrawing(WriteDrawing("turned.dwg", Sheets.Replace("""PDF A3"",", """PDF A3"", ""rotation"": 2,"))))
+            setups.SelectedItem = "PDF A3"
+            ui.OriPortrait = True
+            Assert.Equal(PlotRotation.Degrees270, ui.SelectedPlotSetting(True).PlotRotation)
         End Using
     End Sub
 End Class
