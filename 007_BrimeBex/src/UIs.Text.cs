@@ -3,7 +3,6 @@ namespace BrimeBex
     // The texts of PlotSettingUI: the same as 006's literals at the same places (006 PlotSettingUI.vb).
     public partial class PlotSettingUI
     {
-        internal const string Extension_stb = ".stb";
         internal const string Text_Dot = ".";
         internal const string Extension_pc3 = ".pc3";
         internal const string Extension_Seperator = "------";

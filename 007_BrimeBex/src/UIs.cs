@@ -59,6 +59,7 @@ namespace BrimeBex
         public event ComboPapersItemsChanged ComboPaperSizesNewlyPopulated;
 
         bool m_disposed;
+        bool m_stbList;
 
         public bool PageSetupForModel = true;
         public bool PageSetupForLayout = true;
@@ -114,7 +115,7 @@ namespace BrimeBex
         {
             if (cbCtbs.Items.Count >= 2)
             {
-                if (cbCtbs.Items[1].ToString().ToLower().EndsWith(Extension_stb) == stbflag) return;
+                if (m_stbList == stbflag) return;
             }
             string[] ctbs = Plot.GetPlotStyleNames(stbflag);
             cbCtbs.Items.Clear();
@@ -129,6 +130,7 @@ namespace BrimeBex
                         cbCtbs.Items.Add(s);
                 }
             }
+            m_stbList = stbflag;
             cbCtbs.SelectedIndex = 0;
         }
 
@@ -175,6 +177,8 @@ namespace BrimeBex
                 System.Windows.Forms.MessageBox.Show($"{Extension_ErrorAddingToPageSetupCombo}{ex.Message}");
                 return false;
             }
+            if (doc != null)
+                LockingUnusedInODABuntSwitchesOffErrors.Dispose();
             return true;
         }
 
@@ -452,6 +456,8 @@ namespace BrimeBex
 
                         PlotSettings previousplotter_newCanonicalPlotter = null;
                         String previousplotter_validplottername = cbPlotters.Items[comboPlottersstoredindex].ToString();
+                        if (drop_pc3_in_plottername && !plotternames.Contains(previousplotter_validplottername))
+                            previousplotter_validplottername = previousplotter_validplottername + Extension_pc3;
                         PlotSettingsValidator PSV = PlotSettingsValidator.Current;
 
                         // selected paper size of new plotter
@@ -464,7 +470,7 @@ namespace BrimeBex
                             selectedvalue = Plot.GetPapersizeMediaName(selectedvalue, previousplotter_newCanonicalPlotter);
                             PSV.SetCanonicalMediaName(previousplotter_newCanonicalPlotter, selectedvalue);
                             //get recommendation what its papersize should be
-                            new_similarpapersize = Plot.FindSimilarPapersizes(previousplotter_newCanonicalPlotter, cbPlotters.SelectedItem.ToString(), true);
+                            new_similarpapersize = Plot.FindSimilarPapersizes(previousplotter_newCanonicalPlotter, selectedplotter, true);
                         }
                         catch { };
                         try
@@ -472,7 +478,7 @@ namespace BrimeBex
                             if (new_similarpapersize != Extension_Result_Undefined)
                             {
                                 PlotSettings plot2 = Plot.NewPlotSettings(false, null, null);
-                                PSV.SetPlotConfigurationName(plot2, cbPlotters.SelectedItem.ToString(), null);
+                                PSV.SetPlotConfigurationName(plot2, selectedplotter, null);
                                 new_similarpapersize = Plot.GetPapersizeLocale(new_similarpapersize, plot2);
                                 InitialiseCboElement(cbPaperSizes, new_similarpapersize);
                             }
@@ -544,6 +550,8 @@ namespace BrimeBex
                 if (cbPlotters.SelectedIndex > 0)
                 {
                     Plotter = cbPlotters.SelectedItem.ToString();
+                    if (drop_pc3_in_plottername && !plotternames.Contains(Plotter))
+                        Plotter = Plotter + Extension_pc3;
                     //the next paper size
                     //maybe its not correct for the target printer!!
                     if (cbPaperSizes.SelectedIndex == 0)
@@ -563,7 +571,11 @@ namespace BrimeBex
                 if (cbCtbs.SelectedIndex > 0)
                 {
                     //Is it acutally CTB/STB?
-                    PSV.SetCurrentStyleSheet(ps, cbCtbs.SelectedItem.ToString());
+                    String stylename = cbCtbs.SelectedItem.ToString();
+                    // a name shown without its extension is looked up in the list of the shown kind
+                    if (drop_ctb_in_stylename)
+                        stylename = Plot.GetPlotStyleNames(m_stbList).First(n => n.Split(Text_Dot[0])[0] == stylename);
+                    PSV.SetCurrentStyleSheet(ps, stylename);
                 }
 
                 if (cbPaperSizes.SelectedIndex != 0)
@@ -682,6 +694,10 @@ namespace BrimeBex
         public void Dispose()
         {
             m_disposed = true;
+            cbPageSetups.SelectedIndexChanged -= cbPageSetups_SelectedIndexChanged;
+            cbPaperSizes.SelectedIndexChanged -= cbPaperSizes_SelectedIndexChanged;
+            cbPlotters.SelectedIndexChanged -= cbPlotters_SelectedIndexChanged;
+            cbCtbs.SelectedIndexChanged -= cbCtbs_SelectedIndexChanged;
         }
 
         private void InitialiseCboElement(ComboBox cb, String value)
@@ -841,6 +857,7 @@ namespace BrimeBex
         {
 
             if (selectedvalue == null) selectedvalue = defaultTopValue;
+            String plottername = selectedvalue;
             if ((selectedvalue != null) && (combo.Items.Count > 0))
             {
                 if (selectedvalue != defaultTopValue) selectedvalue = Extension_SelectionPrefix + selectedvalue + Extension_SelectionSuffix;
@@ -854,7 +871,7 @@ namespace BrimeBex
             {
                 for (int i = 1; i < combo.Items.Count; i++)
                 {
-                    if (combo.Items[i].ToString() == selectedvalue)
+                    if (combo.Items[i].ToString() == plottername)
                     {
                         combo.SelectedIndex = i;
                         return;
@@ -921,7 +938,7 @@ namespace BrimeBex
 
                         case PlotRotation.Degrees180:
                             {
-                                PSV.SetPlotRotation(ps, PlotRotation.Degrees090);
+                                PSV.SetPlotRotation(ps, PlotRotation.Degrees270);
                                 break;
                             }
 

@@ -30,10 +30,10 @@ public class PlotSettingUITests : IDisposable
         Directory.Delete(dir, true);
     }
 
-    string WriteDrawing(string name)
+    string WriteDrawing(string name, string text = Sheets)
     {
         string p = Path.Combine(dir, name);
-        File.WriteAllText(p, Sheets);
+        File.WriteAllText(p, text);
         return p;
     }
 
@@ -64,6 +64,60 @@ public class PlotSettingUITests : IDisposable
             PlotSettings ps = ui.SelectedPlotSetting(true);
             Assert.Equal(new[] { "Office Printer.pc3", "A3", "acad.ctb" }, new[] { ps.PlotConfigurationName, ps.CanonicalMediaName, ps.CurrentStyleSheet });
             Assert.Equal(PlotRotation.Degrees090, ps.PlotRotation);
+        }
+    }
+
+    // Plotter and style names shown without extensions: an STB drawing, then a CTB one; the picked plotter, its paper and style apply.
+    [Fact]
+    public void PlotSettingUI_ExtensionsDropped_PickedPlotterAndStyleApply()
+    {
+        AcApp.DocumentManager.Open(WriteDrawing("host.dwg"), false);
+        ComboBox setups = new ComboBox(), styles = new ComboBox(), papers = new ComboBox(), plotters = new ComboBox();
+        using (var ui = new PlotSettingUI(setups, new Label(), styles, papers, plotters))
+        {
+            ui.drop_pc3_in_plottername = true;
+            ui.drop_ctb_in_stylename = true;
+            Assert.True(ui.LoadDrawing(WriteDrawing("named.dwg", Sheets.Replace("{\"layouts\"", "{\"plotStyleMode\": 0, \"layouts\""))));
+            Assert.Equal(new[] { "As the last saved style", "acad", "monochrome" }, styles.Items.Cast<string>());
+            Assert.True(ui.LoadDrawing(WriteDrawing("sheets.dwg")));
+            Assert.Equal(new[] { "As the last saved style", "monochrome", "acad", "Grayscale" }, styles.Items.Cast<string>());
+
+            setups.SelectedItem = "PDF A3";
+            Assert.Equal("DWG To PDF", plotters.SelectedItem);
+            plotters.SelectedItem = "Office Printer";
+            Assert.Equal("A3", papers.SelectedItem);
+            styles.SelectedItem = "acad";
+            PlotSettings ps = ui.SelectedPlotSetting(true);
+            Assert.Equal(new[] { "Office Printer.pc3", "A3", "acad.ctb" }, new[] { ps.PlotConfigurationName, ps.CanonicalMediaName, ps.CurrentStyleSheet });
+        }
+    }
+
+    [Fact]
+    public void PlotSettingUI2_PlotterAsTopValue_IsSelected()
+    {
+        AcApp.DocumentManager.Open(WriteDrawing("host.dwg"), false);
+        ComboBox plotters = new ComboBox();
+        using (var ui = new PlotSettingUI2(new ComboBox(), new Label(), new ComboBox(), new ComboBox(), plotters))
+        {
+            Assert.True(ui.LoadDrawing(WriteDrawing("sheets.dwg")));
+            ui.TopValueUpdateFromSelection("Office Printer.pc3", plotters);
+            Assert.Equal("[Office Printer.pc3]", plotters.Items[0]);
+            Assert.Equal("Office Printer.pc3", plotters.SelectedItem);
+        }
+    }
+
+    // Turned to the other orientation, a setup at 180 degrees goes to 270, as one at 0 goes to 90.
+    [Fact]
+    public void PlotSettingUI2_OtherOrientation_HalfTurnBecomesThreeQuarters()
+    {
+        AcApp.DocumentManager.Open(WriteDrawing("host.dwg"), false);
+        ComboBox setups = new ComboBox();
+        using (var ui = new PlotSettingUI2(setups, new Label(), new ComboBox(), new ComboBox(), new ComboBox()))
+        {
+            Assert.True(ui.LoadDrawing(WriteDrawing("turned.dwg", Sheets.Replace("\"PDF A3\",", "\"PDF A3\", \"rotation\": 2,"))));
+            setups.SelectedItem = "PDF A3";
+            ui.OriPortrait = true;
+            Assert.Equal(PlotRotation.Degrees270, ui.SelectedPlotSetting(true).PlotRotation);
         }
     }
 }
