@@ -39,7 +39,7 @@ Public Module Plot
         Return FileList.ToArray
     End Function
     Public Function PlotIsInProcess() As Boolean
-        Return PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting
+        Return PlotFactory.ProcessPlotState <> ProcessPlotState.NotPlotting
     End Function
     Public Function GetPlotSettings(ByVal db As Database,
                                     Optional ByVal nolayouts As Boolean = False,
@@ -66,9 +66,9 @@ Public Module Plot
         Try
             For Each Entry In CType(tran.GetObject(Cdrwg.Database.PlotSettingsDictionaryId, OpenMode.ForRead), DBDictionary)
                 PlotSet = tran.GetObject(Entry.Value, OpenMode.ForRead)
-                ' With nocopy, the returned objects are the ones opened in tran. When tran was
-                ' created here, it is disposed before returning.
-                If nocopy = True Then
+                ' With nocopy, the returned objects are the ones opened in the caller's tran. A tran
+                ' created here is disposed before returning, so copies are returned then.
+                If nocopy = True AndAlso CopyBool = False Then
                     CopySet = PlotSet
                 Else
                     CopySet = New PlotSettings(PlotSet.ModelType)
@@ -85,7 +85,7 @@ Public Module Plot
             If nolayouts = False Then
                 For Each Entry In Cdrwg.Layouts(OpenMode.ForRead)
                     Layout = tran.GetObject(Entry.Value, OpenMode.ForRead)
-                    If nocopy = True Then
+                    If nocopy = True AndAlso CopyBool = False Then
                         PlotSet = Layout
                     Else
                         PlotSet = New PlotSettings(Layout.ModelType)
@@ -102,6 +102,7 @@ Public Module Plot
                 Next
             End If
         Catch
+            Throw
         Finally
             If CopyBool = True Then tran.Dispose()
         End Try
@@ -240,7 +241,7 @@ Public Module Plot
             Next
             Return result
         Catch
-            Return Nothing
+            Throw
         End Try
     End Function
     Public Function GetPapersizes(ByVal ps As PlotSettings,
@@ -388,7 +389,12 @@ Public Module Plot
             psCopy = Plot.NewPlotSettings(layo_mt, Nothing, ps.PlotConfigurationName)
             ps = Plot.ClonePlotsetting(ps, psCopy, False, True)
         End If
-        pi = Plot_GetPlotInfo(ps, cTrani, Nothing, PlotResultsColl)
+        Try
+            pi = Plot_GetPlotInfo(ps, cTrani, Nothing, PlotResultsColl)
+        Catch
+            If cTran = Nothing Then cTrani.Dispose()
+            Throw
+        End Try
         Dim piconf As PlotConfig = pi.ValidatedConfig
         ' If validation fails, one retry is made with the window area and plot type also copied.
         ' The retry's messages are not collected.
@@ -496,6 +502,7 @@ Public Module Plot
             Dim ddir As String = IO.Path.GetDirectoryName(outputfilePath)
             If IO.Directory.Exists(ddir) = False Then
                 PlotResultsColl.Add(StringTable.CachedText23() & ddir)
+                pi.Dispose()
                 Return False
             End If
             ' This needs pi from IsPlotToFile above, and it may append an extension to
@@ -505,6 +512,7 @@ Public Module Plot
             ' This check leaves an empty file behind when none existed.
             If FileIsNotForWrite(outputfilePath) Then
                 PlotResultsColl.Add(StringTable.CachedText25())
+                pi.Dispose()
                 Return False
             End If
         Else
@@ -514,6 +522,7 @@ Public Module Plot
         If PlotIsNotBusy() = False Then
             PlotResultsColl.Add(StringTable.CachedText26())
             PlotResultsColl.Add(StringTable.CachedText27())
+            pi.Dispose()
             Return False
         End If
         ' The state is checked again after waiting, because another plot may have started in the
@@ -521,20 +530,31 @@ Public Module Plot
         If PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting Then
             Using engine As PlotEngine = PlotFactory.CreatePublishEngine()
                 If hidden = True Then
-                    ' The hidden path shows no dialog. Errors while generating graphics are
-                    ' swallowed, so it reports success unless the output file ends up empty.
+                    ' The hidden path shows no dialog. An error while generating graphics is
+                    ' reported as in the dialog path, the page and document are still ended, and
+                    ' the plot fails.
                     engine.BeginPlot(Nothing, Nothing)
                     engine.BeginDocument(pi, Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase.Filename, Nothing, copies, isFile, outputfilePath)
                     Dim page As New PlotPageInfo
                     engine.BeginPage(page, pi, True, Nothing)
+                    Dim CloseEngine As Boolean = False
                     Try
                         engine.BeginGenerateGraphics(Nothing)
                         engine.EndGenerateGraphics(Nothing)
+                    Catch E As System.Exception
+                        PlotResultsColl.Add(StringTable.CachedText33() & E.Message & StringTable.CachedText34())
+                        CloseEngine = True
+                    End Try
+                    Try
                         engine.EndPage(Nothing)
                         engine.EndDocument(Nothing)
                     Catch
                     End Try
                     engine.EndPlot(Nothing)
+                    If CloseEngine = True Then
+                        pi.Dispose()
+                        Return False
+                    End If
                 Else
                     Using CPD As New PlotProgressDialog(False, 1, True)
                         CPD.PlotMsgString(PlotMessageIndex.DialogTitle) = StringTable.CachedText28()
@@ -585,7 +605,10 @@ Public Module Plot
                             CPD.OnEndPlot()
 
                         End Try
-                        If CloseEngine = True Then Return False
+                        If CloseEngine = True Then
+                            pi.Dispose()
+                            Return False
+                        End If
                     End Using
                 End If
             End Using
@@ -610,7 +633,7 @@ Public Module Plot
     Private Function RunPlot_CorrectAltPapersize(ByVal ps As PlotSettings) As Boolean
         Dim pstyvali As PlotSettingsValidator = PlotSettingsValidator.Current
         Dim Altsize As String = Plot.FindSimilarPapersizes(ps, ps.PlotConfigurationName, True)
-        If Altsize = StringTable.CachedText15() Then Return False
+        If Altsize Is Nothing OrElse Altsize = StringTable.CachedText15() Then Return False
         ' The media is changed only when a different one was found.
         If Altsize <> ps.CanonicalMediaName Then
             pstyvali.SetCanonicalMediaName(ps, Altsize)
@@ -757,8 +780,8 @@ Public Module Plot
             ' Compares the landscape state of the new sheet with that of the old one. When the two
             ' differ, the rotation moves by one step (0 to 90, 180 to 270, 90 to 0, 270 to 180) so
             ' the drawing keeps its direction on the turned sheet.
-            If ps.PlotPaperSize.X > ps.PlotPaperSize.Y <>
-                                           oldPapersize.X > oldPapersize.Y Then
+            If (ps.PlotPaperSize.X > ps.PlotPaperSize.Y) <>
+                                           (oldPapersize.X > oldPapersize.Y) Then
                 If ps.PlotRotation = PlotRotation.Degrees000 OrElse ps.PlotRotation = PlotRotation.Degrees180 Then
                     PlotSetValida.SetPlotRotation(ps, CType(ps.PlotRotation + 1, Teigha.DatabaseServices.PlotRotation))
                 Else

@@ -12,6 +12,7 @@ Public Class PlotSettingUI
     Public cbPlotters As ComboBox
     Dim prevPlotterSelectedIndex As Integer
     Public cbCtbs As ComboBox
+    Dim ctbsStbFlag As Boolean
     Public cbPaperSizes As ComboBox
     Public mPlots As List(Of PlotSettings)
     Public plotternames As StringCollection
@@ -80,10 +81,11 @@ Public Class PlotSettingUI
 
     'Setup Ctbs depending if Stb style or not
     Public Sub SetSTB_CTB(ByVal stbflag As Boolean)
-        ' Item 0 is the placeholder, so item 1 is the first real style. Its suffix shows which
-        ' kind of list is loaded. With fewer than two items the list is always rebuilt.
+        ' Item 0 is the placeholder, so with two items or more a style list is loaded, of the kind
+        ' ctbsStbFlag records (the names shown may have lost their suffix). With fewer than two
+        ' items the list is always rebuilt.
         If cbCtbs.Items.Count >= 2 Then
-            If cbCtbs.Items(1).ToString.ToLower.EndsWith(StringTable.CachedText45()) = stbflag Then
+            If ctbsStbFlag = stbflag Then
                 'style type unchanged so exit sub
                 Exit Sub
             End If
@@ -101,6 +103,7 @@ Public Class PlotSettingUI
                 End If
             End If
         Next
+        ctbsStbFlag = stbflag
         ' Index 0 is the placeholder, so ApplyAlts leaves the style sheet unchanged until the user
         ' picks one.
         cbCtbs.SelectedIndex = 0
@@ -138,6 +141,7 @@ Public Class PlotSettingUI
                 MessageBox.Show(StringTable.CachedText51() & ex.Message)
                 Return False
             End Try
+            If newDocument IsNot Nothing Then LockDoc.Dispose()
         End If
         Return True
     End Function
@@ -372,6 +376,7 @@ Public Class PlotSettingUI
                     oldps = Nothing
                     newps = Nothing
                     Dim newPCName As String = cbPlotters.Items(prevPlotterSelectedIndex).ToString
+                    If drop_pc3_in_plottername AndAlso Not plotternames.Contains(newPCName) Then newPCName &= StringTable.CachedText56()
                     Dim brxpsv = PlotSettingsValidator.Current
                     Dim nmltd As String = StringTable.CachedText15()
 
@@ -381,13 +386,13 @@ Public Class PlotSettingUI
                         oldps = Plot.NewPlotSettings(False, Nothing, newPCName)
                         oldPapersize = Plot.GetPapersizeMediaName(oldPapersize, oldps) 'to find canonical name
                         brxpsv.SetCanonicalMediaName(oldps, oldPapersize) 'to change settings
-                        nmltd = Plot.FindSimilarPapersizes(oldps, cbPlotters.SelectedItem.ToString, True)
+                        nmltd = Plot.FindSimilarPapersizes(oldps, currPlotter, True)
                     Catch
                     End Try
                     Try
                         If nmltd <> StringTable.CachedText15() Then
                             newps = Plot.NewPlotSettings(False, Nothing, Nothing)
-                            brxpsv.SetPlotConfigurationName(newps, cbPlotters.SelectedItem.ToString, Nothing)
+                            brxpsv.SetPlotConfigurationName(newps, currPlotter, Nothing)
                             nmltd = Plot.GetPapersizeLocale(nmltd, newps)
                             SelectComboEntry(cbPaperSizes, nmltd)
                         End If
@@ -449,6 +454,7 @@ Public Class PlotSettingUI
             ' paper chosen gets the size most similar to the current one.
             If cbPlotters.SelectedIndex > 0 Then
                 plotter = cbPlotters.SelectedItem.ToString
+                If drop_pc3_in_plottername AndAlso Not plotternames.Contains(plotter) Then plotter &= StringTable.CachedText56()
                 If cbPaperSizes.SelectedIndex = 0 Then
                     papersize = Plot.FindSimilarPapersizes(ps, plotter, True)
                     PSV.SetPlotConfigurationName(ps, plotter, papersize)
@@ -461,7 +467,10 @@ Public Class PlotSettingUI
                 End If
             End If
             If cbCtbs.SelectedIndex > 0 Then
-                PSV.SetCurrentStyleSheet(ps, cbCtbs.SelectedItem.ToString)
+                Dim styleName As String = cbCtbs.SelectedItem.ToString
+                ' A name shown without its suffix is looked up in the list of the shown kind.
+                If drop_ctb_in_stylename Then styleName = Plot.GetPlotStyleNames(ctbsStbFlag).First(Function(n) n.Split(CChar(StringTable.CachedText46()))(0) = styleName)
+                PSV.SetCurrentStyleSheet(ps, styleName)
             End If
             If cbPaperSizes.SelectedIndex <> 0 Then
                 papersize = cbPaperSizes.SelectedItem.ToString
@@ -558,11 +567,15 @@ Public Class PlotSettingUI
 
 
     ''' <summary>
-    ''' This only sets the flag checked by LoadDrawing, LoadDatabase and ApplyAlts. Event handlers
-    ''' stay attached.
+    ''' Sets the flag checked by LoadDrawing, LoadDatabase and ApplyAlts, and detaches the change
+    ''' handlers from the combos.
     ''' </summary>
     Public Sub Dispose() Implements System.IDisposable.Dispose
         disposedValue = True
+        RemoveHandler cbPageSetups.SelectedIndexChanged, AddressOf cbPageSetups_SelectedIndexChanged
+        RemoveHandler cbPaperSizes.SelectedIndexChanged, AddressOf cbPaperSizes_SelectedIndexChanged
+        RemoveHandler cbPlotters.SelectedIndexChanged, AddressOf cbPlotters_SelectedIndexChanged
+        RemoveHandler cbCtbs.SelectedIndexChanged, AddressOf cbCtbs_SelectedIndexChanged
     End Sub
 
     Private Sub SelectComboEntry(ByVal combo As ComboBox, ByVal text As String)
@@ -692,6 +705,7 @@ Public Class PlotSettingUI2
         If selectedvalue Is Nothing Then
             selectedvalue = defaultTopValue
         End If
+        Dim plottername As String = selectedvalue
         If selectedvalue IsNot Nothing AndAlso combo.Items.Count > 0 Then
             If selectedvalue <> defaultTopValue Then
                 selectedvalue = StringTable.CachedText04() & selectedvalue & StringTable.CachedText05()
@@ -702,7 +716,7 @@ Public Class PlotSettingUI2
         End If
         If combo Is cbPlotters AndAlso selectedvalue IsNot Nothing AndAlso combo.Items.Count > 0 Then
             For i As Integer = 1 To combo.Items.Count - 1
-                If combo.Items(i).ToString = selectedvalue Then
+                If combo.Items(i).ToString = plottername Then
                     combo.SelectedIndex = i
                     Exit Sub
                 End If
@@ -747,7 +761,7 @@ Public Class PlotSettingUI2
                     Case PlotRotation.Degrees090
                         PSV.SetPlotRotation(ps, PlotRotation.Degrees000)
                     Case PlotRotation.Degrees180
-                        PSV.SetPlotRotation(ps, PlotRotation.Degrees090)
+                        PSV.SetPlotRotation(ps, PlotRotation.Degrees270)
                     Case PlotRotation.Degrees270
                         PSV.SetPlotRotation(ps, PlotRotation.Degrees180)
                 End Select

@@ -49,9 +49,9 @@ Public Module StringTable
     Public ReadOnly Property CachedText42 As String = "CachedText42"
     Public ReadOnly Property CachedText43 As String = "CachedText43"
     Public ReadOnly Property CachedText44 As String = "CachedText44"
-    ' = ".stb": same suffix in lower case, ToLower.EndsWith, PlotSettingUI.vb:86
-    Public ReadOnly Property CachedText45 As String = ".stb"
-    Public ReadOnly Property CachedText46 As String = "CachedText46"
+    Public ReadOnly Property CachedText45 As String = "CachedText45"
+    ' = ".": where the style names are cut, as 006's literal at the same place (006 PlotSettingUI.vb:86-87, 316-317)
+    Public ReadOnly Property CachedText46 As String = "."
     Public ReadOnly Property CachedText47 As String = "CachedText47"
     Public ReadOnly Property CachedText48 As String = "CachedText48"
     Public ReadOnly Property CachedText49 As String = "CachedText49"
@@ -63,7 +63,8 @@ Public Module StringTable
     Public ReadOnly Property CachedText53 As String = "-----"
     Public ReadOnly Property CachedText54 As String = "CachedText54"
     Public ReadOnly Property CachedText55 As String = "CachedText55"
-    Public ReadOnly Property CachedText56 As String = "CachedText56"
+    ' = ".pc3": the plotter suffix cut (Length - 4) and added back, as 006's literal at the same place (006 PlotSettingUI.vb:273, 360, 663)
+    Public ReadOnly Property CachedText56 As String = ".pc3"
     Public ReadOnly Property CachedText57 As String = "CachedText57"
     Public ReadOnly Property CachedText58 As String = "CachedText58"
     Public ReadOnly Property CachedText59 As String = "CachedText59"
