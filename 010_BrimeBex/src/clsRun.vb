@@ -187,7 +187,7 @@ Public Class clsRun
                     pRunDwg_Open(dwg)
 
                     doc = ThisDocument()
-                    doc.SendStringToExecute($"(load ""{Parent.lispfilepath}"") ", True, False, True)
+                    If sheets IsNot Nothing Then doc.SendStringToExecute($"(load ""{Parent.lispfilepath}"") ", True, False, True)
                     doneloadlisp = True
                 Else
                     Try
@@ -292,8 +292,9 @@ Public Class clsRun
             Catch ex As Exception
                 mLogDwg.AddContent("Error: " & ex.Message, False)
                 errCount += 1
-                ' When the open fails, the error is counted and the active document is left
-                ' unchanged.
+                ' When the open fails, the error is counted, the active document is left
+                ' unchanged, and no sheet list is kept, so nothing is loaded or plotted.
+                sheets = Nothing
                 Exit Sub
             End Try
 
@@ -311,6 +312,7 @@ Public Class clsRun
     ''' committed after the last sheet.
     ''' </summary>
     Private Sub pRunDwg(dwg As KeyValuePair(Of String, List(Of Object)))
+        If sheets Is Nothing Then Exit Sub
         Try
             Dim doc As Document = ThisDocument()
             Using dl As DocumentLock = doc.LockDocument()
@@ -704,7 +706,7 @@ Public Class clsRun
                             For Each pdff In pdffiles
                                 mLogDwg.AddContent(">> " & pdff, False)
                             Next
-                            CombinePDFFiles(dest, pdffiles, True)
+                            If CombinePDFFiles(dest, pdffiles, True) = False Then errCount += 1
                         End If
                     End If
                 Catch ex As Exception
@@ -742,12 +744,13 @@ Public Class clsRun
     End Sub
     ''' <summary>
     ''' Appends all pages of each existing source in list order and adds one bookmark per page. Any
-    ''' failure outside the per-file handlers, including the save, returns False.
+    ''' failure outside the per-file handlers, including the save, is logged and returns False.
     ''' </summary>
     Public Function CombinePDFFiles(ByVal targetPDF As String, ByVal sourcePDFFiles As List(Of String), Optional ByVal deleteSourceFiles As Boolean = True) As Boolean
         Try
             Dim outputDocument As New PdfDocument
             Dim BookmarkList As New List(Of String)
+            Dim mergedFiles As New List(Of String)
             Using outputDocument
                 For Each fpdf In sourcePDFFiles
                     If File.Exists(fpdf) Then
@@ -772,16 +775,10 @@ Public Class clsRun
                                         BookmarkList.Add(bookmarkName)
                                     Next
                                 End Using
+                                If fpdf.ToLower <> targetPDF.ToLower Then mergedFiles.Add(fpdf)
                             Catch ex As Exception
                                 mLogDwg.AddContent("Can't add pdf pages to target document: " & fpdf & " >>> " & ex.Message, False)
                             End Try
-                            If deleteSourceFiles Then
-                                Try
-                                    System.IO.File.Delete(fpdf)
-                                Catch ex As Exception
-                                    mLogDwg.AddContent("Can't delete pdf file: " & fpdf & " >>> " & ex.Message, False)
-                                End Try
-                            End If
                         End If
                     Else
                         mLogDwg.AddContent("File not found: " & fpdf, False)
@@ -792,8 +789,20 @@ Public Class clsRun
 
                 outputDocument.Save(targetPDF)
             End Using
+            ' Only sources whose pages were all added are deleted, none that is the merged file
+            ' itself, and only once the merged file is saved.
+            If deleteSourceFiles Then
+                For Each fpdf In mergedFiles
+                    Try
+                        System.IO.File.Delete(fpdf)
+                    Catch ex As Exception
+                        mLogDwg.AddContent("Can't delete pdf file: " & fpdf & " >>> " & ex.Message, False)
+                    End Try
+                Next
+            End If
             Return True
         Catch ex As Exception
+            mLogDwg.AddContent("Can't save pdf: " & targetPDF & " >>> " & ex.Message, False)
             Return False
         End Try
     End Function

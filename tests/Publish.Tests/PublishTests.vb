@@ -227,6 +227,44 @@ Public Class PublishTests
         Assert.Contains(logged, text)
     End Sub
 
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)> ' with a LISP file: nothing is loaded into the drawing that stays active
+    Public Sub ADrawingThatFailsToOpenPlotsNothingAndTheActiveDrawingStaysOpen(lisp As Boolean)
+        Start(DwgA)
+        Dim gone = Path.Combine(Dir, "gone" & Tag & ".dwg")
+        File.Copy(DwgA, gone) ' A's layouts
+        Add(gone)
+        UI(Sub() C("tsmExpandAll").PerformClick())
+        File.Delete(gone)
+        Publish(Sub()
+                    C("pAddOutputFolder", Out)
+                    If lisp Then GetType(frmDSTPublish).GetField("mLispFilePath", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, Path.Combine(Dir, "prep.lsp"))
+                End Sub, "gone" & Tag)
+        WaitFor(Function() md_Commands.async_clsRun Is Nothing)
+        Assert.Empty(Files())
+        Assert.Contains("gone.dwg [1 error(s) occured.]", Log().Replace(Tag, ""))
+        Assert.DoesNotContain("(load ", Output.ToString())
+        Assert.Equal({DwgA}, Acad.DocumentManager.Select(Function(d) d.Name))
+    End Sub
+
+    <Fact>
+    Public Sub AMergedFileThatCantBeSavedKeepsTheSheetsAndIsLoggedAsAnError()
+        Start(DwgA)
+        Add(DwgA)
+        Directory.CreateDirectory(Path.Combine(Out, "All.pdf")) ' a folder in the merged file's place
+        Publish(Sub()
+                    C("pAddOutputFolder", Out)
+                    C("chMergePDF").Checked = True
+                    C("opAllInOne").Checked = True
+                    C("txAllInOneFileName").Text = "All"
+                End Sub, "A")
+        Assert.Equal({"out/A-101.PDF", "out/A-102.PDF"}, Files())
+        Dim text = Log()
+        Assert.Contains("Merging PDF files [Error]", text)
+        Assert.Contains("Can't save pdf: " & Path.Combine(Out, "All.pdf"), text)
+    End Sub
+
     <Fact>
     Public Sub InTheBackgroundJobADsdSheetGroupedBySheetSetGetsAPdfMergeTarget()
         Start(DwgA)
