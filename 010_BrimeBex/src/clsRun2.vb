@@ -108,9 +108,9 @@ quit:
         appfile = Replace(appfile, "\", "/")
 
         s = "secureload 0" & vbCrLf
-        s = "logfileon" & vbCrLf
+        s += "logfileon" & vbCrLf
         s = s & String.Format("(command ""._netload"" ""{0}"")", appfile) & vbCrLf
-        s += "accoreFENROTORBatchPublish" & vbCrLf
+        s += "accoreJTBBATCHPUBLISH" & vbCrLf
         s += "(getkword)" & vbCrLf
 
         Dim fp = IO.Path.Combine(clsRun2Core.GetAppFolderPath(), "script.scr")
@@ -120,12 +120,13 @@ quit:
 
 
         Try
-            Dim p As Process = Process.Start(psi)
-            ' Blocks until the console exits, so the JSON file is complete before Run reads
-            ' it.
-            p.WaitForExit()
+            Using p As Process = Process.Start(psi)
+                ' Blocks until the console exits, so the JSON file is complete before Run reads
+                ' it.
+                p.WaitForExit()
+            End Using
         Catch ex As Exception
-
+            Throw New Exception("Can't run accoreconsole: " & ex.Message)
         End Try
 
     End Sub

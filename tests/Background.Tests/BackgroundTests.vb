@@ -140,6 +140,18 @@ Public Class BackgroundTests
     End Sub
 
     <Fact>
+    Public Sub ConsoleRunOfADrawing_ScriptSetsSecureLoadNetloadsTheEngineAndRunsItsCommand()
+        Dim a = Dwg("A")
+        Dim job As New clsRun2Core With {.drawingpath = a, .sheets = New List(Of plotSheet)}
+        job.Save2File(AppFile("input.json"))
+        Environment.SetEnvironmentVariable("TMPDIR", mDir) ' where the console's text window log goes
+        GetType(clsRun2).GetMethod("pRunDwg", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New clsRun2, {a, Path.Combine(Bin, "accoreconsole.exe")})
+        Assert.Equal({"secureload 0", "logfileon", "(command ""._netload"" """ & Path.Combine(Bin, "FENROTOR Batch Publish 0.dll") & """)", "accoreJTBBATCHPUBLISH", "(getkword)"},
+                     File.ReadAllLines(AppFile("script.scr")))
+        Assert.True(CType(clsRun2Core.FromFile(AppFile("input.json")), clsRun2Core).done) ' the engine's command answered the job
+    End Sub
+
+    <Fact>
     Public Sub BackgroundPublish_WhileTheLockExists_IsRefusedWithAMessage()
         File.WriteAllText(AppFile("backgroundprocess.json"), "[]")
         StartAndCheckAll(Dwg("A"), Dwg("B"))
