@@ -62,8 +62,8 @@ Partial Public Class frmDSTPublish
 
             ' pOutputPath returns either a folder path or a marker: "1" means the folder of
             ' the first checked drawing, "2" means each drawing's own folder, "No Doc" means
-            ' no drawing is open, and "" means the current drawing's folder. Only real paths
-            ' are checked for existence below.
+            ' no drawing is open, and "" means the current drawing hasn't been saved. Only real
+            ' paths are checked for existence below.
             outfolderpath = pOutputPath()
             If outfolderpath <> "1" AndAlso outfolderpath <> "2" Then
                 If outfolderpath = "No Doc" Then
@@ -227,9 +227,11 @@ Partial Public Class frmDSTPublish
                         Dim p As New ProcessStartInfo(FullExternalAppName, "") With {.UseShellExecute = False, .WindowStyle = ProcessWindowStyle.Normal}
                         Process.Start(p)
                     Catch ex As Exception
+                        File.Delete(inputjson_all_filepath)
                         Commons.MessageBoxShow("Unhandled error ocurs: " & ex.Message)
                     End Try
                 Else
+                    File.Delete(inputjson_all_filepath)
                     Commons.MessageBoxShow("File not found: " & FullExternalAppName & Environment.NewLine &
                       "Please check the installation of the app.")
                 End If
@@ -276,6 +278,8 @@ Partial Public Class frmDSTPublish
                 End If
 
                 timer = New Timers.Timer
+                ' The tick runs on the form's thread, like this handler.
+                timer.SynchronizingObject = Me
                 AddHandler timer.Elapsed, AddressOf txFormula_Validated_TimerTicked
                 timer.Start()
                 ' Setting Interval on a running Timers.Timer restarts its count, so the first

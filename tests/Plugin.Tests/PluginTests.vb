@@ -153,7 +153,11 @@ Public Class PluginTests
                Assert.Equal({"A - A-101", "A - A-102"}, Node("A").Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                Assert.Equal("A - A-101", Node("Set", "Arch", "A - A-101").Text)
                Assert.True(AllNodes().All(Function(n) n.ForeColor <> Drawing.Color.Red))
+           End Sub)
+        UI(Sub()
                f.txFormula.Text = "[NUMBER]" ' typing re-previews after a pause
+               Threading.Thread.Sleep(1500)
+               Assert.NotNull(C("timer")) ' its tick waits for the form's thread, busy here
            End Sub)
         WaitFor(Function() UI(Function() Node("A").Nodes(0).Text) = "A-101")
         UI(Sub()
