@@ -255,8 +255,8 @@ Public Module Plot
             Next
             Return ll
         Catch
-            ' Any failure returns Nothing rather than an empty list.
-            Return Nothing
+            ' A failure is passed on, so the caller shows its cause.
+            Throw
         End Try
 
     End Function
@@ -555,8 +555,9 @@ Public Module Plot
         If PlotFactory.ProcessPlotState = ProcessPlotState.NotPlotting Then
             Using plotEng As PlotEngine = PlotFactory.CreatePublishEngine
                 If hidden Then
-                    ' The hidden path shows no progress dialog. An error in the page sequence is
-                    ' recorded and the plot fails, as on the path with the dialog.
+                    ' The hidden path shows no progress dialog. An error while generating graphics is
+                    ' recorded, the page and document are still ended, and the plot fails, as on the
+                    ' path with the dialog.
                     plotEng.BeginPlot(Nothing, Nothing)
                     plotEng.BeginDocument(p_info, HostApplicationServices.WorkingDatabase.Filename, Nothing, copies, bmediaFound, outputfilePath)
                     Dim pageInfo As New PlotPageInfo
@@ -565,11 +566,14 @@ Public Module Plot
                     Try
                         plotEng.BeginGenerateGraphics(Nothing)
                         plotEng.EndGenerateGraphics(Nothing)
-                        plotEng.EndPage(Nothing)
-                        plotEng.EndDocument(Nothing)
                     Catch ex As Exception
                         PlotResultsColl.Add("### An error has occured while ploting: " & ex.Message & " (see also 'LogFile.txt')")
                         docAbort = True
+                    End Try
+                    Try
+                        plotEng.EndPage(Nothing)
+                        plotEng.EndDocument(Nothing)
+                    Catch
                     End Try
                     plotEng.EndPlot(Nothing)
                     If docAbort Then p_info.Dispose() : Return False
