@@ -1,8 +1,8 @@
-' String table of part 001 (StringTables.StringTable). Each member returns its own name, except where the
-' project's own code fixes the value (comment names the line).
+' String table StringTables.StringTable. Each member returns its own name, except where the project's own
+' code fixes the value (the comment names the code that fixes it).
 Namespace Global.StringTables
 Public Module StringTable
-    ' = "": the empty name skipped before Substring(0, 1), DwgData.vb:504-505; strips the marker, DwgData.vb:235
+    ' = "": the empty name skipped before Substring(0, 1), DwgData.LoadAllBlockDef; strips the marker, DwgData.Load
     Public ReadOnly Property LookupString3 As String = ""
     Public ReadOnly Property LookupString4 As String = "LookupString4"
     Public ReadOnly Property LookupString5 As String = "LookupString5"
@@ -10,16 +10,16 @@ Public Module StringTable
     Public ReadOnly Property LookupString13 As String = "LookupString13"
     Public ReadOnly Property LookupString25 As String = "LookupString25"
     Public ReadOnly Property LookupString30 As String = "LookupString30"
-    ' = "*": the one-char wildcard of the Like pattern the first load applies (DwgData.vb:509), marker on a repeat load, DwgData.vb:233,265
+    ' = "*": the one-char wildcard of the Like pattern the first load applies (DwgData.LoadAllBlockDef), marker on a repeat load, DwgData.Load
     Public ReadOnly Property LookupString45 As String = "*"
     Public ReadOnly Property LookupString47 As String = "LookupString47"
-    ' = "(": layout wrapper stripped by 010 frmDSTPublish.2.vb:40,151
+    ' = "(": layout wrapper stripped by frmDSTPublish.DrawingFileGetCustomDrawingObjects and GetTitleBlockInLayout
     Public ReadOnly Property LookupString51 As String = "("
     Public ReadOnly Property LookupString86 As String = "LookupString86"
     Public ReadOnly Property LookupString87 As String = "LookupString87"
     Public ReadOnly Property LookupString88 As String = "LookupString88"
     Public ReadOnly Property LookupString89 As String = "LookupString89"
-    ' = ")": layout wrapper stripped by 010 frmDSTPublish.2.vb:40,151
+    ' = ")": layout wrapper stripped by frmDSTPublish.DrawingFileGetCustomDrawingObjects and GetTitleBlockInLayout
     Public ReadOnly Property LookupString90 As String = ")"
     Public ReadOnly Property LookupString91 As String = "LookupString91"
     Public ReadOnly Property LookupString92 As String = "LookupString92"
