@@ -575,7 +575,7 @@ Public Class DwgData
         If Me.errorOpen Then Exit Sub
         Dim doc As New UnlockLayer
         ' This is collected before ApplyBRef runs. Multileaders are never included.
-        Dim changedLoopBrefIds As List(Of ObjectId) = GetModifiedoops(ATTSYNC)
+        Dim changedLoopBrefIds As List(Of ObjectId) = GetModifiedBrefIds(ATTSYNC)
 
         'Load the temporary data only in those block references where the attributes have been modified.
         Dim t1 As Transaction = Commons1.NewTrans(mDwg)
@@ -630,7 +630,7 @@ Public Class DwgData
         End Using
         Return allBlocks
     End Function
-    Private Function GetModifiedoops(ByVal ATTSYNC As Boolean) As List(Of ObjectId)
+    Private Function GetModifiedBrefIds(ByVal ATTSYNC As Boolean) As List(Of ObjectId)
         Dim changedBrefIds As New List(Of ObjectId)
         Dim t1 As Transaction = Commons1.NewTrans(mDwg)
         Using t1
