@@ -573,7 +573,7 @@ Public Class DwgData
 
         Me.Open()
         If Me.errorOpen Then Exit Sub
-        Dim doc As New UnlockLayer
+        Dim unlockL As New UnlockLayer
         ' This is collected before ApplyBRef runs. Multileaders are never included.
         Dim changedLoopBrefIds As List(Of ObjectId) = GetModifiedBrefIds(ATTSYNC)
 
@@ -593,7 +593,7 @@ Public Class DwgData
                             Exit For
                         End Try
                         For Each br In block.BrefDatas
-                            ApplyBRef(br, ATTSYNC, AD, t1, doc)
+                            ApplyBRef(br, ATTSYNC, AD, t1, unlockL)
                         Next
                     Catch
                         LogEvent.Invoke(StringTable.LookupString118(), True)
@@ -601,7 +601,7 @@ Public Class DwgData
                 End If
             Next
             ' Restore runs before Commit, so it is part of the same transaction as the edits.
-            doc.Restore()
+            unlockL.Restore()
             t1.Commit()
         End Using
         ' With fixBlocks or ATTSYNC, every reference in the drawing that has erased attribute ids
@@ -823,7 +823,7 @@ Public Class DwgData
     End Sub
 
 
-    Private Sub ApplyBRef(brData As BrefData, ByVal ATTSYNC As Boolean, AD As AcadDrawing, t As Transaction, ByVal doc As UnlockLayer)
+    Private Sub ApplyBRef(brData As BrefData, ByVal ATTSYNC As Boolean, AD As AcadDrawing, t As Transaction, ByVal unlockL As UnlockLayer)
         Dim B As BdefData = brData.parent
         Dim attDatas As List(Of AttData)
         If ATTSYNC Then
@@ -868,7 +868,7 @@ Public Class DwgData
             If ATTSYNC Then
                 ' After syncing with the definition, the BrefData is rebuilt so that bdef.attDatas
                 ' lists the attributes the reference now has.
-                doc.Unlock(bref, t)
+                unlockL.Unlock(bref, t)
                 AcadAttributeCommons.AttributesSYNC(t.GetObject(AD.Blocks(OpenMode.ForRead)(bref.Name), OpenMode.ForWrite), bref, t, False)
                 bdef = New BrefData(B, New AcadBlockReference(bref, AD), True)
             End If
@@ -884,7 +884,7 @@ Public Class DwgData
                             If TypeOf att Is AttData_Ex_Double AndAlso CType(att, AttData_Ex_Double).IsAngular AndAlso Double.TryParse(att.Value, num) Then
                                 att.SetValue((num * Math.PI / 180).ToString, att.editedmtextcode)
                             End If
-                            att.Apply(signAttdat, AD, doc, acBlkRef)
+                            att.Apply(signAttdat, AD, unlockL, acBlkRef)
                             If att.IsPositionOrDynProp AndAlso BrefData.IsDynPropTag(att.tag) Then
                                 modifiedDynProp = True
                             End If
@@ -920,9 +920,9 @@ Public Class DwgData
                 Next
             End If
         ElseIf Not mldr Is Nothing Then
-            ' The leader's layer is unlocked before writing. Apply calls doc.Restore before
+            ' The leader's layer is unlocked before writing. Apply calls unlockL.Restore before
             ' committing.
-            doc.Unlock(mldr, t)
+            unlockL.Unlock(mldr, t)
             For Each att As AttData In attDatas
                 If att.IsModified Then
                     ' For multileaders att.handle is the handle of the attribute definition. The
