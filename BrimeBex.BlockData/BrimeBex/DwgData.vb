@@ -864,19 +864,19 @@ Public Class DwgData
         End If
         If Not bref Is Nothing Then
             Dim acBlkRef As New AcadBlockReference(bref, AD)
-            Dim bdef As New BrefData(B, acBlkRef, True)
+            Dim currentBrefData As New BrefData(B, acBlkRef, True)
             If ATTSYNC Then
-                ' After syncing with the definition, the BrefData is rebuilt so that bdef.attDatas
+                ' After syncing with the definition, the BrefData is rebuilt so that currentBrefData.attDatas
                 ' lists the attributes the reference now has.
                 unlockL.Unlock(bref, t)
                 AcadAttributeCommons.AttributesSYNC(t.GetObject(AD.Blocks(OpenMode.ForRead)(bref.Name), OpenMode.ForWrite), bref, t, False)
-                bdef = New BrefData(B, New AcadBlockReference(bref, AD), True)
+                currentBrefData = New BrefData(B, New AcadBlockReference(bref, AD), True)
             End If
             Dim modifiedDynProp As Boolean = False
             For Each att As AttData In attDatas
                 ' For a clone every attribute is applied, not only the edited ones.
                 If att.IsModified Or blockOfClonedData Then
-                    For Each signAttdat As AttData In bdef.attDatas
+                    For Each signAttdat As AttData In currentBrefData.attDatas
                         If signAttdat.TagFull = att.TagFull Then
                             Dim num As Double
                             ' Angular values are edited in degrees and written in radians, so 90
