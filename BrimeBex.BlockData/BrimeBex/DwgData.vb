@@ -377,16 +377,16 @@ Public Class DwgData
         LogEvent.Invoke(StringTable.LookupString107(), True)
     End Sub
     Private Sub AnalyzeMLtr(leader As MLeader, t As Transaction)
-        Dim prompts As New List(Of String)
-        Dim tags As New List(Of String)
+        Dim textstrings As New List(Of String)
+        Dim textcodestrings As New List(Of String)
         Dim blkId As ObjectId = ObjectId.Null
-        Dim ids As List(Of ObjectId) = AcadAttributeCommons.GetMLeaderAttributes(leader, t, blkId, prompts, tags)
+        Dim ids As List(Of ObjectId) = AcadAttributeCommons.GetMLeaderAttributes(leader, t, blkId, textstrings, textcodestrings)
         ' Leaders without block attributes are ignored.
         If Not ids Is Nothing AndAlso ids.Count > 0 Then
             Dim blkD As BlockTableRecord = TryCast(t.GetObject(blkId, OpenMode.ForRead), BlockTableRecord)
             ' The BdefData key is the leader's block name, which LoadAllBlockDef must already have
             ' added.
-            Dim bref As New BrefData(Me.BdefDataCollection(blkD.Name), leader, ids, prompts, t, tags)
+            Dim bref As New BrefData(Me.BdefDataCollection(blkD.Name), leader, ids, textstrings, t, textcodestrings)
             moMleaders.Add(bref)
         End If
     End Sub
