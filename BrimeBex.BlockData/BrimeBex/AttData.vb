@@ -234,7 +234,7 @@ Public Class AttData
       AcadAttributeCommons.SetTextForAttribute(att, val, tr, False)
       ' Reloading from the attribute clears the edit and sets mValue and mtextCode to what the
       ' drawing now holds. ChangeApplied then keeps those values.
-      Me.EvaluateFieldInFile(att, mDwg)
+      Me.LoadFromAttribute(att, mDwg)
 
       ChangeApplied()
       If mCell IsNot Nothing Then mCell.Value = Value
@@ -273,7 +273,7 @@ Public Class AttData
    ''' Fills value, code and flags from an AttributeReference. Field codes are read in a short
    ''' transaction that is aborted because it only reads.
    ''' </summary>
-   Private Sub EvaluateFieldInFile(attref As AttributeReference, mDwg As AcadDrawing)
+   Private Sub LoadFromAttribute(attref As AttributeReference, mDwg As AcadDrawing)
 
       If attref.IsMTextAttribute Then
          Me.isMultilines = True
@@ -346,7 +346,7 @@ Public Class AttData
       prompt = attdefprompt
 
       tag = attref.Tag ' Key, value
-      EvaluateFieldInFile(attref, mDwg)
+      LoadFromAttribute(attref, mDwg)
 
       If counttags > 1 Then tagsuffix = StringTable.LookupString89() & counttags.ToString & StringTable.LookupString90()
    End Sub
