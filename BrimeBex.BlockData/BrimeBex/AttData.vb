@@ -370,9 +370,5 @@ Public Class AttData
    End Sub
 #End Region
 
-   Private Function FileExists() As Boolean
-      Return parent.isLeader
-   End Function
-
 End Class
 End Namespace
