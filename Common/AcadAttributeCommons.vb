@@ -25,7 +25,7 @@ Public NotInheritable Class AcadAttributeCommons
     ''' The text shown for a value: format codes and grouping braces removed (stacked text as a/b,
     ''' line breaks \P kept); text without format codes is returned as it is.
     ''' </summary>
-    Public Shared Function A(ByVal s As String) As String
+    Public Shared Function TextStringWithoutFormat(ByVal s As String) As String
         If Not TextStringHasFormat(s) Then Return s
         s = StripCodes.Replace(s, Function(m) If(m.Groups(1).Success, m.Groups(1).Value.Replace("^"c, "/"c).Replace("#"c, "/"c), ""))
         s = Regex.Replace(s, "(?<!\\)[{}]", "")

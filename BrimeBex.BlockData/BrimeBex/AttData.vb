@@ -162,9 +162,9 @@ Public Class AttData
       End If
 
       If editedmtextcode Is Nothing Then
-         editedvalue = AcadAttributeCommons.A(value)
+         editedvalue = AcadAttributeCommons.TextStringWithoutFormat(value)
       Else
-         editedvalue = AcadAttributeCommons.A(value)
+         editedvalue = AcadAttributeCommons.TextStringWithoutFormat(value)
       End If
    End Sub
 
