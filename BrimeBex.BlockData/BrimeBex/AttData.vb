@@ -161,11 +161,7 @@ Public Class AttData
          Exit Sub
       End If
 
-      If editedmtextcode Is Nothing Then
-         editedvalue = AcadAttributeCommons.TextStringWithoutFormat(value)
-      Else
-         editedvalue = AcadAttributeCommons.TextStringWithoutFormat(value)
-      End If
+      editedvalue = AcadAttributeCommons.TextStringWithoutFormat(value)
    End Sub
 
    Public Function Evaluate(ByVal textcode As String) As String
