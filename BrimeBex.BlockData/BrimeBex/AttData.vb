@@ -117,11 +117,6 @@ Public Class AttData
 
    Public Overridable Sub LoadToCell(cell As DataGridViewCell,
                            style_cellhasformatorfield As DataGridViewCellStyle)
-      Dim temp = AllowedValues
-      Dim cnt As Integer = 0
-      If temp IsNot Nothing Then
-         cnt = temp.Count()
-      End If
       cell.Value = Value
       ' Cell.Tag points back to this row, and mCell is kept so Apply can refresh the cell after
       ' writing.
@@ -210,7 +205,6 @@ Public Class AttData
       unlockL.Unlock(att, tr)
       att.UpgradeOpen()
       Dim val As String = Me.Value
-      Dim txtcode = editedmtextcode
 
       ' The field or format code is written instead of the plain value, so fields stay live.
       If editedmtextcode IsNot Nothing Then

@@ -55,7 +55,6 @@ Public Class AttData_Ex_String
       '---act on the blockreference---
       unlockL.Unlock(abref2.BlockReference, mDwg.Transaction)
       abref2.BlockReference.UpgradeOpen()
-      Dim pos As Point3d = abref2.BlockReference.Position
       abref2.GetDynProp(BrefData.TagFromDynamicProp(tag), Me.Value)
 
       ChangeApplied()

@@ -686,7 +686,6 @@ Public Class DwgData
             ' stay blank. Attributes with fields, MText attributes and ones that are not
             ' write-enabled are neither captured nor blanked.
             Using trx As Transaction = mDwg.TransactionManager.StartOpenCloseTransaction()
-                Dim aRefsKey As New ObjectIdCollection
                 Dim unlockL As New UnlockLayer
                 For Each blockId As ObjectId In blockIds
                     Dim blk As DBObject = trx.GetObject(blockId, OpenMode.ForRead)
@@ -727,7 +726,6 @@ Public Class DwgData
             ' block table record. That includes references nested in block definitions and
             ' references in all layouts.
             Using trx As Transaction = mDwg.TransactionManager.StartOpenCloseTransaction()
-                Dim aRefsKey As New ObjectIdCollection
                 Dim unlockL As New UnlockLayer
                 For Each blockId As ObjectId In blockIds
                     Dim btr As BlockTableRecord = trx.GetObject(blockId, OpenMode.ForWrite)
@@ -996,13 +994,11 @@ Public Class DwgData
     End Sub
     Public Shared Sub GetColumnNames(ByRef tags As List(Of String), ByRef prompts As List(Of String), ByVal ATTSYNC As Boolean)
         InitCollTagsPrompts(tags, prompts)
-        Dim t As Long = 0
         For Each dwg As DwgData In DwgDataCollection.Values
             If Not dwg.errorOpen AndAlso Not dwg.BdefDataCollection Is Nothing Then
                 For Each bdef As BdefData In dwg.BdefDataCollection.Values
                     If bdef.matched Then
                         If bdef.BrefDatas Is Nothing Then Continue For
-                        t = t + bdef.BrefDatas.Count
                         Dim bdeftags As List(Of String)
                         If ATTSYNC Then
                             bdeftags = bdef.arTags_Synced
