@@ -142,7 +142,7 @@ Public Class BrefData
         Next
         _setLayoutTab(leader, tran)
     End Sub
-    Private Sub _insertAttDatas(ByVal b As AcadBlockReference, Optional ByVal c As Boolean = False)
+    Private Sub _insertAttDatas(ByVal b As AcadBlockReference, Optional ByVal noneedAttSync As Boolean = False)
         Dim dwg As AcadDrawing = b.Drawing
         Dim trans As Transaction = dwg.Transaction
         Dim bd As BlockTableRecord = Nothing
@@ -150,10 +150,10 @@ Public Class BrefData
         Dim repeats As Integer
         Dim unlockL As New UnlockLayer
         ' Two passes: the first reads the attributes as they stand into attDatas, the second runs
-        ' AttributesSYNC and reads the result into attDatasSynced. With c set, only the first pass
-        ' runs, so attDatasSynced gets no attribute rows.
+        ' AttributesSYNC and reads the result into attDatasSynced. With noneedAttSync set, only the first
+        ' pass runs, so attDatasSynced gets no attribute rows.
         For repeats = 1 To 2
-            If c AndAlso repeats = 2 Then Exit For
+            If noneedAttSync AndAlso repeats = 2 Then Exit For
             If repeats = 2 Then
                 unlockL.Unlock(b.BlockReference, trans)
                 AcadAttributeCommons.AttributesSYNC(bd, b.BlockReference, trans, False)
@@ -246,11 +246,11 @@ Public Class BrefData
         End If
     End Sub
     ''' <summary>
-    ''' With c set, the row keeps its tag and goes to the front of both lists. Without it, the tag
-    ''' gets the dynamic-property prefix and the row goes to the end.
+    ''' With isPosition set, the row keeps its tag and goes to the front of both lists. Without it, the
+    ''' tag gets the dynamic-property prefix and the row goes to the end.
     ''' </summary>
-    Private Sub _insertNonAttribute(ByVal b As AttData, Optional ByVal c As Boolean = False)
-        If Not c Then
+    Private Sub _insertNonAttribute(ByVal b As AttData, Optional ByVal isPosition As Boolean = False)
+        If Not isPosition Then
             b.tag = DynamicPropTag(b.tag)
             b.prompt = StringTables.StringTable.LookupString101()
             attDatas.Add(b)
