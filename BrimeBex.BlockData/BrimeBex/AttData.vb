@@ -194,7 +194,7 @@ Public Class AttData
 
    End Function
 
-#Region "to apply changes to DB: success!"
+#Region "to apply changes to DB"
    ''' <summary>
    ''' Finds the attribute by att2's handle in the drawing's current transaction. The layer is
    ''' unlocked before UpgradeOpen so the write can succeed.
@@ -232,7 +232,7 @@ Public Class AttData
    End Sub
 #End Region
 
-#Region "to apply changes to DB: verify"
+#Region "to apply changes to DB"
    ''' <summary>
    ''' mValue must be set before editedvalue is cleared, because Value reads editedvalue.
    ''' </summary>
@@ -243,7 +243,7 @@ Public Class AttData
    End Sub
 #End Region
 
-#Region "is something changed check"
+#Region "is something changed"
    Public Overridable ReadOnly Property IsModified As Boolean
       Get
          Return editedvalue IsNot Nothing
@@ -251,7 +251,7 @@ Public Class AttData
    End Property
 #End Region
 
-#Region "new from db check"
+#Region "new from db"
    ''' <summary>
    ''' Leaves handle at zero, so IsPositionOrDynProp is True for subclass rows.
    ''' </summary>

@@ -87,7 +87,7 @@ Public Class AttData_Ex_Double
       AllowedValues = New List(Of Object)
    End Sub
 
-#Region "to apply changes to DB: verify"
+#Region "to apply changes to DB"
    ''' <summary>
    ''' Parses the committed text back into mDoubleValue and re-renders it. This runs before Apply
    ''' reads mDoubleValue.
@@ -121,7 +121,7 @@ Public Class AttData_Ex_Double
       End If
    End Sub
 
-#Region "to apply changes to DB: success!"
+#Region "to apply changes to DB"
    ''' <summary>
    ''' abref2 is required here despite being Optional. Three tags set the X, Y or Z of the insertion
    ''' point. Any other tag names a dynamic property.

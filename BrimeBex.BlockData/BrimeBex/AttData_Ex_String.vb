@@ -9,7 +9,7 @@ Namespace BrimeBex
 Public Class AttData_Ex_String
    Inherits AttData
 
-#Region "to edit values -verify"
+#Region "to edit values"
    Private Sub New(clonefrom As AttData_Ex_String, newparent As BrefData)
       MyBase.New(clonefrom, newparent)
    End Sub
@@ -46,7 +46,7 @@ Public Class AttData_Ex_String
       End If
    End Sub
 
-#Region "to apply changes to DB: success!"
+#Region "to apply changes to DB"
    ''' <summary>
    ''' abref2 is required despite being Optional. The pending value is sent as the dynamic property,
    ''' then committed and shown in the cell.
