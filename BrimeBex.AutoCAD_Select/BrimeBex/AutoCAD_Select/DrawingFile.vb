@@ -1,4 +1,3 @@
-Imports JTB.Ookii.Dialogs.Wizard
 Imports System.Runtime.InteropServices
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.Colors
@@ -9,8 +8,6 @@ Imports Autodesk.AutoCAD.Geometry
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports Ookii.Dialogs
-Imports JTB.Ookii.Dialogs
-Imports Ookii.Dialogs.Controls
 Imports App.Text
 Namespace BrimeBex.AutoCAD_Select
 

@@ -1,4 +1,3 @@
-Imports JTB.Ookii.Dialogs.Wizard
 Imports System.Runtime.InteropServices
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.Colors
