@@ -322,9 +322,9 @@ Public Class DrawingFile
             ' This parses as Not ((ObjectTypeName = ReadString5) = True). For the ReadString5 type
             ' the lists stay empty.
             If Not ObjectTypeName = StringResources.ReadString5() = True Then
-                Dim HashCode As String = ObjectTypeName & StringResources.ReadString46() & Path
-                If mSaveDrawingFile.ContainsKey(HashCode) Then
-                    Dim DwgFile As DrawingFile = mSaveDrawingFile.Item(HashCode)
+                Dim cacheKey As String = ObjectTypeName & StringResources.ReadString46() & Path
+                If mSaveDrawingFile.ContainsKey(cacheKey) Then
+                    Dim DwgFile As DrawingFile = mSaveDrawingFile.Item(cacheKey)
                     ' On a cache hit no file is opened. CopyObjectsFrom applies this file's
                     ' wildcard and carries over the cached error message.
                     Me.CopyObjectsFrom(DwgFile)
@@ -357,8 +357,8 @@ Public Class DrawingFile
                                             ' Model-space layouts are skipped. Only the
                                             ' ReadString60 branch lists them.
                                             If Not layout.ModelType Then
-                                                Dim ayootAtoZ As New DrawingObject(layout.LayoutName, Me, layout.TabOrder)
-                                                DwgObjects.Add(ayootAtoZ)
+                                                Dim layoutObj As New DrawingObject(layout.LayoutName, Me, layout.TabOrder)
+                                                DwgObjects.Add(layoutObj)
                                             End If
                                         Next
                                         ' Dictionary order is not tab order, so layouts are sorted
@@ -369,8 +369,8 @@ Public Class DrawingFile
                                         Dim dbDictEntry As DBDictionaryEntry
                                         For Each dbDictEntry In layDict
                                             Dim layout As Layout = DirectCast(trans.GetObject(dbDictEntry.Value, OpenMode.ForRead), Layout)
-                                            Dim ayootAtoZ As New DrawingObject(layout.LayoutName, Me, layout.TabOrder)
-                                            DwgObjects.Add(ayootAtoZ)
+                                            Dim layoutObj As New DrawingObject(layout.LayoutName, Me, layout.TabOrder)
+                                            DwgObjects.Add(layoutObj)
                                         Next
                                         Sort_By_TabOrder()
 
@@ -378,10 +378,10 @@ Public Class DrawingFile
                                         ' ReadString62 lists only xref blocks. ReadString61 lists
                                         ' only non-xref blocks that are not layouts, not from an
                                         ' external reference and not anonymous.
-                                        Dim NotAnonymousSymbol As Boolean = (ObjectTypeName = StringResources.ReadString62())
+                                        Dim xrefBlocksOnly As Boolean = (ObjectTypeName = StringResources.ReadString62())
                                         For Each ObjectId As ObjectId In mDwg.Blocks(OpenMode.ForRead)
                                             Dim blockTableRecord As BlockTableRecord = DirectCast(trans.GetObject(ObjectId, OpenMode.ForRead), BlockTableRecord)
-                                            If (Not NotAnonymousSymbol) AndAlso (blockTableRecord.XrefStatus = XrefStatus.NotAnXref) Then
+                                            If (Not xrefBlocksOnly) AndAlso (blockTableRecord.XrefStatus = XrefStatus.NotAnXref) Then
                                                 If Not blockTableRecord.IsLayout AndAlso _
                                                 Not blockTableRecord.IsFromExternalReference AndAlso _
                                                 Not blockTableRecord.IsAnonymous Then
@@ -389,7 +389,7 @@ Public Class DrawingFile
                                                     Me.DwgObjects.Add(dwgBlk)
                                                 End If
 
-                                            ElseIf NotAnonymousSymbol And (blockTableRecord.XrefStatus <> XrefStatus.NotAnXref) Then
+                                            ElseIf xrefBlocksOnly And (blockTableRecord.XrefStatus <> XrefStatus.NotAnXref) Then
                                                 Dim dwgBlk As New DrawingObject((blockTableRecord.Name), Me)
                                                 Me.DwgObjects.Add(dwgBlk)
                                             End If
@@ -427,9 +427,9 @@ Public Class DrawingFile
                         ' with its error. Later opens of the same type and path get that result
                         ' until the cache is cleared. The ReadString5 wildcard keeps the cached
                         ' copy unfiltered.
-                        Dim dwgfil2 As New DrawingFile(Me.Path, Nothing, ObjectTypeName, StringResources.ReadString5(), True)
-                        dwgfil2.CopyObjectsFrom(Me)
-                        mSaveDrawingFile.Add(HashCode, dwgfil2)
+                        Dim cachedCopy As New DrawingFile(Me.Path, Nothing, ObjectTypeName, StringResources.ReadString5(), True)
+                        cachedCopy.CopyObjectsFrom(Me)
+                        mSaveDrawingFile.Add(cacheKey, cachedCopy)
                     Case Else
                         ' Custom types are not filtered or cached. Handlers may add to, or
                         ' replace, DwgObjects and set an error message.
