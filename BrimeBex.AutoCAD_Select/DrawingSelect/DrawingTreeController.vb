@@ -18,7 +18,6 @@ Friend Class DrawingTreeController : Implements IDisposable
 
 	Private mSuppressEvents As Boolean
 	Private mPendingNode As TreeNode
-	Private mProgBarCancel As Boolean
 	Private mDisposed As Boolean
 
 	Public Shared ReadOnly Property GetFolderImage() As Image
@@ -53,8 +52,7 @@ Friend Class DrawingTreeController : Implements IDisposable
 			If aDf IsNot Nothing Then
 				aLst.Add(aNode)
 			ElseIf aFo IsNot Nothing Then
-				Dim aNewLst As List(Of TreeNode) = CollectFileNodes(Tree, aNode)
-				aLst.AddRange(aNewLst.ToArray())
+				aLst.AddRange(CollectFileNodes(Tree, aNode))
 			End If
 		Next
 
@@ -136,7 +134,7 @@ Friend Class DrawingTreeController : Implements IDisposable
 			mTree.ImageList.Images.Add(StringResources.ReadString19(), GetFileImage)
 		End If
 		If Not mTree.ImageList.Images.ContainsKey(StringResources.ReadString3()) Then
-			mTree.ImageList.Images.Add(StringResources.ReadString3(), CType(TreeImages.PendingImage, Image))
+			mTree.ImageList.Images.Add(StringResources.ReadString3(), TreeImages.PendingImage)
 		End If
 		If Not mTree.ImageList.Images.ContainsKey(StringResources.ReadString67()) Then
 			mTree.ImageList.Images.Add(StringResources.ReadString67(), AutoCAD_SheetSet.SheetSet.SheetIcon)
@@ -145,7 +143,7 @@ Friend Class DrawingTreeController : Implements IDisposable
 	End Sub
 	Public Sub New(ByVal folder As DrawingFolder, ByVal tv As TreeView,
 		ByVal aCADSelectTV As AutoCADSelectTreeView, Optional ByVal clean As Boolean = False,
-		Optional ByVal SubFolders As Boolean = False, Optional ByVal expand As Boolean = True)
+		Optional ByVal NoEmptyFolder As Boolean = False, Optional ByVal expand As Boolean = True)
 
 		mSelectTreeView = aCADSelectTV
 		mFolder = folder
@@ -166,9 +164,9 @@ Friend Class DrawingTreeController : Implements IDisposable
         AddHandler tv.BeforeExpand, AddressOf Me.Tree_BeforeExpand
         AddHandler tv.AfterCheck, AddressOf Me.Tree_AfterCheck
 
-        Me.AddFolderNodes(folder, mRootNode, SubFolders, expand)
+        Me.AddFolderNodes(folder, mRootNode, NoEmptyFolder, expand)
     End Sub
-	Private Sub OnOpenDrawingsDone(ByVal RecursiveFolders As Boolean, ByVal allOpenedFiles As List(Of DrawingFile))
+	Private Sub OnOpenDrawingsDone(ByVal cancelled As Boolean, ByVal allOpenedFiles As List(Of DrawingFile))
 
 		' The progress bar is Shared, so one bar serves every controller, and whichever controller
 		' gets OpenDrawingsDone closes it.
@@ -191,9 +189,7 @@ Friend Class DrawingTreeController : Implements IDisposable
     ''' </summary>
     Private Sub FillLoadedNodes( _
                 ByVal ParentNode As TreeNode)
-        Dim RootObj = ParentNode.Tag
-
-        Dim df As DrawingFile = TryCast(RootObj, DrawingFile)
+        Dim df As DrawingFile = TryCast(ParentNode.Tag, DrawingFile)
 
         If df IsNot Nothing Then
             If df.DrawingObjects IsNot Nothing Then
@@ -255,15 +251,15 @@ Friend Class DrawingTreeController : Implements IDisposable
     ''' <summary>
     ''' Creates a tree view for the folder object
     ''' </summary>
-    ''' <param name="RecursiveFolders">leave out sub folders that hold no drawings</param>
+    ''' <param name="NoEmptyFolder">leave out sub folders that hold no drawings</param>
     Private Sub AddFolderNodes(ByVal folder As DrawingFolder, ByVal subNode As TreeNode,
-                        Optional ByVal RecursiveFolders As Boolean = False,
+                        Optional ByVal NoEmptyFolder As Boolean = False,
                         Optional ByVal expand As Boolean = True)
 
         Dim folderImageKey As String = StringResources.ReadString66()
         For Each subfld As DrawingFolder In folder.SubFolders
-            ' With RecursiveFolders set, sub folders whose CountDrawings is 0 get no node.
-            If RecursiveFolders AndAlso subfld.CountDrawings = 0 Then
+            ' With NoEmptyFolder set, sub folders whose CountDrawings is 0 get no node.
+            If NoEmptyFolder AndAlso subfld.CountDrawings = 0 Then
                 ' folder has no drawings
             Else
                 Dim sfNode As TreeNode = subNode.Nodes.Add(subfld.Name)
@@ -273,7 +269,7 @@ Friend Class DrawingTreeController : Implements IDisposable
                 sfNode.ToolTipText = subfld.Path
                 ' Sub folders always pass expand True; only the top call takes the caller's expand
                 ' value.
-                AddFolderNodes(subfld, sfNode, RecursiveFolders, True)
+                AddFolderNodes(subfld, sfNode, NoEmptyFolder, True)
             End If
         Next
 
@@ -370,7 +366,7 @@ Friend Class DrawingTreeController : Implements IDisposable
 			End If
 		End If
 	End Sub
-	Private Sub Tree_AfterCheck(ByVal CS As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
+	Private Sub Tree_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
 		' Send a find objects to the checked file 
 		Dim checkedNode As TreeNode = e.Node
 		If checkedNode.Checked Then
