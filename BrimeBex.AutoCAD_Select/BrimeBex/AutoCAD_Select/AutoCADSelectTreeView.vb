@@ -15,8 +15,8 @@ Public Class AutoCADSelectTreeView
     Private mSheetSets As New List(Of AutoCAD_SheetSet.SheetSet)
     Private mDsdSets As New List(Of AutoCAD_SheetSet.dsdSet)
 
-    Private mNodes As New List(Of DrawingTreeController)
-    Private mTreeNodes As New List(Of Object)
+    Private mControllers As New List(Of DrawingTreeController)
+    Private mRootItems As New List(Of Object)
     Private mTrView As TreeView
 
 
@@ -36,7 +36,7 @@ Public Class AutoCADSelectTreeView
         mTrView.HideSelection = False
         mTrView.FullRowSelect = True
         mTreeView_Check = New Toolbox.Treeview_Check(mTrView)
-        AddHandler mTrView.AfterCheck, AddressOf TreeView1_AfterCheck
+        AddHandler mTrView.AfterCheck, AddressOf TreeView_AfterCheck
 
 
         AddHandler mTrView.DragEnter, AddressOf TreeView_DragEnter
@@ -53,10 +53,9 @@ Public Class AutoCADSelectTreeView
             ' They Are Dragging A File And That It Possibly Can Be Dropped Here 
             e.Effect = DragDropEffects.Copy
             ' Set The Data From The Drop In A String Array 
-            Dim s() As String = CType(e.Data.GetData(DataFormats.FileDrop), String())
             ' The dropped paths are kept here and read again by TreeView_DragDrop, which does not
             ' read e.Data itself.
-            mFileDrops = s
+            mFileDrops = CType(e.Data.GetData(DataFormats.FileDrop), String())
         Else
             e.Effect = DragDropEffects.None 'Else Give The User The Cursor Signfying That They Can Not 
             ' Drop Their Items Here 
@@ -121,7 +120,7 @@ Public Class AutoCADSelectTreeView
     Private mTrView_CheckedSelectionChangingTimer As System.Windows.Forms.Timer
     Private mTrView_CheckedSelectionChangingTime As Date
 
-    Private Sub TreeView1_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
+    Private Sub TreeView_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs)
 
         Dim dwgFile As DrawingFile = TryCast(Commons.GetItemFromNode(e.Node), DrawingFile)
         ' A drawing that has not been opened yet is queued instead of raising
@@ -134,7 +133,7 @@ Public Class AutoCADSelectTreeView
             If mTrView_CheckedSelectionChangingTimer Is Nothing Then
                 mTrView_CheckedSelectionChangingTimer = New System.Windows.Forms.Timer
                 mTrView_CheckedSelectionChangingTimer.Interval = 500 'milliseconds
-                AddHandler mTrView_CheckedSelectionChangingTimer.Tick, AddressOf TreeView1_CheckedSelectionChanging
+                AddHandler mTrView_CheckedSelectionChangingTimer.Tick, AddressOf TreeView_CheckedSelectionChanging
             End If
             mTrView_CheckedSelectionChangingTime = Now
             mTrView_CheckedSelectionChangingTimer.Start()
@@ -145,7 +144,7 @@ Public Class AutoCADSelectTreeView
 
     End Sub
 
-    Private Sub TreeView1_CheckedSelectionChanging(sender As Object, e As EventArgs)
+    Private Sub TreeView_CheckedSelectionChanging(sender As Object, e As EventArgs)
         ' Each AfterCheck on an unopened drawing resets the timestamp, so a burst of ticks is
         ' batched and the drawings are opened together once checking pauses, not once per click.
         If (Now - mTrView_CheckedSelectionChangingTime).TotalMilliseconds > 500 Then
@@ -359,12 +358,12 @@ Public Class AutoCADSelectTreeView
 
         ' Subfolders are scanned unless NoSubFolder is set.
         Dim nFolder As New DrawingFolder(FolderPath, Nothing, selectOpts.ObjectTypeName, StringResources.ReadString5(), Not selectOpts.NoSubFolder, True, filter)
-        Dim nGrpNode As New DrawingTreeController(nFolder, mTrView, Me, False, selectOpts.NoEmptyFolder, True)
-        ' Each root goes into three lists: the typed list for lookups, mNodes so Remove can
-        ' dispose its controller, and mTreeNodes whose order ToString writes out.
+        Dim folderController As New DrawingTreeController(nFolder, mTrView, Me, False, selectOpts.NoEmptyFolder, True)
+        ' Each root goes into three lists: the typed list for lookups, mControllers so Remove can
+        ' dispose its controller, and mRootItems whose order ToString writes out.
         mDrawingFolders.Add(nFolder)
-        mNodes.Add(nGrpNode)
-        mTreeNodes.Add(nFolder)
+        mControllers.Add(folderController)
+        mRootItems.Add(nFolder)
         ' With OpenDrawingLater the folder is listed now and its drawings are opened later, on
         ' check or by LoadAllDrawings.
         If Not selectOpts.OpenDrawingLater Then
@@ -436,9 +435,9 @@ Public Class AutoCADSelectTreeView
 
         Dim nFile As New DrawingFile(dwgPath, Nothing, selectOpts.ObjectTypeName, selectOpts.ObjectNameWildCard, True)
         mDrawingFiles.Add(nFile)
-        mTreeNodes.Add(nFile)
-        Dim nFileNode As New DrawingTreeController(nFile, mTrView, Me, False, Expand)
-        mNodes.Add(nFileNode)
+        mRootItems.Add(nFile)
+        Dim fileController As New DrawingTreeController(nFile, mTrView, Me, False, Expand)
+        mControllers.Add(fileController)
         If Not selectOpts.OpenDrawingLater Then 'Launch the objects finding
             nFile.OpenAndFindObjects()
         End If
@@ -464,7 +463,7 @@ Public Class AutoCADSelectTreeView
             Dim nSSet As New AutoCAD_SheetSet.SheetSet(dstPath)
             AutoCAD_SheetSet.SheetSet.ShowOnTreeView(nSSet, mTrView, False, False, Expand)
             mSheetSets.Add(nSSet)
-            mTreeNodes.Add(nSSet)
+            mRootItems.Add(nSSet)
             RaiseEvent SheetSetAdded(nSSet)
             Return True
         Catch ex As Exception
@@ -492,7 +491,7 @@ Public Class AutoCADSelectTreeView
         dsdSet = New AutoCAD_SheetSet.dsdSet(dsdPath)
         AutoCAD_SheetSet.dsdSet.ShowOnTreeView(dsdSet, mTrView, False, False, Expand)
         mDsdSets.Add(dsdSet)
-        mTreeNodes.Add(dsdSet)
+        mRootItems.Add(dsdSet)
         RaiseEvent DSDSetAdded(dsdSet)
         Return True
     End Function
@@ -620,20 +619,20 @@ Public Class AutoCADSelectTreeView
             Dim sheetSet As AutoCAD_SheetSet.SheetSet = TryCast(nod.Tag, AutoCAD_SheetSet.SheetSet)
             Dim dsdSet As AutoCAD_SheetSet.dsdSet = TryCast(nod.Tag, AutoCAD_SheetSet.dsdSet)
             Try
-                mTreeNodes.Remove(nod.Tag)
+                mRootItems.Remove(nod.Tag)
             Catch
 
             End Try
             If dwgGrp IsNot Nothing Then
                 nod.Remove()
                 mDrawingFolders.Remove(dwgGrp)
-                For Each itm In mNodes
+                For Each itm In mControllers
                     If itm.GetRootFolder() Is dwgGrp Then
                         itm.Dispose()
-                        ' Removing from mNodes inside its own For Each is only possible because
+                        ' Removing from mControllers inside its own For Each is only possible because
                         ' the method returns at once; without the Return the enumerator would
                         ' throw on the next step.
-                        mNodes.Remove(itm)
+                        mControllers.Remove(itm)
                         Return True
                     End If
                 Next
@@ -641,10 +640,10 @@ Public Class AutoCADSelectTreeView
             ElseIf dwgFile IsNot Nothing Then
                 nod.Remove()
                 mDrawingFiles.Remove(dwgFile)
-                For Each itm In mNodes
+                For Each itm In mControllers
                     If itm.GetRootFile() Is dwgFile Then
                         itm.Dispose()
-                        mNodes.Remove(itm)
+                        mControllers.Remove(itm)
                         Return True
                     End If
                 Next
@@ -755,7 +754,7 @@ Public Class AutoCADSelectTreeView
         Dim dwgFile As DrawingFile
         Dim sheetSet As AutoCAD_SheetSet.SheetSet
         Dim dsdSheet As AutoCAD_SheetSet.dsdSet
-        For Each itm In mTreeNodes
+        For Each itm In mRootItems
             dwgFolder = TryCast(itm, DrawingFolder)
             dwgFile = TryCast(itm, DrawingFile)
             sheetSet = TryCast(itm, AutoCAD_SheetSet.SheetSet)
@@ -838,8 +837,8 @@ Public Class AutoCADSelectTreeView
         mDrawingFolders.Clear()
         mDsdSets.Clear()
         mSheetSets.Clear()
-        mNodes.Clear()
-        mTreeNodes.Clear()
+        mControllers.Clear()
+        mRootItems.Clear()
     End Sub
 
 
@@ -910,7 +909,7 @@ Public Class AutoCADSelectTreeView
             For Each itmd In objColl
                 Dim campPath As String = ObjectToString(itmd)
                 campPath = campPath.ToLower
-                Dim ivalue As Boolean = False
+                Dim matched As Boolean = False
                 For Each itmc As String In loadedFiles
                     If campPath = itmc Then
                         Dim itmn As TreeNode = GetNodeFromObject(itmd)
@@ -923,11 +922,11 @@ Public Class AutoCADSelectTreeView
                             itmn = itmn.Parent
                         End While
 
-                        ivalue = True
+                        matched = True
                         Exit For
                     End If
                 Next
-                If ivalue Then
+                If matched Then
                     ' A matched path is removed once, so a path listed twice still checks only one
                     ' item per listing.
                     loadedFiles.Remove(campPath)
