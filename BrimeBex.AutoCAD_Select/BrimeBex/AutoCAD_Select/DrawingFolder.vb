@@ -27,7 +27,7 @@ Public Class DrawingFolder
     Event WildCardChanged()
 
     Friend Sub StartOpening(c As Integer)
-        _objectsFound = c
+        _drawingsToOpen = c
         dwgOpenend = New List(Of DrawingFile)
         _ErrorMessage = StringResources.ReadString5()
     End Sub
@@ -41,7 +41,7 @@ Public Class DrawingFolder
             ' Only the root raises OpenDrawing. The number is the 1-based position among drawings
             ' collected so far, and total is the value given to StartOpening. For example, the
             ' third drawing of 10 gives number 3 and total 10.
-            RaiseEvent OpenDrawing(dwg, cancel, dwgOpenend.Count + 1, _objectsFound)
+            RaiseEvent OpenDrawing(dwg, cancel, dwgOpenend.Count + 1, _drawingsToOpen)
             If cancel Then
                 _ErrorMessage = StringResources.ReadString55()
                 Return
@@ -68,14 +68,14 @@ Public Class DrawingFolder
             ' Listeners receive the list, then the root drops it. Nothing means no opening pass is
             ' in progress.
             RaiseEvent OpenDrawingsDone(cancel, dwgOpenend)
-            _objectsFound = Nothing
+            _drawingsToOpen = Nothing
             dwgOpenend = Nothing
         Else
             _Parent.FinishOpening(cancel, dwg)
         End If
     End Sub
 
-    Private _objectsFound As Integer
+    Private _drawingsToOpen As Integer
     Private dwgOpenend As List(Of DrawingFile)
 
 
