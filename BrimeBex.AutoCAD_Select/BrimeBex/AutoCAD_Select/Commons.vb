@@ -44,7 +44,6 @@ Public Class Commons
         ' The result is one flat list of alternating file names and name sublists, e.g. ("a.dwg"
         ' ("A" "B") "b.dwg" ("C")).
         For Each drawingObj In Objects
-            Dim tvDrawingObj As New ResultBuffer
             Dim dwgFileName As String = drawingObj(0)
             Dim ObjNames As List(Of String) = drawingObj(1)
             rb.Add(New TypedValue(LispDataType.Text, dwgFileName))
@@ -242,14 +241,14 @@ Public Class Commons
                 Dim trx = DWDB.TransactionManager.StartTransaction
                 ' Layouts are only read, so the transaction ends without Commit.
                 Using trx
-                    Dim index = New AcadDrawing(DWDB, trx)
-                    For Each set2 In sheetset.Root.SubSets
-                        For Each sh2 In set2.Sheets
+                    Dim acadDwg = New AcadDrawing(DWDB, trx)
+                    For Each anySubSet In sheetset.Root.SubSets
+                        For Each anySheet In anySubSet.Sheets
                             ' Only sheets pointing to the file just opened get their layout
                             ' resolved from it.
-                            If sheetItem.FilePath <> sh2.FilePath Then Continue For
-                            res.Add(sh2)
-                            FindLayout(sh2, index)
+                            If sheetItem.FilePath <> anySheet.FilePath Then Continue For
+                            res.Add(anySheet)
+                            FindLayout(anySheet, acadDwg)
                         Next
                     Next
                 End Using
