@@ -115,7 +115,7 @@ Friend Class DrawingSelectForm
 
         Dim strFolderPath As String = FolderCombo.Text
         Dim strWildcard As String = WildcardCombo.Text.ToUpper
-        Dim blnIsDone As Boolean
+        Dim blnCancelled As Boolean
 
 
         If FileIO.FileSystem.DirectoryExists(strFolderPath) Then
@@ -137,7 +137,7 @@ Friend Class DrawingSelectForm
 
                 ' When OpenDrawingLater is set, drawings are not opened here.
                 If SelectOptions.OpenDrawingLater = False Then
-                    tfDrawingFolder.OpenAndFindObjects(blnIsDone)
+                    tfDrawingFolder.OpenAndFindObjects(blnCancelled)
                 End If
             End If
 
