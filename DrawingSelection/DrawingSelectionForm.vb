@@ -98,12 +98,12 @@ Friend Class DrawingSelectionForm
         End If
     End Sub
 
-    Private Sub FindLR()
+    Private Sub LoadLayouts()
         Dim folder As String = FolderComboBox.Text
 
         Dim wildCard As String = WildcardComboBox.Text.ToUpper
 
-        Dim isOpening As Boolean
+        Dim cancelled As Boolean
         If FileIO.FileSystem.DirectoryExists(folder) Then
             ' The tree is rebuilt only when the path differs from the folder already loaded, so
             ' re-entering the same path keeps the current tree and checks.
@@ -119,7 +119,7 @@ Friend Class DrawingSelectionForm
 
                 ' With OpenDrawingLater set, drawings are not opened at this point.
                 If Options.OpenDrawingLater = False Then
-                    dwgFolder.OpenAndFindObjects(isOpening)
+                    dwgFolder.OpenAndFindObjects(cancelled)
                 End If
 
             End If
@@ -204,7 +204,7 @@ Friend Class DrawingSelectionForm
     End Sub
 
     Private Sub FolderChanged()
-        FindLR()
+        LoadLayouts()
     End Sub
 
     ''' <summary>
