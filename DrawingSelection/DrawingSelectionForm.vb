@@ -5,7 +5,7 @@ Friend Class DrawingSelectionForm
     Private cbWildcard_Filter As Toolbox.ComboBox_Filter
     Private tvLayoutsCheck As Toolbox.Treeview_Check
     Private dwgFolder As DrawingFolder
-    Private dwgTree As a
+    Private dwgTree As DrawingSelect.DrawingTreeController
     Private selectedNode As TreeNode
 
 
@@ -115,7 +115,7 @@ Friend Class DrawingSelectionForm
                 FolderLabel.Text = "Folder"
 
                 dwgFolder = New DrawingFolder(folder, Nothing, Options.ObjectTypeName, WildcardComboBox.Text, Not Options.NoSubFolder, True, Nothing)
-                dwgTree = New a(dwgFolder, LayoutTree, Nothing, True, Options.NoEmptyFolder, True)
+                dwgTree = New DrawingSelect.DrawingTreeController(dwgFolder, LayoutTree, Nothing, True, Options.NoEmptyFolder, True)
 
                 ' With OpenDrawingLater set, drawings are not opened at this point.
                 If Options.OpenDrawingLater = False Then
