@@ -5,7 +5,7 @@ Friend Class DrawingSelectionForm
     Private cbWildcard_Filter As Toolbox.ComboBox_Filter
     Private tvLayoutsCheck As Toolbox.Treeview_Check
     Private dwgFolder As DrawingFolder
-    Private dwgTree As a
+    Private dwgTree As DrawingSelect.DrawingTreeController
     Private selectedNode As TreeNode
 
 
@@ -98,12 +98,12 @@ Friend Class DrawingSelectionForm
         End If
     End Sub
 
-    Private Sub FindLR()
+    Private Sub LoadLayouts()
         Dim folder As String = FolderComboBox.Text
 
         Dim wildCard As String = WildcardComboBox.Text.ToUpper
 
-        Dim isOpening As Boolean
+        Dim cancelled As Boolean
         If FileIO.FileSystem.DirectoryExists(folder) Then
             ' The tree is rebuilt only when the path differs from the folder already loaded, so
             ' re-entering the same path keeps the current tree and checks.
@@ -115,11 +115,11 @@ Friend Class DrawingSelectionForm
                 FolderLabel.Text = "Folder"
 
                 dwgFolder = New DrawingFolder(folder, Nothing, Options.ObjectTypeName, WildcardComboBox.Text, Not Options.NoSubFolder, True, Nothing)
-                dwgTree = New a(dwgFolder, LayoutTree, Nothing, True, Options.NoEmptyFolder, True)
+                dwgTree = New DrawingSelect.DrawingTreeController(dwgFolder, LayoutTree, Nothing, True, Options.NoEmptyFolder, True)
 
                 ' With OpenDrawingLater set, drawings are not opened at this point.
                 If Options.OpenDrawingLater = False Then
-                    dwgFolder.OpenAndFindObjects(isOpening)
+                    dwgFolder.OpenAndFindObjects(cancelled)
                 End If
 
             End If
@@ -204,7 +204,7 @@ Friend Class DrawingSelectionForm
     End Sub
 
     Private Sub FolderChanged()
-        FindLR()
+        LoadLayouts()
     End Sub
 
     ''' <summary>
