@@ -126,7 +126,7 @@ Partial Public Class AppMsgWatcher
 
     Private Sub RaiseConnectedDone()
         If ThisControl IsNot Nothing AndAlso ThisControl.InvokeRequired Then
-            ThisControl.Invoke(New RaiseEvent2Callback(AddressOf RaiseConnectedDone))
+            ThisControl.Invoke(New RaiseConnectionCallback(AddressOf RaiseConnectedDone))
         Else
             RaiseEvent ConnectedDone()
         End If
@@ -134,7 +134,7 @@ Partial Public Class AppMsgWatcher
 
     Private Sub RaiseConnectionBroken()
         If ThisControl IsNot Nothing AndAlso ThisControl.InvokeRequired Then
-            ThisControl.Invoke(New RaiseEvent2Callback(AddressOf RaiseConnectionBroken))
+            ThisControl.Invoke(New RaiseConnectionCallback(AddressOf RaiseConnectionBroken))
         Else
             RaiseEvent ConnectionBroken()
         End If

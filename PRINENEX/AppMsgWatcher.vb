@@ -107,9 +107,9 @@ Partial Public Class AppMsgWatcher
 
     End Sub
     Event Logging(ByVal Text As String)
-    Private Delegate Sub RaiseEvent1Callback(ByVal DTitle As String)
-    Private Delegate Sub RaiseEvent2Callback()
-    Private Delegate Sub RaiseEvent3Callback(ByVal Text As String)
+    Private Delegate Sub RaiseDialogClosedCallback(ByVal DTitle As String)
+    Private Delegate Sub RaiseConnectionCallback()
+    Private Delegate Sub RaiseLoggingCallback(ByVal Text As String)
     Private Sub RaiseLogging(ByVal Text As String)
         ' With no control, handlers run on the caller's thread, which may be the timer thread.
         If ThisControl Is Nothing Then
@@ -118,7 +118,7 @@ Partial Public Class AppMsgWatcher
             ' Invoke re-enters this method on the UI thread and blocks the timer thread until the
             ' handlers return.
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseEvent3Callback(AddressOf RaiseLogging)
+                Dim d As New RaiseLoggingCallback(AddressOf RaiseLogging)
                 ThisControl.Invoke(d, Text)
             Else
                 RaiseEvent Logging(Text)
@@ -132,7 +132,7 @@ Partial Public Class AppMsgWatcher
         Else
 
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseEvent1Callback(AddressOf RaiseDialogClosed)
+                Dim d As New RaiseDialogClosedCallback(AddressOf RaiseDialogClosed)
                 ThisControl.Invoke(d, Dtitle)
             Else
                 RaiseEvent DialogClosed(Dtitle)
