@@ -83,7 +83,6 @@ Partial Public Class AppMsgWatcher
     End Property
 
     Private Sub TimerTask(ByVal StateObj As System.Object)
-        Dim this As AppMsgWatcher = StateObj
         If TimerTaskTicks < 0 Then Return 'ignore this tick
         'clear message that failed to be cleared cause WM_CLOSE message being processed too slow.
         'window dialog sometimes showed after CAD closed. 
