@@ -1,4 +1,4 @@
-' String table of part 011 (AutoCAD_SheetSet, SheetSetResources). Each member returns its own name, except
+' String table of AutoCAD_SheetSet and SheetSetResources. Each member returns its own name, except
 ' where the project's own code fixes the value (comment names the line). Lower-case twins carry a trailing _.
 Friend NotInheritable Class ResourceStrings
     Public Shared ReadOnly Property aA As String = "aA"
@@ -22,20 +22,20 @@ Friend NotInheritable Class ResourceStrings
     Public Shared ReadOnly Property Bk_ As String = "Bk_"
     Public Shared ReadOnly Property CrossSectionChar As String = "C" ' one character: Substr(s, 0, 1), dsdSet.vb:57
     Public Shared ReadOnly Property DsdIconName As String = "DsdIconName"
-    Public Shared ReadOnly Property DsdImageKey As String = "H" ' = H(): the key PrepareTreeView adds the dsd icon under, sheetset.vb:461
+    Public Shared ReadOnly Property DsdImageKey As String = "H" ' = H(): the key PrepareTreeView adds the dsd icon under, sheetset.vb:462
     Public Shared ReadOnly Property DwgIconName As String = "DwgIconName"
-    Public Shared ReadOnly Property DwgImageKey As String = "h_" ' = h_(): the key PrepareTreeView adds the dwg icon under, sheetset.vb:462
+    Public Shared ReadOnly Property DwgImageKey As String = "h_" ' = h_(): the key PrepareTreeView adds the dwg icon under, sheetset.vb:463
     Public Shared ReadOnly Property DwgNameKey As String = "DWGN" ' four upper-case characters: Substr(s, 0, 4).ToUpper, dsdSet.vb:88
-    Public Shared ReadOnly Property E As String = "" ' compared with the "" that DSTvsXML returns on success, sheetset.vb:307, 356, 387
+    Public Shared ReadOnly Property E As String = "" ' compared with the "" that DSTvsXML returns on success, sheetset.vb:308, 357, 388
     Public Shared ReadOnly Property EmptyText As String = "EmptyText"
     Public Shared ReadOnly Property EqualSign As String = "=" ' one character: IndexOf(EqualSign()) + 1, dsdSet.vb:92, 100, 111
     Public Shared ReadOnly Property FolderImageKey As String = "FolderImageKey"
     Public Shared ReadOnly Property H As String = "H"
     Public Shared ReadOnly Property h_ As String = "h_"
-    Public Shared ReadOnly Property I As String = "Sheet" ' compared with TypeName(item) of a Sheet, sheetset.vb:37, 491
+    Public Shared ReadOnly Property I As String = "Sheet" ' compared with TypeName(item) of a Sheet, sheetset.vb:37, 492
     Public Shared ReadOnly Property i_ As String = "i_"
     Public Shared ReadOnly Property J As String = "J"
-    Public Shared ReadOnly Property j_ As String = "SubSet" ' compared with TypeName(item) of a SubSet, sheetset.vb:44
+    Public Shared ReadOnly Property j_ As String = "SubSet" ' compared with TypeName(item) of a SubSet, sheetset.vb:45
     Public Shared ReadOnly Property K As String = "K"
     Public Shared ReadOnly Property k_ As String = "k_"
     Public Shared ReadOnly Property L As String = "L"

@@ -1,4 +1,4 @@
-' Tag and text constants of part 011, each its own name.
+' Tag and text constants of the sheet set classes, each its own name.
 Namespace AutoCAD_SheetSet
     Friend NotInheritable Class TagConstants
         Public Const AttributeName_Handle As String = "AttributeName_Handle"
