@@ -361,7 +361,7 @@ Public Class SheetSet
     Return False
   End Function
   Private Shared Function ConvertDstToXml(ByVal DstPath As String, _
-                Optional ByRef OutDSTpath As String = "", _
+                Optional ByRef OutXmlPath As String = "", _
                 Optional ByRef ErrMsg As String = "") As Boolean
 
     DSTvsXML.InitLookup()
@@ -374,19 +374,19 @@ Public Class SheetSet
     Dim tmpfol As String = IO.Path.GetTempPath(), tmpFileName As String, i As Integer
     Do
       i += 1
-      OutDSTpath = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.y_())
+      OutXmlPath = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.y_())
       tmpFileName = IO.Path.Combine(tmpfol, ResourceStrings.Y() & i.ToString & ResourceStrings.Z())
-    Loop While FileIO.FileSystem.FileExists(OutDSTpath) OrElse FileIO.FileSystem.FileExists(tmpFileName)
+    Loop While FileIO.FileSystem.FileExists(OutXmlPath) OrElse FileIO.FileSystem.FileExists(tmpFileName)
     ' The converter works on a copy, so the source file is never touched. The copy is made
     ' writable because it keeps the source's read-only flag.
     FileIO.FileSystem.CopyFile(DstPath, tmpFileName)
     Dim finfo As New FileInfo(tmpFileName)
     If finfo.IsReadOnly Then finfo.IsReadOnly = False
-    ' OutDSTpath receives the XML output path despite its name, and is left for the caller to load
+    ' OutXmlPath receives the XML output path, and is left for the caller to load
     ' and delete. Only the copied input is deleted here.
-    Dim r As String = DSTvsXML.DSTtoXML(tmpFileName, OutDSTpath)
-    If Not FileIO.FileSystem.FileExists(OutDSTpath) OrElse r <> ResourceStrings.E() Then
-      ErrMsg = ResourceStrings.z_() & DstPath & ResourceStrings.aA() & OutDSTpath
+    Dim r As String = DSTvsXML.DSTtoXML(tmpFileName, OutXmlPath)
+    If Not FileIO.FileSystem.FileExists(OutXmlPath) OrElse r <> ResourceStrings.E() Then
+      ErrMsg = ResourceStrings.z_() & DstPath & ResourceStrings.aA() & OutXmlPath
       FileIO.FileSystem.DeleteFile(tmpFileName)
       Return False
     Else
