@@ -5,12 +5,12 @@ Public Class dsdSheet
     ''' Friend, so sheets are only created while a dsdSet parses its list.
     ''' </summary>
     Friend Sub New(ipath As String, shtName As String, setParent As dsdSet)
-        _dsdPath = ipath
+        _dwgPath = ipath
         _shtName = shtName
         _sheetSet = setParent
     End Sub
 #Region "Private Members"
-    Private _dsdPath As String
+    Private _dwgPath As String
     Private _shtName As String
     Private _sheetSet As dsdSet
     Public XTagObject As Object
@@ -27,7 +27,7 @@ Public Class dsdSheet
     ''' </summary>
     Public ReadOnly Property Path As String
         Get
-            Return _dsdPath
+            Return _dwgPath
         End Get
     End Property
 
@@ -42,7 +42,7 @@ Public Class dsdSheet
     ''' </summary>
     Public ReadOnly Property DrawingName As String
         Get
-            Return System.IO.Path.GetFileNameWithoutExtension(_dsdPath)
+            Return System.IO.Path.GetFileNameWithoutExtension(_dwgPath)
         End Get
     End Property
 End Class
