@@ -262,8 +262,8 @@ Namespace AutoCAD_SheetSet
             FileRef.FilePath_Relative = Me.FilePath_Relative
             FileRef.FilePath_UNC = Me.FilePath_UNC
             FileRef.Save()
-            For Each badDude As CustomProp In SheetCustomProps.Values
-                badDude.SaveToNode()
+            For Each prop As CustomProp In SheetCustomProps.Values
+                prop.SaveToNode()
             Next
         End Sub
 
