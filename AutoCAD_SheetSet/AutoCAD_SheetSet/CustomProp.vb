@@ -93,7 +93,7 @@ Namespace AutoCAD_SheetSet
             ' it is inserted right after the flags node. Cloning copies its attributes, so name
             ' and type are overwritten. If neither node exists, the value is not written.
             If valueNode Is Nothing AndAlso lastNode IsNot Nothing Then
-                valueNode = CType(lastNode.Clone(), Xml.XmlNode)
+                valueNode = lastNode.Clone()
                 valueNode.Attributes(TagConstants.AttributeName_Name).Value = TagConstants.NodeValue_Value
                 valueNode.Attributes(TagConstants.AttributeName_Type).Value = TagConstants.AttributeValue_CustomPropType
                 valueNode.InnerText = propValue
