@@ -201,8 +201,7 @@ GetParent:
                 s = s.Substring(0, s.Length - 1)
             End If
 
-            ' Count is the character count, the same as Length.
-            Dim cu As String = path.Substring(s.Count)
+            Dim cu As String = path.Substring(s.Length)
             Dim npath = sourceFolderPath + cu
 
             If FileIO.FileSystem.FileExists(npath) OrElse FileIO.FileSystem.DirectoryExists(npath) Then
