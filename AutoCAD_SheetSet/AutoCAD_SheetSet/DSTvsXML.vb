@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 
 Namespace AutoCAD_SheetSet
     ''' <summary>
-    ''' Converts between the scrambled index format and XML by substituting each byte through the
+    ''' Converts between the DST sheet set format and XML by substituting each byte through the
     ''' table below.
     ''' </summary>
     Public Module DSTvsXML
