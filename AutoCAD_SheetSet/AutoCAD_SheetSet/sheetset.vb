@@ -722,13 +722,13 @@ Public Class SheetSet
     ''' The relative path is tried first. The absolute path is used when the relative result does
     ''' not exist, and that result is not checked.
     ''' </summary>
-    Friend Shared Function ResolveFilePath(ByVal AbsPath As String, ByVal RelPath As String, ByVal DWSpath As String) As String
+    Friend Shared Function ResolveFilePath(ByVal AbsPath As String, ByVal RelPath As String, ByVal DstPath As String) As String
       Dim pf As String
       If RelPath <> ResourceStrings.E() Then
-        pf = SheetSetResources.PathHelper.ResolveNearestPath(RelPath, DWSpath)
-        If Not File.Exists(pf) Then pf = SheetSetResources.PathHelper.ResolveNearestPath(AbsPath, DWSpath)
+        pf = SheetSetResources.PathHelper.ResolveNearestPath(RelPath, DstPath)
+        If Not File.Exists(pf) Then pf = SheetSetResources.PathHelper.ResolveNearestPath(AbsPath, DstPath)
       Else
-        pf = SheetSetResources.PathHelper.ResolveNearestPath(AbsPath, DWSpath)
+        pf = SheetSetResources.PathHelper.ResolveNearestPath(AbsPath, DstPath)
       End If
       Return pf
     End Function
