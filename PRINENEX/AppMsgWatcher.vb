@@ -117,8 +117,7 @@ Partial Public Class AppMsgWatcher
             ' Invoke re-enters this method on the UI thread and blocks the timer thread until the
             ' handlers return.
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseLoggingCallback(AddressOf RaiseLogging)
-                ThisControl.Invoke(d, Text)
+                ThisControl.Invoke(New RaiseLoggingCallback(AddressOf RaiseLogging), Text)
             Else
                 RaiseEvent Logging(Text)
             End If
@@ -131,8 +130,7 @@ Partial Public Class AppMsgWatcher
         Else
 
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseDialogClosedCallback(AddressOf RaiseDialogClosed)
-                ThisControl.Invoke(d, Dtitle)
+                ThisControl.Invoke(New RaiseDialogClosedCallback(AddressOf RaiseDialogClosed), Dtitle)
             Else
                 RaiseEvent DialogClosed(Dtitle)
             End If
