@@ -83,7 +83,6 @@ Partial Public Class AppMsgWatcher
     End Property
 
     Private Sub TimerTask(ByVal StateObj As System.Object)
-        Dim this As AppMsgWatcher = StateObj
         If TimerTaskTicks < 0 Then Return 'ignore this tick
         'clear message that failed to be cleared cause WM_CLOSE message being processed too slow.
         'window dialog sometimes showed after CAD closed. 
@@ -107,9 +106,9 @@ Partial Public Class AppMsgWatcher
 
     End Sub
     Event Logging(ByVal Text As String)
-    Private Delegate Sub RaiseEvent1Callback(ByVal DTitle As String)
-    Private Delegate Sub RaiseEvent2Callback()
-    Private Delegate Sub RaiseEvent3Callback(ByVal Text As String)
+    Private Delegate Sub RaiseDialogClosedCallback(ByVal DTitle As String)
+    Private Delegate Sub RaiseConnectionCallback()
+    Private Delegate Sub RaiseLoggingCallback(ByVal Text As String)
     Private Sub RaiseLogging(ByVal Text As String)
         ' With no control, handlers run on the caller's thread, which may be the timer thread.
         If ThisControl Is Nothing Then
@@ -118,8 +117,7 @@ Partial Public Class AppMsgWatcher
             ' Invoke re-enters this method on the UI thread and blocks the timer thread until the
             ' handlers return.
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseEvent3Callback(AddressOf RaiseLogging)
-                ThisControl.Invoke(d, Text)
+                ThisControl.Invoke(New RaiseLoggingCallback(AddressOf RaiseLogging), Text)
             Else
                 RaiseEvent Logging(Text)
             End If
@@ -132,8 +130,7 @@ Partial Public Class AppMsgWatcher
         Else
 
             If ThisControl.InvokeRequired Then
-                Dim d As New RaiseEvent1Callback(AddressOf RaiseDialogClosed)
-                ThisControl.Invoke(d, Dtitle)
+                ThisControl.Invoke(New RaiseDialogClosedCallback(AddressOf RaiseDialogClosed), Dtitle)
             Else
                 RaiseEvent DialogClosed(Dtitle)
             End If
