@@ -3,8 +3,6 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports System.Windows.Forms
-Imports PELREDEX_lib2013
-Imports jt2013
 
 ''' <summary>
 ''' Drives up to five WinForms controls for choosing page setup, plotter, style table and paper
