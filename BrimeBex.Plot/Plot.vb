@@ -39,8 +39,8 @@ Public Module Plot
     End Function
     Public Function GetPlotStyleNames(Optional stb As Boolean = False) As String()
 
-        Dim ps As PlotSettingsValidator = PlotSettingsValidator.Current
-        Dim pslst As Specialized.StringCollection = ps.GetPlotStyleSheetList
+        Dim psv As PlotSettingsValidator = PlotSettingsValidator.Current
+        Dim pslst As Specialized.StringCollection = psv.GetPlotStyleSheetList
         Dim l As List(Of String) = New List(Of String)
         For Each s As String In pslst
             ' The extension test ignores case. With stb False, every sheet that is not an STB is
