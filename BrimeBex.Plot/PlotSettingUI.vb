@@ -107,10 +107,10 @@ Public Class PlotSettingUI
             Return True
         End If
 
-        Dim docs As Document = Nothing
+        Dim doc As Document = Nothing
         Dim adb As Database
         Try
-            adb = Commons1.OpenDwgAsHiddenDatabase(dwgpath, docs)
+            adb = Commons1.OpenDwgAsHiddenDatabase(dwgpath, doc)
         Catch ex As Exception
             MessageBox.Show("Not able to open drawing file: " & dwgpath & Environment.NewLine & "ERROR: " & ex.Message, "Not able to open drawing file!")
             ' When the open fails, the lists are reset to the empty state before returning.
@@ -121,16 +121,16 @@ Public Class PlotSettingUI
         Dim dlock As DocumentLock = Nothing
         ' The document is locked only when OpenDwgAsHiddenDatabase handed back an open document
         ' for the path.
-        If Not docs Is Nothing Then dlock = docs.LockDocument
+        If Not doc Is Nothing Then dlock = doc.LockDocument
 
         Try
             LoadDatabase(adb)
         Catch ex As Exception
-            If Not docs Is Nothing Then dlock.Dispose()
+            If Not doc Is Nothing Then dlock.Dispose()
             MessageBox.Show("Error reading database.." & ex.Message)
             Return False
         End Try
-        If Not docs Is Nothing Then dlock.Dispose()
+        If Not doc Is Nothing Then dlock.Dispose()
         Return True
     End Function
 
@@ -412,9 +412,9 @@ Public Class PlotSettingUI
                         If similar <> "---" Then
 
                             'display that similar paper size is available
-                            Dim port As PlotSettings = Plot.NewPlotSettings(False, Nothing, Nothing)
-                            pv.SetPlotConfigurationName(port, pname, Nothing)
-                            similar = Plot.GetPapersizeLocale(similar, port)
+                            Dim newps As PlotSettings = Plot.NewPlotSettings(False, Nothing, Nothing)
+                            pv.SetPlotConfigurationName(newps, pname, Nothing)
+                            similar = Plot.GetPapersizeLocale(similar, newps)
 
                             SelectComboString(cbPaperSizes, similar)
                         End If
@@ -610,10 +610,10 @@ Public Class PlotSettingUI
     ''' The search starts at 1, so the default entry is never chosen by name. Under Option Compare
     ''' Text the match ignores case, and a successful match raises the combo's change event.
     ''' </summary>
-    Private Sub SelectComboString(ByVal coo As ComboBox, ByVal s As String)
-        For i As Integer = 1 To coo.Items.Count - 1
-            If coo.Items(i).ToString = s Then
-                coo.SelectedIndex = i
+    Private Sub SelectComboString(ByVal combo As ComboBox, ByVal s As String)
+        For i As Integer = 1 To combo.Items.Count - 1
+            If combo.Items(i).ToString = s Then
+                combo.SelectedIndex = i
                 Exit Sub
             End If
         Next
@@ -768,9 +768,9 @@ Public Class PlotSettingUI2
             Dim pr As PlotRotation = ps.PlotRotation
             Dim oriPaperSize As Point2d = ps.PlotPaperSize
 
-            Dim ploteportrate As Boolean = Plot.OriPortrait(ps)
+            Dim isPortrait As Boolean = Plot.OriPortrait(ps)
 
-            If ploteportrate <> OriPortrait.Value Then
+            If isPortrait <> OriPortrait.Value Then
                 ' When the orientation differs, 0 becomes 90, 90 becomes 0, 180 becomes 270, and
                 ' 270 becomes 180.
                 Select Case pr
