@@ -51,10 +51,10 @@ Public Module Plot
         ' No database gives an empty list.
         If db = Nothing Then Return Collection
 
-        Dim CopyBool As Boolean = False
+        Dim ownTran As Boolean = False
         If tran = Nothing Then
             tran = Commons1.NewTrans(db)
-            CopyBool = True
+            ownTran = True
         End If
         Dim Cdrwg As AcadDrawing = New AcadDrawing(db, tran)
         'Collections For Listing or READING values -- WRITING NOT ALLOWED !
@@ -68,7 +68,7 @@ Public Module Plot
                 PlotSet = tran.GetObject(Entry.Value, OpenMode.ForRead)
                 ' With nocopy, the returned objects are the ones opened in the caller's tran. A tran
                 ' created here is disposed before returning, so copies are returned then.
-                If nocopy = True AndAlso CopyBool = False Then
+                If nocopy = True AndAlso ownTran = False Then
                     CopySet = PlotSet
                 Else
                     CopySet = New PlotSettings(PlotSet.ModelType)
@@ -85,7 +85,7 @@ Public Module Plot
             If nolayouts = False Then
                 For Each Entry In Cdrwg.Layouts(OpenMode.ForRead)
                     Layout = tran.GetObject(Entry.Value, OpenMode.ForRead)
-                    If nocopy = True AndAlso CopyBool = False Then
+                    If nocopy = True AndAlso ownTran = False Then
                         PlotSet = Layout
                     Else
                         PlotSet = New PlotSettings(Layout.ModelType)
@@ -104,7 +104,7 @@ Public Module Plot
         Catch
             Throw
         Finally
-            If CopyBool = True Then tran.Dispose()
+            If ownTran = True Then tran.Dispose()
         End Try
 
         ' Model-type entries come first, then paper-space ones. Within each group, named page
@@ -229,11 +229,11 @@ Public Module Plot
         Try
             ' Media lists are refreshed for this device before they are read.
             Validat.RefreshLists(ps)
-            Dim CojiceList As StringCollection = Validat.GetCanonicalMediaNameList(ps)
+            Dim PaperSizes As StringCollection = Validat.GetCanonicalMediaNameList(ps)
             localPaperSizes = New List(Of String)
             Dim i As Integer = 0
             localPaperSizes.Clear()
-            For Each mn As String In CojiceList
+            For Each mn As String In PaperSizes
                 result.Add(mn)
                 ' Local names currently equal the canonical names.
                 localPaperSizes.Add(Plot.GetPapersizeLocale(mn, ps))
@@ -507,7 +507,7 @@ Public Module Plot
             End If
             ' This needs pi from IsPlotToFile above, and it may append an extension to
             ' outputfilePath. The caller receives that final path through ByRef.
-            Un_SetOutPath(ps, outputfilePath, pi)
+            SetOutPath(ps, outputfilePath, pi)
             PlotResultsColl.Add(StringTable.CachedText24() & outputfilePath)
             ' This check leaves an empty file behind when none existed.
             If FileIsNotForWrite(outputfilePath) Then
@@ -676,7 +676,7 @@ Public Module Plot
         PlotInfoVali.Validate(PlotInfo)
         Return PlotInfo
     End Function
-    Private Sub Un_SetOutPath(ByVal ps As PlotSettings,
+    Private Sub SetOutPath(ByVal ps As PlotSettings,
                               ByRef outp As String, Optional ByVal pi As PlotInfo = Nothing)
         ' Device name and driver name are joined and upper-cased, so the markers below are matched
         ' without regard to case. The first marker found decides the extension, and if none
@@ -694,7 +694,7 @@ Public Module Plot
             Exit Sub
         End If
     End Sub
-    Private Sub Un_CombinePDFS(ByVal files() As String, ByVal outputfilePath As String)
+    Private Sub CombinePDFS(ByVal files() As String, ByVal outputfilePath As String)
         Dim doc As New PdfSharp.Pdf.PdfDocument
         Using doc
             For Each filei As String In files
