@@ -7,7 +7,7 @@ Imports App.Strings
 Public Class PlotSettingUI
     Implements IDisposable
     Public cbPageSetups As ComboBox
-    Dim NullPageSetupLabel As Label
+    Dim lblPlotInfo As Label
 
     Public cbPlotters As ComboBox
     Dim prevPlotterSelectedIndex As Integer
@@ -42,7 +42,7 @@ Public Class PlotSettingUI
     ''' </summary>
     Sub New(ByVal icbPageSetup As ComboBox, iPlotInfo As Label, icbStyles As ComboBox, icbPapers As ComboBox, Optional ByVal icbPlotters As ComboBox = Nothing)
         cbPageSetups = icbPageSetup
-        NullPageSetupLabel = iPlotInfo
+        lblPlotInfo = iPlotInfo
         cbCtbs = icbStyles
         cbPaperSizes = icbPapers
         cbPlotters = icbPlotters
@@ -58,8 +58,8 @@ Public Class PlotSettingUI
         If cbPlotters Is Nothing Then
             cbPlotters = New ComboBox
         End If
-        If NullPageSetupLabel Is Nothing Then
-            NullPageSetupLabel = New Label
+        If lblPlotInfo Is Nothing Then
+            lblPlotInfo = New Label
         End If
         cbPaperSizes.DropDownStyle = ComboBoxStyle.DropDownList
         cbPlotters.DropDownStyle = ComboBoxStyle.DropDownList
@@ -175,7 +175,7 @@ Public Class PlotSettingUI
         cbPageSetups.Items.Clear()
         SubGetPageSetupDefault()
         cbPageSetups.SelectedIndex = 0
-        NullPageSetupLabel.Text = StringTable.CachedText15()
+        lblPlotInfo.Text = StringTable.CachedText15()
         If Not mPlots Is Nothing Then
             If PageSetupForModel Then
                 For Each item As PlotSettings In mPlots
@@ -254,7 +254,7 @@ Public Class PlotSettingUI
 
     Private Sub PopulateFieldsFromPageSetup()
         Dim pageSetup As PlotSettings
-        NullPageSetupLabel.Text = StringTable.CachedText15()
+        lblPlotInfo.Text = StringTable.CachedText15()
 
         If cbPageSetups.SelectedIndex > 0 Then
             pageSetup = Nothing
@@ -267,10 +267,10 @@ Public Class PlotSettingUI
                 End If
             Next
             If pageSetup Is Nothing Then
-                NullPageSetupLabel.Text = StringTable.CachedText54()
+                lblPlotInfo.Text = StringTable.CachedText54()
                 Exit Sub
             End If
-            NullPageSetupLabel.Text = StringTable.CachedText55() &
+            lblPlotInfo.Text = StringTable.CachedText55() &
                 pageSetup.PlotConfigurationName & Environment.NewLine
             Dim plotter As String = pageSetup.PlotConfigurationName
             If drop_pc3_in_plottername AndAlso plotter.ToLower.EndsWith(StringTable.CachedText56()) Then
@@ -288,30 +288,30 @@ Public Class PlotSettingUI
             ' found, SelectComboEntry left the old selection, so it is caught here and the
             ' placeholder plotter is shown instead.
             If cbPlotters.SelectedItem Is Nothing OrElse cbPlotters.SelectedItem.ToString <> plotter Then
-                NullPageSetupLabel.Text &= StringTable.CachedText57() & Environment.NewLine
+                lblPlotInfo.Text &= StringTable.CachedText57() & Environment.NewLine
                 cbPlotters.SelectedIndex = 0
                 If papersize <> StringTable.CachedText15() Then
-                    NullPageSetupLabel.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
+                    lblPlotInfo.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
                 End If
             Else
                 If papersize = StringTable.CachedText15() Then
-                    NullPageSetupLabel.Text &= StringTable.CachedText59() & pageSetup.CanonicalMediaName & Environment.NewLine
+                    lblPlotInfo.Text &= StringTable.CachedText59() & pageSetup.CanonicalMediaName & Environment.NewLine
                 Else
                     SelectComboEntry(cbPaperSizes, papersize)
                     If cbPaperSizes.SelectedItem Is Nothing OrElse cbPaperSizes.SelectedItem.ToString.ToUpper <> papersize.ToUpper Then
-                        Dim homelocation As String
+                        Dim similar As String
                         ' Called when the stored paper is missing from the rebuilt list. A similar
                         ' size on the same device is selected, when one exists.
-                        homelocation = Plot.FindSimilarPapersizes(pageSetup, pageSetup.PlotConfigurationName, True)
-                        NullPageSetupLabel.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
-                        If homelocation = StringTable.CachedText15() OrElse homelocation Is Nothing Then
-                            NullPageSetupLabel.Text &= StringTable.CachedText60() & Environment.NewLine
+                        similar = Plot.FindSimilarPapersizes(pageSetup, pageSetup.PlotConfigurationName, True)
+                        lblPlotInfo.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
+                        If similar = StringTable.CachedText15() OrElse similar Is Nothing Then
+                            lblPlotInfo.Text &= StringTable.CachedText60() & Environment.NewLine
                         Else
-                            NullPageSetupLabel.Text &= StringTable.CachedText61() & Environment.NewLine
-                            SelectComboEntry(cbPaperSizes, Plot.GetPapersizeLocale(homelocation, pageSetup))
+                            lblPlotInfo.Text &= StringTable.CachedText61() & Environment.NewLine
+                            SelectComboEntry(cbPaperSizes, Plot.GetPapersizeLocale(similar, pageSetup))
                         End If
                     Else
-                        NullPageSetupLabel.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
+                        lblPlotInfo.Text &= StringTable.CachedText58() & papersize & Environment.NewLine
                     End If
                     ' The full sheet name is tried first, then the shortened one, so either form
                     ' of list entry is matched. The style is only chosen in this branch, when the
@@ -324,7 +324,7 @@ Public Class PlotSettingUI
                     SelectComboEntry(cbCtbs, styleName)
                 End If
             End If
-            NullPageSetupLabel.Text &= StringTable.CachedText62() & pageSetup.CurrentStyleSheet
+            lblPlotInfo.Text &= StringTable.CachedText62() & pageSetup.CurrentStyleSheet
 
         End If
         ' This keeps the handler guard in step with the selection made here, so a later event for
@@ -360,9 +360,9 @@ Public Class PlotSettingUI
                 cbPaperSizes.Enabled = True
 
                 SubGetDefaulttoplabelpapersize()
-                For Each paper_Renamed As String In locpapersizes
-                    If ThisPapersizeIsValid(paper_Renamed) Then
-                        cbPaperSizes.Items.Add(paper_Renamed)
+                For Each paper As String In locpapersizes
+                    If ThisPapersizeIsValid(paper) Then
+                        cbPaperSizes.Items.Add(paper)
                     End If
                 Next
                 cbPaperSizes.SelectedIndex = 0
@@ -375,26 +375,26 @@ Public Class PlotSettingUI
                     Dim oldps, newps As PlotSettings
                     oldps = Nothing
                     newps = Nothing
-                    Dim newPCName As String = cbPlotters.Items(prevPlotterSelectedIndex).ToString
-                    If drop_pc3_in_plottername AndAlso Not plotternames.Contains(newPCName) Then newPCName &= StringTable.CachedText56()
+                    Dim previousPlotter As String = cbPlotters.Items(prevPlotterSelectedIndex).ToString
+                    If drop_pc3_in_plottername AndAlso Not plotternames.Contains(previousPlotter) Then previousPlotter &= StringTable.CachedText56()
                     Dim brxpsv = PlotSettingsValidator.Current
-                    Dim nmltd As String = StringTable.CachedText15()
+                    Dim similar As String = StringTable.CachedText15()
 
-                    ' A failure here leaves nmltd at CachedText15, so the next block selects
+                    ' A failure here leaves similar at CachedText15, so the next block selects
                     ' nothing and the placeholder stays.
                     Try
-                        oldps = Plot.NewPlotSettings(False, Nothing, newPCName)
+                        oldps = Plot.NewPlotSettings(False, Nothing, previousPlotter)
                         oldPapersize = Plot.GetPapersizeMediaName(oldPapersize, oldps) 'to find canonical name
                         brxpsv.SetCanonicalMediaName(oldps, oldPapersize) 'to change settings
-                        nmltd = Plot.FindSimilarPapersizes(oldps, currPlotter, True)
+                        similar = Plot.FindSimilarPapersizes(oldps, currPlotter, True)
                     Catch
                     End Try
                     Try
-                        If nmltd <> StringTable.CachedText15() Then
+                        If similar <> StringTable.CachedText15() Then
                             newps = Plot.NewPlotSettings(False, Nothing, Nothing)
                             brxpsv.SetPlotConfigurationName(newps, currPlotter, Nothing)
-                            nmltd = Plot.GetPapersizeLocale(nmltd, newps)
-                            SelectComboEntry(cbPaperSizes, nmltd)
+                            similar = Plot.GetPapersizeLocale(similar, newps)
+                            SelectComboEntry(cbPaperSizes, similar)
                         End If
 
                     Catch ex As Exception
