@@ -1,11 +1,11 @@
-' String table of part 009 (App.Strings.StringTable). Each member returns its own name, except where the
+' String table of BrimeBex.Plot.Brics (App.Strings.StringTable). Each member returns its own name, except where the
 ' project's own code or the host fixes the value (comment names the line).
 Namespace Global.App.Strings
 Public Module StringTable
     Public ReadOnly Property CachedText00 As String = "CachedText00"
     Public ReadOnly Property CachedText01 As String = "CachedText01"
     Public ReadOnly Property CachedText02 As String = "CachedText02"
-    ' = ".STB": host's named plot style table suffix (stand-in PlotCatalogue.StyleSheets); upper-case EndsWith, Plot.vb:37
+    ' = ".STB": host's named plot style table suffix (PlotSettingsValidator.GetPlotStyleSheetList); upper-case EndsWith, Plot.vb:37
     Public ReadOnly Property CachedText03 As String = ".STB"
     Public ReadOnly Property CachedText04 As String = "CachedText04"
     Public ReadOnly Property CachedText05 As String = "CachedText05"
@@ -17,7 +17,7 @@ Public Module StringTable
     Public ReadOnly Property CachedText11 As String = "CachedText11"
     Public ReadOnly Property CachedText12 As String = "CachedText12"
     Public ReadOnly Property CachedText13 As String = "CachedText13"
-    ' = "Model": the host's model layout name, compared with CurrentLayout and used as layout key, Plot.vb:384,474,632,634
+    ' = "Model": the host's model layout name, compared with CurrentLayout and used as layout key, Plot.vb:385,480,655,657,725, PlotSettingUI.vb:432
     Public ReadOnly Property CachedText14 As String = "Model"
     Public ReadOnly Property CachedText15 As String = "CachedText15"
     Public ReadOnly Property CachedText16 As String = "CachedText16"
@@ -50,20 +50,20 @@ Public Module StringTable
     Public ReadOnly Property CachedText43 As String = "CachedText43"
     Public ReadOnly Property CachedText44 As String = "CachedText44"
     Public ReadOnly Property CachedText45 As String = "CachedText45"
-    ' = ".": where the style names are cut, as 006's literal at the same place (006 PlotSettingUI.vb:86-87, 316-317)
+    ' = ".": where the style names are cut, as BrimeBex.Plot's literal at the same place (BrimeBex.Plot/PlotSettingUI.vb:83-84, 315-316)
     Public ReadOnly Property CachedText46 As String = "."
     Public ReadOnly Property CachedText47 As String = "CachedText47"
     Public ReadOnly Property CachedText48 As String = "CachedText48"
     Public ReadOnly Property CachedText49 As String = "CachedText49"
     Public ReadOnly Property CachedText50 As String = "CachedText50"
     Public ReadOnly Property CachedText51 As String = "CachedText51"
-    ' = "------": the separator row 006 PlotSettingUI.vb:186 writes where 009 PlotSettingUI.vb:186 writes this
+    ' = "------": the separator row BrimeBex.Plot/PlotSettingUI.vb:185 writes where PlotSettingUI.vb:190 writes this
     Public ReadOnly Property CachedText52 As String = "------"
-    ' = "-----": the separator test 006 PlotSettingUI.vb:233 compares where 009 PlotSettingUI.vb:233 compares this
+    ' = "-----": the separator test BrimeBex.Plot/PlotSettingUI.vb:232 compares where PlotSettingUI.vb:237 compares this
     Public ReadOnly Property CachedText53 As String = "-----"
     Public ReadOnly Property CachedText54 As String = "CachedText54"
     Public ReadOnly Property CachedText55 As String = "CachedText55"
-    ' = ".pc3": the plotter suffix cut (Length - 4) and added back, as 006's literal at the same place (006 PlotSettingUI.vb:273, 360, 663)
+    ' = ".pc3": the plotter suffix cut (Length - 4) and added back, as BrimeBex.Plot's literal at the same place (BrimeBex.Plot/PlotSettingUI.vb:272, 359, 673)
     Public ReadOnly Property CachedText56 As String = ".pc3"
     Public ReadOnly Property CachedText57 As String = "CachedText57"
     Public ReadOnly Property CachedText58 As String = "CachedText58"
