@@ -162,9 +162,9 @@ namespace BrimeBex
                 return false;
             }
 
-            DocumentLock LockingUnusedInODABuntSwitchesOffErrors = null;
+            DocumentLock docLock = null;
             if (doc != null)
-                LockingUnusedInODABuntSwitchesOffErrors = doc.LockDocument();
+                docLock = doc.LockDocument();
 
             try
             {
@@ -173,12 +173,12 @@ namespace BrimeBex
             catch (Exception ex)
             {
                 if (doc != null)
-                    LockingUnusedInODABuntSwitchesOffErrors.Dispose();
+                    docLock.Dispose();
                 System.Windows.Forms.MessageBox.Show($"{Extension_ErrorAddingToPageSetupCombo}{ex.Message}");
                 return false;
             }
             if (doc != null)
-                LockingUnusedInODABuntSwitchesOffErrors.Dispose();
+                docLock.Dispose();
             return true;
         }
 
@@ -347,44 +347,44 @@ namespace BrimeBex
                 catch { }
 
                 // 2. Set the canonical Paper size in the combobox
-                String foundCanonicanMediaFromPlotter = Plot.GetPapersizeLocale(plot.CanonicalMediaName, plot);
+                String papersize = Plot.GetPapersizeLocale(plot.CanonicalMediaName, plot);
                 if ((cbPlotters.SelectedItem == null) || (cbPlotters.SelectedItem.ToString() != plottername))
                 {
                     // 2.1 plotter not found
                     this.plotInfo.Text += Extension_PlotterDoesntExist + Environment.NewLine;
                     cbPlotters.SelectedIndex = 0;
-                    if (foundCanonicanMediaFromPlotter != Extension_Result_Undefined) this.plotInfo.Text += Extension_CanonicalMedia + foundCanonicanMediaFromPlotter + Environment.NewLine;
+                    if (papersize != Extension_Result_Undefined) this.plotInfo.Text += Extension_CanonicalMedia + papersize + Environment.NewLine;
                 }
                 else
                 {
                     // 2.2 plotter found
-                    if (foundCanonicanMediaFromPlotter == Extension_Result_Undefined)
+                    if (papersize == Extension_Result_Undefined)
                     {
                         this.plotInfo.Text += Extension_PlotterPapersizeDoesntExist + plot.CanonicalMediaName + Environment.NewLine;
                     }
                     else
                     {
                         //2.3 plotter found, papersize locale found
-                        InitialiseCboElement(cbPaperSizes, foundCanonicanMediaFromPlotter);
+                        InitialiseCboElement(cbPaperSizes, papersize);
                         // a plotter with that name exists, but its papersize name does not
-                        if (cbPaperSizes.SelectedItem == null || cbPaperSizes.SelectedItem.ToString().ToUpper() != foundCanonicanMediaFromPlotter.ToUpper())
+                        if (cbPaperSizes.SelectedItem == null || cbPaperSizes.SelectedItem.ToString().ToUpper() != papersize.ToUpper())
                         {
-                            string FindSimilarPapersizes = null;
-                            FindSimilarPapersizes = Plot.FindSimilarPapersizes(plot, plot.PlotConfigurationName, true);
-                            this.plotInfo.Text += Extension_CanonicalMedia + foundCanonicanMediaFromPlotter + Environment.NewLine;
-                            if ((FindSimilarPapersizes == Extension_Result_Undefined) || (FindSimilarPapersizes == null))
+                            string similar = null;
+                            similar = Plot.FindSimilarPapersizes(plot, plot.PlotConfigurationName, true);
+                            this.plotInfo.Text += Extension_CanonicalMedia + papersize + Environment.NewLine;
+                            if ((similar == Extension_Result_Undefined) || (similar == null))
                             {
                                 this.plotInfo.Text = this.plotInfo.Text + Extension_Papersize_TryAltering + Environment.NewLine;
                             }
                             else
                             {
                                 this.plotInfo.Text += Extension_Papersize_AlternateTryToEnter + Environment.NewLine;
-                                InitialiseCboElement(cbPaperSizes, Plot.GetPapersizeLocale(FindSimilarPapersizes, plot));
+                                InitialiseCboElement(cbPaperSizes, Plot.GetPapersizeLocale(similar, plot));
                             }
                         }
                         else
                         {
-                            this.plotInfo.Text += Extension_CanonicalMedia + foundCanonicanMediaFromPlotter + Environment.NewLine;
+                            this.plotInfo.Text += Extension_CanonicalMedia + papersize + Environment.NewLine;
                         }
                         // 3. Set stylename
                         InitialiseCboElement(cbCtbs, plot.CurrentStyleSheet);
@@ -529,7 +529,7 @@ namespace BrimeBex
             String Plotter = ps.PlotConfigurationName;
             String Papersize = ps.CanonicalMediaName;
             PlotPaperUnit PaperUnit = ps.PlotPaperUnits;
-            Point2d papersize = ps.PlotPaperSize;
+            Point2d oriPaperSize = ps.PlotPaperSize;
 
 
 
@@ -592,7 +592,7 @@ namespace BrimeBex
 
                 //If Pagessize has changed orientation, correct it
                 //The ps.papersize values cant contain zero
-                if ((ps.PlotPaperSize.X > ps.PlotPaperSize.Y) != (papersize.X > papersize.Y))
+                if ((ps.PlotPaperSize.X > ps.PlotPaperSize.Y) != (oriPaperSize.X > oriPaperSize.Y))
                 {
                     if (ps.PlotRotation == PlotRotation.Degrees000 | ps.PlotRotation == PlotRotation.Degrees180)
                         PSV.SetPlotRotation(ps, ps.PlotRotation + 1);
@@ -912,7 +912,7 @@ namespace BrimeBex
             if (OriPortrait != null)
             {
                 PlotSettingsValidator PSV = PlotSettingsValidator.Current;
-                PlotRotation currentpaperlandscapeportraitmode = ps.PlotRotation;
+                PlotRotation rotation = ps.PlotRotation;
 
                 // Specify a rotate that is dependent from Portrait mode and original paperorientation
                 // Normal Portrait, BigHeight, Degrees000, MX, HY <-switch plus switch switch
@@ -922,7 +922,7 @@ namespace BrimeBex
 
                 if (Plot.OriPortrait(ps) != OriPortrait.Value)
                 {
-                    switch (currentpaperlandscapeportraitmode)
+                    switch (rotation)
                     {
                         case PlotRotation.Degrees000:
                             {
