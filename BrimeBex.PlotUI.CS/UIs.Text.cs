@@ -1,6 +1,6 @@
 namespace BrimeBex
 {
-    // The texts of PlotSettingUI: the same as 006's literals at the same places (006 PlotSettingUI.vb).
+    // The texts of PlotSettingUI: the same as the VB PlotSettingUI's literals at the same places (BrimeBex.Plot/PlotSettingUI.vb).
     public partial class PlotSettingUI
     {
         internal const string Text_Dot = ".";
@@ -9,8 +9,8 @@ namespace BrimeBex
         internal const string Extension_LayoutListSeperator1 = "-----";
         internal const string Extension_SelectionPrefix = "[";
         internal const string Extension_SelectionSuffix = "]";
-        // 006 has "---" at the label, paper and similar-size places (PlotSettingUI.vb:170, 254, 289-303, 346-412)
-        // and "" only at LoadDrawing's clear path and SaveToText (:106, :587).
+        // The VB PlotSettingUI has "---" at the label, paper and similar-size places (PlotSettingUI.vb:169, 253, 288-302, 345-412)
+        // and "" only at LoadDrawing's clear path and SaveToText (:104, :593).
         internal const string Extension_Result_Undefined = "---";
         internal const string Extension_Disposed = "Class already DISPOSED";
         internal const string Extension_ErrorLoading = "Not able to open drawing file: ";
