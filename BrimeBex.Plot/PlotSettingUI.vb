@@ -723,14 +723,12 @@ Public Class PlotSettingUI2
             If combo.Items.Count > 0 Then
                 If selectedvalue <> PlotSettingUI.defaultTopValue Then selectedvalue = "[" & selectedvalue & "]"
 
-                Dim ss As String = combo.Items(0).ToString
-                If ss <> selectedvalue Then combo.Items(0) = selectedvalue
+                If combo.Items(0).ToString <> selectedvalue Then combo.Items(0) = selectedvalue
             End If
         End If
         If combo Is cbPlotters Then
             If Not selectedvalue Is Nothing Then
                 If combo.Items.Count > 0 Then
-                    Dim p As Integer = 0
                     For i As Integer = 1 To combo.Items.Count - 1
                         If combo.Items(i).ToString = plottername Then
                             combo.SelectedIndex = i
