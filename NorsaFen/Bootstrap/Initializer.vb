@@ -3,7 +3,7 @@ Imports System.Reflection
 Namespace Bootstrap
 
 ''' <summary>
-''' Prepare and Release have no body. StartUp_Class_0 calls them on load and unload.
+''' Prepare and Release have no body. ExtensionApplication calls them on load and unload.
 ''' </summary>
 Friend Class Initializer
 

@@ -237,7 +237,7 @@ Public Class BatchTests
             If part = "002" Then
                 ObraNia.LoadSharedDlls.Patch(AppDomain.CurrentDomain, GetType(BatchPublishing.frmMain).Assembly)
             Else
-                Call New StartUp_Class_0().Initialize()
+                Call New ExtensionApplication().Initialize()
             End If
 
             Dim loaded = Assembly.Load(If(simpleName, name, name & ", Version=0.0.0.0, Culture=neutral, PublicKeyToken=null"))

@@ -4,7 +4,7 @@ Namespace NorsaFen
 ''' <summary>
 ''' On load, hooks assembly resolution so later code can find referenced libraries.
 ''' </summary>
-Public Class StartUp_Class_0
+Public Class ExtensionApplication
     Implements IExtensionApplication
 
     Public Sub Initialize() Implements IExtensionApplication.Initialize
