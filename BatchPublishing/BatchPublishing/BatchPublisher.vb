@@ -71,7 +71,7 @@ Friend Class BatchPublisher
         Dim jsonFilePath As String = System.IO.Path.Combine(clsRun2Core.GetAppFolderPath(), clsRun2Core.outputjson_all_filepath)
         ' Results are written before any merging. The merge later clears sheet destinations in
         ' memory, so the saved JSON still holds each sheet's original destination.
-        clsRun2Core.JasonSerialize_ToFile(Me.Jobs, GetType(List(Of clsRun2Core)), jsonFilePath, Newtonsoft.Json.Formatting.Indented)
+        clsRun2Core.JsonSerialize_ToFile(Me.Jobs, GetType(List(Of clsRun2Core)), jsonFilePath, Newtonsoft.Json.Formatting.Indented)
         If Not Me.isCancelled Then
             Try
                 Dim result_destination As New List(Of String)

@@ -449,7 +449,7 @@ Public Class clsRun2Core
     ''' When T is Nothing, the runtime type is used. append:=False overwrites any existing file.
     ''' Errors are rethrown as a plain Exception carrying a prefixed message.
     ''' </summary>
-    Public Shared Sub JasonSerialize_ToFile(_Object As Object, T As Type, datapath As String, Optional formatting As Formatting = Formatting.Indented)
+    Public Shared Sub JsonSerialize_ToFile(_Object As Object, T As Type, datapath As String, Optional formatting As Formatting = Formatting.Indented)
         If T Is Nothing Then T = _Object.GetType
 
 
@@ -466,7 +466,7 @@ Public Class clsRun2Core
 
     End Sub
 
-    Public Shared Function JasonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Newtonsoft.Json.Formatting = Newtonsoft.Json.Formatting.Indented) As String
+    Public Shared Function JsonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Newtonsoft.Json.Formatting = Newtonsoft.Json.Formatting.Indented) As String
         If T Is Nothing Then T = _Object.GetType
 
 
@@ -518,7 +518,7 @@ Public Class clsRun2Core
     End Function
 
     Public Sub Save2File(filepath As String)
-        JasonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
+        JsonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
     End Sub
 
     Public Shared Function FromFile(filepath As String)

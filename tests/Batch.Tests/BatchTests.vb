@@ -89,7 +89,7 @@ Public Class BatchTests
 
     ''' <summary>The program as started: its window runs the batch; the log it shows modally at the end is closed.</summary>
     Private Sub RunProgram(jobs As List(Of clsRun2Core))
-        clsRun2Core.JasonSerialize_ToFile(jobs, GetType(List(Of clsRun2Core)), Path.Combine(mAppFolder, CStr(clsRun2Core.inputjson_all_filepath)))
+        clsRun2Core.JsonSerialize_ToFile(jobs, GetType(List(Of clsRun2Core)), Path.Combine(mAppFolder, CStr(clsRun2Core.inputjson_all_filepath)))
         Using closer As New Timer With {.Interval = 100}
             AddHandler closer.Tick, Sub()
                                         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList()
