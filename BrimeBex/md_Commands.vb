@@ -30,7 +30,7 @@ Public Module md_Commands
     End Sub
 
     Public Function CheckValidFileName(filepath As String) As Boolean
-        Return NorsaFen.md_Commands0.CheckValidFileName(filepath)
+        Return NorsaFen.md_Commands.CheckValidFileName(filepath)
     End Function
 
     Public Sub MessageBoxShow(msg As String)

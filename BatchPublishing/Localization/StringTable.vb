@@ -58,7 +58,7 @@ Public Module StringTable
     Public ReadOnly Property GetString60 As String = "(command ""._netload"" ""{0}"")"
     ' = vbCrLf: the script's line end, 010 clsRun2.vb:112
     Public ReadOnly Property GetString61 As String = vbCrLf
-    ' = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf: the engine's command, 003 md_Commands0.vb:17, then the last line of 010 clsRun2.vb:114
+    ' = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf: the engine's command, 003 md_Commands.vb:17, then the last line of 010 clsRun2.vb:114
     Public ReadOnly Property GetString62 As String = "accoreJTBBATCHPUBLISH" & vbCrLf & "(getkword)" & vbCrLf
     ' = "script.scr": 010 clsRun2.vb:116
     Public ReadOnly Property GetString63 As String = "script.scr"

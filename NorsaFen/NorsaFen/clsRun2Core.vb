@@ -275,7 +275,7 @@ Public Class clsRun2Core
             plotToFile = True
             'File name
             opath = plotsheet.outputfilename
-            validfilename = md_Commands0.CheckValidFileName(opath)
+            validfilename = md_Commands.CheckValidFileName(opath)
         End If
 
         If validfilename Then

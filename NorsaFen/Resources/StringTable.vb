@@ -20,7 +20,7 @@ Public Module StringTable
     Public ReadOnly Property GetString7 As String = "/"
     ' = the load line of 010 clsRun.vb:190, {0} for the path
     Public ReadOnly Property GetString8 As String = "(load ""{0}"") "
-    ' = "accoreJTBBATCHPUBLISH ": the engine's command, md_Commands0.vb:17, with the space that ends a queued command, 010 clsRun.vb:168
+    ' = "accoreJTBBATCHPUBLISH ": the engine's command, md_Commands.vb:17, with the space that ends a queued command, 010 clsRun.vb:168
     Public ReadOnly Property GetString9 As String = "accoreJTBBATCHPUBLISH "
     Public ReadOnly Property GetString10 As String = "GetString10"
     Public ReadOnly Property GetString11 As String = "GetString11"

@@ -5,7 +5,7 @@ Imports Resources
 
 Namespace NorsaFen
 
-Public Class md_Commands0
+Public Class md_Commands
 
     Const GroupName As String = "JTBWPLUGINS"
 
