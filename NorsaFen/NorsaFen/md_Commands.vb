@@ -23,14 +23,14 @@ Public Class md_Commands
         inputdata = System.IO.Path.Combine(appfolder, inputdata)
 
         ' Must run before FromFile and Run, which use these libraries.
-        Imports0()
+        ActivateLibraries()
 
         Dim jp = CType(clsRun2Core.FromFile(inputdata), clsRun2Core)
         jp.Run()
         jp.Save2File(inputdata)
     End Sub
 
-    Private Shared Sub Imports0()
+    Private Shared Sub ActivateLibraries()
         BrimeBex.Commons1.Activate(StringTable.GetString35())
         BrimeBex.Commons2.Activate(StringTable.GetString35())
         Toolbox.Commons1.Activate(StringTable.GetString35())
