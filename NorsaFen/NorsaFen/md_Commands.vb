@@ -42,9 +42,9 @@ Public Class md_Commands
     ''' to the editor only when one is available.
     ''' </summary>
     Public Shared Function CheckValidFileName(filepath As String) As Boolean
-        Dim ttw As FileInfo = Nothing
+        Dim fileInfo As FileInfo = Nothing
         Try
-            ttw = New FileInfo(filepath)
+            fileInfo = New FileInfo(filepath)
         Catch e1 As ArgumentException
             If BrimeBex.Commons1.ThisEditor() IsNot Nothing Then BrimeBex.Commons1.ThisEditor().WriteMessage(StringTable.GetString36() & e1.Message)
         Catch e2 As IO.PathTooLongException
@@ -54,7 +54,7 @@ Public Class md_Commands
         Catch ex As System.Exception
             If BrimeBex.Commons1.ThisEditor() IsNot Nothing Then BrimeBex.Commons1.ThisEditor().WriteMessage(StringTable.GetString36() & ex.Message)
         End Try
-        Return ttw IsNot Nothing
+        Return fileInfo IsNot Nothing
     End Function
 
 End Class
