@@ -160,8 +160,8 @@ Public Class clsRun2Core
         Using doc.LockDocument()
 
             Dim tr = Commons1.NewTrans(Nothing)
-            ' drawing wraps the same transaction, so every GetObject in PlotLayout and Pari1 reads
-            ' through it.
+            ' drawing wraps the same transaction, so every GetObject in PlotLayout and
+            ' Step2_CreatePDFs__TitleBlock reads through it.
             Me.drawing = New AcadDrawing(Commons1.ThisDatabase(), tr)
             Using tr
 
@@ -310,7 +310,7 @@ Public Class clsRun2Core
 
             Dim logss As New List(Of String)
             If plotsheet.titleblockhandle <> StringTable.GetString5() Then
-                success = Step2_CreatePDFs__Pari1(plotsheet, pso, opath, drawing, logss)
+                success = Step2_CreatePDFs__TitleBlock(plotsheet, pso, opath, drawing, logss)
             Else
                 success = BrimeBex.Plot.RunPlot(pso, opath, Me.drawing.Transaction, logss, False, 1)
             End If
@@ -336,7 +336,7 @@ Public Class clsRun2Core
     ''' passed through unchanged. Returns False, with a log line, for a non-block handle, a
     ''' degenerate extent or any exception.
     ''' </summary>
-    Private Function Step2_CreatePDFs__Pari1(outsheet As plotSheet, pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings, ByRef opath As String, AB As AcadDrawing, logs As List(Of String)) As Boolean
+    Private Function Step2_CreatePDFs__TitleBlock(outsheet As plotSheet, pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings, ByRef opath As String, AB As AcadDrawing, logs As List(Of String)) As Boolean
 
         Try
             Dim blo As Autodesk.AutoCAD.DatabaseServices.Entity = Commons2.Handent(outsheet.titleblockhandle, AB)
