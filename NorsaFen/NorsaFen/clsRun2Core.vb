@@ -116,11 +116,9 @@ Public Class clsRun2Core
 
         If Me.PageSetup <> StringTable.GetString5() AndAlso Me.PageSetupDrawing <> StringTable.GetString5() Then
 
-            Dim nod As String = Me.PageSetupDrawing
-
             'Open hidden
-            Dim nodb = Commons1.OpenDwgAsHiddenDatabase(nod, Nothing)
-            Dim lay = BrimeBex.Plot.GetPlotSettings(nodb, False, True, Nothing)
+            Dim pageSetupDb = Commons1.OpenDwgAsHiddenDatabase(Me.PageSetupDrawing, Nothing)
+            Dim lay = BrimeBex.Plot.GetPlotSettings(pageSetupDb, False, True, Nothing)
             For Each ps In lay
                 ' Case-insensitive comparison; the first match wins.
                 If ps.PlotSettingsName.ToUpper = Me.PageSetup.ToUpper Then
@@ -138,8 +136,8 @@ Public Class clsRun2Core
                 End If
             Next
 
-            nodb.CloseInput(True)
-            nodb.Dispose()
+            pageSetupDb.CloseInput(True)
+            pageSetupDb.Dispose()
 
         Else
             'no page setup
@@ -219,29 +217,29 @@ Public Class clsRun2Core
             Return False
         End If
 
-        ' An error from the layout switch is dropped, and RR below is whichever layout is current
-        ' at that point.
+        ' An error from the layout switch is dropped, and curLayout below is whichever layout is
+        ' current at that point.
         Try
             LayoutManager.Current.CurrentLayout = layoutName
         Catch ex As Exception
         End Try
-        Dim RR As Autodesk.AutoCAD.DatabaseServices.Layout = Me.drawing.CurLayout(OpenMode.ForRead)
+        Dim curLayout As Autodesk.AutoCAD.DatabaseServices.Layout = Me.drawing.CurLayout(OpenMode.ForRead)
 
         'Prepare Plotsettings
         'Plotsetting from page setup
         Dim pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings
         ' Three cases. Without a page setup, each sheet gets fresh settings from its own layout
         ' plus the overrides. With a page setup for the other space type, or for a title-block
-        ' sheet, a clone is fitted to RR. Otherwise the one shared page setup is used.
+        ' sheet, a clone is fitted to curLayout. Otherwise the one shared page setup is used.
         If Me.pageSetupSettings Is Nothing Then
-            pso = New Autodesk.AutoCAD.DatabaseServices.PlotSettings(RR.ModelType)
+            pso = New Autodesk.AutoCAD.DatabaseServices.PlotSettings(curLayout.ModelType)
             'Copy from layout
-            If RR.PlotSettingsName = StringTable.GetString5() Then
-                pso.CopyFrom(RR)
+            If curLayout.PlotSettingsName = StringTable.GetString5() Then
+                pso.CopyFrom(curLayout)
             Else
-                Dim ALLLAYOUTES = BrimeBex.Plot.GetPlotSettings(Me.drawing.Database, True, True, Me.drawing.Transaction)
-                For Each Lay In ALLLAYOUTES
-                    If Lay.PlotSettingsName = RR.PlotSettingsName Then
+                Dim allPlotSettings = BrimeBex.Plot.GetPlotSettings(Me.drawing.Database, True, True, Me.drawing.Transaction)
+                For Each Lay In allPlotSettings
+                    If Lay.PlotSettingsName = curLayout.PlotSettingsName Then
                         pso.CopyFrom(Lay)
                         Exit For
                     End If
@@ -255,8 +253,8 @@ Public Class clsRun2Core
                 plotsheet.logs.Add(StringTable.GetString10() & ex.Message)
             End Try
 
-        ElseIf Me.pageSetupSettings.ModelType <> RR.ModelType Or plotsheet.titleblockhandle <> StringTable.GetString5() Then
-            pso = BrimeBex.Plot.ClonePlotsetting(Me.pageSetupSettings, RR, False, True)
+        ElseIf Me.pageSetupSettings.ModelType <> curLayout.ModelType Or plotsheet.titleblockhandle <> StringTable.GetString5() Then
+            pso = BrimeBex.Plot.ClonePlotsetting(Me.pageSetupSettings, curLayout, False, True)
         Else
             ' This is the same object for every sheet, so changes made to pso further down carry
             ' over to later sheets.
@@ -308,15 +306,15 @@ Public Class clsRun2Core
                 plotsheet.logs.Add(StringTable.GetString17() & opath)
             End If
 
-            Dim logss As New List(Of String)
+            Dim plotLogs As New List(Of String)
             If plotsheet.titleblockhandle <> StringTable.GetString5() Then
-                success = Step2_CreatePDFs__TitleBlock(plotsheet, pso, opath, drawing, logss)
+                success = Step2_CreatePDFs__TitleBlock(plotsheet, pso, opath, drawing, plotLogs)
             Else
-                success = BrimeBex.Plot.RunPlot(pso, opath, Me.drawing.Transaction, logss, False, 1)
+                success = BrimeBex.Plot.RunPlot(pso, opath, Me.drawing.Transaction, plotLogs, False, 1)
             End If
 
             plotsheet.logs.Add(StringTable.GetString5())
-            For Each line In logss
+            For Each line In plotLogs
                 plotsheet.logs.Add(line)
             Next
 
@@ -336,10 +334,10 @@ Public Class clsRun2Core
     ''' passed through unchanged. Returns False, with a log line, for a non-block handle, a
     ''' degenerate extent or any exception.
     ''' </summary>
-    Private Function Step2_CreatePDFs__TitleBlock(outsheet As plotSheet, pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings, ByRef opath As String, AB As AcadDrawing, logs As List(Of String)) As Boolean
+    Private Function Step2_CreatePDFs__TitleBlock(outsheet As plotSheet, pso As Autodesk.AutoCAD.DatabaseServices.PlotSettings, ByRef opath As String, acadDrawing As AcadDrawing, logs As List(Of String)) As Boolean
 
         Try
-            Dim blo As Autodesk.AutoCAD.DatabaseServices.Entity = Commons2.Handent(outsheet.titleblockhandle, AB)
+            Dim blo As Autodesk.AutoCAD.DatabaseServices.Entity = Commons2.Handent(outsheet.titleblockhandle, acadDrawing)
             Dim BBR As Autodesk.AutoCAD.DatabaseServices.BlockReference = TryCast(blo, Autodesk.AutoCAD.DatabaseServices.BlockReference)
             If BBR IsNot Nothing Then
 
@@ -354,7 +352,7 @@ Public Class clsRun2Core
                 Dim wid = maxpt.X - minpt.X
                 Dim hei = maxpt.Y - minpt.Y
 
-                Dim PPPV As PlotSettingsValidator = PlotSettingsValidator.Current
+                Dim validator As PlotSettingsValidator = PlotSettingsValidator.Current
                 Dim ppd As New Autodesk.AutoCAD.DatabaseServices.Extents2d(New Point2d(minpt.X, minpt.Y), New Point2d(maxpt.X, maxpt.Y))
 
                 ' Extents under 0.01 drawing units in X or Y are rejected before any zoom or
@@ -366,14 +364,14 @@ Public Class clsRun2Core
 
                 Me.ZoomWin(ppd.MinPoint, ppd.MaxPoint)
 
-                PPPV.SetPlotWindowArea(pso, ppd)
+                validator.SetPlotWindowArea(pso, ppd)
 
-                PPPV.SetPlotType(pso, Autodesk.AutoCAD.DatabaseServices.PlotType.Window)
-                PPPV.SetStdScaleType(pso, Autodesk.AutoCAD.DatabaseServices.StdScaleType.ScaleToFit)
+                validator.SetPlotType(pso, Autodesk.AutoCAD.DatabaseServices.PlotType.Window)
+                validator.SetStdScaleType(pso, Autodesk.AutoCAD.DatabaseServices.StdScaleType.ScaleToFit)
 
                 BrimeBex.Plot.SetAutoOrientation(pso)
 
-                Return BrimeBex.Plot.RunPlot(pso, opath, AB.Transaction, logs, False, 1)
+                Return BrimeBex.Plot.RunPlot(pso, opath, acadDrawing.Transaction, logs, False, 1)
 
             Else
                 outsheet.logs.Add(StringTable.GetString22())
