@@ -1,5 +1,5 @@
-' String table of part 003 (Resources.StringTable). Each member returns its own name, except where the
-' project's own code fixes the value (comment names the line).
+' String table of the publishing engine (Resources.StringTable). Each member returns its own name, except
+' where the project's own code fixes the value (comment names the line).
 Namespace Resources
 
 Public Module StringTable
