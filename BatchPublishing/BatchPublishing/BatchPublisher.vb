@@ -35,16 +35,16 @@ Friend Class BatchPublisher
     ''' </summary>
     Private Function LoadInput() As Boolean
         Commons1.Activate(StringTable.GetString21())
-        Dim ab As String = System.IO.Path.Combine(clsRun2Core.GetAppFolderPath(), clsRun2Core.inputjson_all_filepath)
+        Dim jobsFilePath As String = System.IO.Path.Combine(clsRun2Core.GetAppFolderPath(), clsRun2Core.inputjson_all_filepath)
         Try
-            If File.Exists(ab) Then
-                Me.Jobs = clsRun2Core.JsonSerialize_New(GetType(List(Of clsRun2Core)), ab, Nothing)
+            If File.Exists(jobsFilePath) Then
+                Me.Jobs = clsRun2Core.JsonSerialize_New(GetType(List(Of clsRun2Core)), jobsFilePath, Nothing)
             Else
-                MessageBoxX.Show(StringTable.GetString22() & ab, False, False, False)
+                MessageBoxX.Show(StringTable.GetString22() & jobsFilePath, False, False, False)
                 Return False
             End If
         Catch
-            MessageBoxX.Show(StringTable.GetString23() & ab, False, False, False)
+            MessageBoxX.Show(StringTable.GetString23() & jobsFilePath, False, False, False)
             Return False
         End Try
         ' If the job file deserializes to Nothing, an empty list keeps the Count and the later For
@@ -180,7 +180,7 @@ Friend Class BatchPublisher
                         ByVal pdfListMerge As List(Of plotSheet),
                         Optional ByVal doDeleteFiles As Boolean = True) As Boolean
         Dim targetDoc As New PdfDocument
-        Dim listofUniqueNames As New List(Of String)
+        Dim pageNames As New List(Of String)
         Dim mergedFiles As New List(Of String)
         Try
             Using targetDoc
@@ -206,7 +206,7 @@ Friend Class BatchPublisher
                                         ' One name is added per page, so the list stays aligned
                                         ' with the target pages. For example, a.pdf with 2 pages
                                         ' and b.pdf with 1 page give [a, a, b].
-                                        listofUniqueNames.Add(leftFileName)
+                                        pageNames.Add(leftFileName)
                                     Next
                                 End Using
                                 mergedFiles.Add(importFile)
@@ -219,7 +219,7 @@ Friend Class BatchPublisher
                         Me.LogPDFMerge.AddContent(StringTable.GetString41() & importFile, False)
                     End If
                 Next
-                AddBookmarks(targetDoc, listofUniqueNames)
+                AddBookmarks(targetDoc, pageNames)
                 targetDoc.Save(fileDestination)
             End Using
             ' Sources are removed only after the merged file is saved, and only those whose pages
@@ -245,13 +245,13 @@ Friend Class BatchPublisher
     ''' than 2 pages get no bookmarks. A page without a matching name gets a fallback title built
     ''' from its zero-based index.
     ''' </summary>
-    Private Shared Sub AddBookmarks(ByVal targetDoc As PdfDocument, ByVal listofUniqueNames As List(Of String))
+    Private Shared Sub AddBookmarks(ByVal targetDoc As PdfDocument, ByVal pageNames As List(Of String))
         If targetDoc.Pages.Count >= 2 Then
             Dim index As Integer = 0
             For Each importedPage In targetDoc.Pages
                 Dim bookmarkName As String
                 Try
-                    bookmarkName = listofUniqueNames.Item(index)
+                    bookmarkName = pageNames.Item(index)
                 Catch
                     bookmarkName = StringTable.GetString42() & index.ToString
                 End Try
@@ -267,14 +267,14 @@ Friend Class BatchPublisher
     ''' Runs each job in order, then always ends in FinishBatch, which closes the main form.
     ''' </summary>
     Public Sub RunBatch()
-        Dim accoreconsole_iswin64 As String
+        Dim accoreconsolePath As String
         If Not Me.LoadInput Then
             Me.MainForm.Close()
             Return
         End If
         For Each dataInput As clsRun2Core In Me.Jobs
             ' A job with an empty engine path reuses the path from the previous job.
-            If Not dataInput.accoreconsole = StringTable.GetString10() Then accoreconsole_iswin64 = dataInput.accoreconsole
+            If Not dataInput.accoreconsole = StringTable.GetString10() Then accoreconsolePath = dataInput.accoreconsole
             Me.summaryLog.AddContent(StringTable.GetString43() & dataInput.drawingpath, False)
             Me.drawingLog = Me.Logs.Add(System.IO.Path.GetFileName(dataInput.drawingpath), StringTable.GetString10(), False)
             ' DoEvents lets the progress form register a cancel click. Cancel is checked before
@@ -293,7 +293,7 @@ Friend Class BatchPublisher
             dataInput.Save2File(filepath)
             Try
                 Me.drawingLog.AddContent(StringTable.GetString43() & dataInput.drawingpath, False)
-                RunAccoreConsole(dataInput, accoreconsole_iswin64)
+                RunAccoreConsole(dataInput, accoreconsolePath)
                 Dim dataOutput As clsRun2Core = clsRun2Core.FromFile(filepath)
                 If dataOutput.done Then
                     dataInput.errMsg = dataOutput.errMsg
