@@ -27,11 +27,11 @@ Module AssemblyResolver
     ''' Trims a trailing part from the Program Files path when it matches the pattern.
     ''' </summary>
     Private Function GetProgramFilesFolder() As String
-        Dim i As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
-        If i Like StringTable.GetString65() Then
-            i = i.Substring(0, i.Length - StringTable.GetString66().Length)
+        Dim folder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
+        If folder Like StringTable.GetString65() Then
+            folder = folder.Substring(0, folder.Length - StringTable.GetString66().Length)
         End If
-        Return i
+        Return folder
     End Function
 
     Private Function ResolveAssembly(sender As Object, args As ResolveEventArgs) As Assembly
