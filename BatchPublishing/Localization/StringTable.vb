@@ -1,5 +1,5 @@
-' String table of part 002 (Localization.StringTable). Each member returns its own name, except where the
-' project's own code fixes the value (comment names the line).
+' String table of the batch program (Localization.StringTable). Each member returns its own name, except
+' where the project's own code fixes the value (comment names the line).
 Namespace Localization
 
 Public Module StringTable
