@@ -5,7 +5,7 @@ Imports Resources
 
 Namespace NorsaFen
 
-Public Class md_Commands0
+Public Class md_Commands
 
     Const GroupName As String = "JTBWPLUGINS"
 
@@ -23,14 +23,14 @@ Public Class md_Commands0
         inputdata = System.IO.Path.Combine(appfolder, inputdata)
 
         ' Must run before FromFile and Run, which use these libraries.
-        Imports0()
+        ActivateLibraries()
 
         Dim jp = CType(clsRun2Core.FromFile(inputdata), clsRun2Core)
         jp.Run()
         jp.Save2File(inputdata)
     End Sub
 
-    Private Shared Sub Imports0()
+    Private Shared Sub ActivateLibraries()
         BrimeBex.Commons1.Activate(StringTable.GetString35())
         BrimeBex.Commons2.Activate(StringTable.GetString35())
         Toolbox.Commons1.Activate(StringTable.GetString35())
@@ -42,9 +42,9 @@ Public Class md_Commands0
     ''' to the editor only when one is available.
     ''' </summary>
     Public Shared Function CheckValidFileName(filepath As String) As Boolean
-        Dim ttw As FileInfo = Nothing
+        Dim fileInfo As FileInfo = Nothing
         Try
-            ttw = New FileInfo(filepath)
+            fileInfo = New FileInfo(filepath)
         Catch e1 As ArgumentException
             If BrimeBex.Commons1.ThisEditor() IsNot Nothing Then BrimeBex.Commons1.ThisEditor().WriteMessage(StringTable.GetString36() & e1.Message)
         Catch e2 As IO.PathTooLongException
@@ -54,7 +54,7 @@ Public Class md_Commands0
         Catch ex As System.Exception
             If BrimeBex.Commons1.ThisEditor() IsNot Nothing Then BrimeBex.Commons1.ThisEditor().WriteMessage(StringTable.GetString36() & ex.Message)
         End Try
-        Return ttw IsNot Nothing
+        Return fileInfo IsNot Nothing
     End Function
 
 End Class
