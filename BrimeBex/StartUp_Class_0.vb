@@ -1,7 +1,5 @@
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports PRINENEX.Core
-Imports QuikAccessManager
 Imports Toolbox
 
 #Region "AutoCAD setup"

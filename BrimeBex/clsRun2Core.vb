@@ -2,11 +2,7 @@ Imports System.IO
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
-Imports Dynamic_Text_Tool
-Imports PRINENEX.Core
-Imports PRINENEX.Core.clsLayoutLISP
 Imports Newtonsoft.Json
-Imports QuikAccessManager
 
 ''' <summary>
 ''' Job settings and results exchanged with the console through JSON. Public fields are what

@@ -4,14 +4,11 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.ApplicationServices.Core
-Imports Toolbox_BB
 
 Imports Toolbox
-Imports BrimeBex.AutoCAD_SheetSet
 Imports System.ComponentModel
 
 Imports BrimeBex.AutoCAD_Select
-Imports BrimeBex.AutoCAD_Select.TreeView_Select_Data
 
 Partial Public Class frmDSTPublish
     Inherits System.Windows.Forms.Form

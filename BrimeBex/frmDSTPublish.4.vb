@@ -2,7 +2,6 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports System.IO
 
-Imports DWGprop
 Imports System.Drawing.Printing
 Imports System.Xml.Serialization
 Imports BrimeBex.AutoCAD_Select

@@ -2,11 +2,8 @@ Imports System.Drawing.Drawing2D
 Imports System.IO
 
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports AutoCAD_Plot.Core
 Imports FENROTOR.DST.Publish.frmDST_NEW
 Imports BrimeBex.AutoCAD_Select
-Imports BrimeBex.Document0
-Imports BrimeBex.DST.Elements
 Imports BrimeBex.Resources
 
 Partial Public Class frmDSTPublish

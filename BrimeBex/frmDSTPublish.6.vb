@@ -12,7 +12,6 @@ Imports Microsoft.VisualBasic.FileIO
 Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports System.IO
 Imports FENROTOR.AutoCAD
-Imports Toolbox.Plot
 Imports _7cadAppForm
 Imports System.Windows.Forms
 Imports System.ComponentModel

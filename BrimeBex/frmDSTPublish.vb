@@ -1,16 +1,7 @@
-Imports AutoCAD_Plot.Core
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports AutoCAD_Select.Core
-Imports Toolbox.LogFiles
-Imports Toolbox.Strings
-Imports Toolbox.SpecialFolders
-Imports Toolbox.TreeViews
 Imports BrimeBex.AutoCAD_Select
-Imports Toolbox.Forms
-Imports Document0s.DSSP
 Imports Toolbox
-Imports Toolbox.ListBoxes
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmDSTPublish

@@ -1,9 +1,7 @@
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
-Imports PRINENEX.Core
 Imports Newtonsoft.Json
-Imports QuikAccessManager
 
 ''' <summary>
 ''' One published layout as written back by the console, together with its output path, result,

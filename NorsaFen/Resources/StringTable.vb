@@ -4,13 +4,13 @@ Namespace Resources
 
 Public Module StringTable
 
-    ' = "FENROTOR Batch Publish 0 EXE.Core.exe": 010 clsRun2Core.vb:40
+    ' = "FENROTOR Batch Publish 0 EXE.Core.exe": 010 clsRun2Core.vb:36
     Public ReadOnly Property GetString0 As String = "FENROTOR Batch Publish 0 EXE.Core.exe"
-    ' = "input.json": 010 clsRun2Core.vb:41
+    ' = "input.json": 010 clsRun2Core.vb:37
     Public ReadOnly Property GetString1 As String = "input.json"
-    ' = "backgroundprocess.json": 010 clsRun2Core.vb:42
+    ' = "backgroundprocess.json": 010 clsRun2Core.vb:38
     Public ReadOnly Property GetString2 As String = "backgroundprocess.json"
-    ' = "results.json": 010 clsRun2Core.vb:43
+    ' = "results.json": 010 clsRun2Core.vb:39
     Public ReadOnly Property GetString3 As String = "results.json"
     Public ReadOnly Property GetString4 As String = "GetString4"
     ' = "": compared as empty, clsRun2Core.vb:75,117,172
@@ -36,9 +36,9 @@ Public Module StringTable
     Public ReadOnly Property GetString21 As String = "GetString21"
     Public ReadOnly Property GetString22 As String = "GetString22"
     Public ReadOnly Property GetString23 As String = "GetString23"
-    ' = "FENROTOR Apps": 010 clsRun2Core.vb:50
+    ' = "FENROTOR Apps": 010 clsRun2Core.vb:46
     Public ReadOnly Property GetString24 As String = "FENROTOR Apps"
-    ' = "FENROTOR Batch Publish": 010 clsRun2Core.vb:50
+    ' = "FENROTOR Batch Publish": 010 clsRun2Core.vb:46
     Public ReadOnly Property GetString25 As String = "FENROTOR Batch Publish"
     Public ReadOnly Property GetString26 As String = "GetString26"
     Public ReadOnly Property GetString27 As String = "GetString27"
