@@ -3,17 +3,12 @@ Imports Microsoft.VisualBasic.ApplicationServices
 Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Acaddb = Autodesk.AutoCAD.DatabaseServices
 Imports Acadap = Autodesk.AutoCAD.ApplicationServices
-Imports EdList = Autodesk.AutoCAD.EditorInput.PromptSelectionOptions
-Imports Redist = Autodesk.AutoCAD
 Imports BrimeBex.AutoCAD_Select
 Imports AutoCAD_SheetSet
 Imports FENROTOR.AutoCAD
 Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports FENROTOR_World
 Imports _7cadAppForm
-
-Friend Class Dummy
-End Class
 
 ''' <summary>
 ''' Shared start-up and shut-down entry points for the add-in.
