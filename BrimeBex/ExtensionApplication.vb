@@ -6,7 +6,7 @@ Imports Toolbox
 
 #Region "Loads"
 
-Public Class StartUp_Class_0
+Public Class ExtensionApplication
     Implements IExtensionApplication
 
 
