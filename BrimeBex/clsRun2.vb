@@ -32,7 +32,7 @@ Public Class clsRun2
         ' Runs after cancellation too, so items not yet reached are saved with whatever they
         ' already held.
         Dim fp As String = IO.Path.Combine(clsRun2Core.GetAppFolderPath(), clsRun2Core.outputjson_all_filepath)
-        clsRun2Core.JasonSerialize_ToFile(Drawings, GetType(List(Of clsRun2Core)), fp, Formatting.Indented)
+        clsRun2Core.JsonSerialize_ToFile(Drawings, GetType(List(Of clsRun2Core)), fp, Formatting.Indented)
         Toolbox.MessageBoxX.CloseProgressBar()
     End Sub
 

@@ -83,7 +83,7 @@ Public Class clsRun2Core
     ''' With T Nothing, the object's runtime type is used. Any existing file is overwritten. The
     ''' missing folder is created first.
     ''' </summary>
-    Public Shared Sub JasonSerialize_ToFile(_Object As Object, T As Type,
+    Public Shared Sub JsonSerialize_ToFile(_Object As Object, T As Type,
              datapath As String, Optional formatting As Formatting = Formatting.Indented)
         If T Is Nothing Then
             T = _Object.GetType()
@@ -107,7 +107,7 @@ Public Class clsRun2Core
 
     End Sub
 
-    Public Shared Function JasonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Formatting = Formatting.Indented) As String
+    Public Shared Function JsonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Formatting = Formatting.Indented) As String
         If T Is Nothing Then
             T = _Object.GetType()
         End If
@@ -162,7 +162,7 @@ Public Class clsRun2Core
     End Function
 
     Sub Save2File(filepath As String)
-        clsRun2Core.JasonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
+        clsRun2Core.JsonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
     End Sub
 
 

@@ -214,7 +214,7 @@ Partial Public Class frmDSTPublish
                 ' Writing this file also creates the lock checked above. It must exist before
                 ' the external app starts, because the app is given no arguments and reads its
                 ' input from this fixed path.
-                clsRun2Core.JasonSerialize_ToFile(lRuns, GetType(List(Of clsRun2Core)), inputjson_all_filepath, Newtonsoft.Json.Formatting.Indented)
+                clsRun2Core.JsonSerialize_ToFile(lRuns, GetType(List(Of clsRun2Core)), inputjson_all_filepath, Newtonsoft.Json.Formatting.Indented)
 
                 Dim FullExternalAppName As String = Path.Combine(ThisAssemblyInfo.DirectoryPath, clsRun2Core.externalappname)
                 If File.Exists(FullExternalAppName) = True Then

@@ -64,12 +64,12 @@ Friend Class DocSSP
 
     Protected Overrides Function Read(docPath As String) As Boolean
         ' Data holds whatever the deserializer returns for the file.
-        Data = Json.JsonSerialize_New(GetType(clsRunData), docPath, Nothing)
+        Data = clsRun2Core.JsonSerialize_New(GetType(clsRunData), docPath, Nothing)
         Return True
     End Function
 
     Protected Overrides Function Write(newfilelocation As String) As Boolean
-        Json.JasonSerialize_ToFile(Data, GetType(clsRunData), newfilelocation, False)
+        clsRun2Core.JsonSerialize_ToFile(Data, GetType(clsRunData), newfilelocation, Newtonsoft.Json.Formatting.None)
         Return True
     End Function
 End Class
