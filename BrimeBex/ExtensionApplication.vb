@@ -15,7 +15,7 @@ Public Class ExtensionApplication
     ''' StartUp_Class_1.Init, so it is in effect while Init runs.
     ''' </summary>
     Public Sub Initialize() Implements IExtensionApplication.Initialize
-        SharedAssemblyLoadingPatch.Patch(Nothing, Nothing)
+        NorsaFen.LoadSharedDlls.Patch(Nothing, Nothing)
 
         StartUp_Class_1.Init()
 

@@ -534,7 +534,7 @@ Partial Public Class frmDSTPublish
                     Commons.MessageBoxShow("Drawing file doesn't exist: " & filepath)
                     Exit Sub
                 Else
-                    Dim doc = AutoCAD_API.OpenDocument(filepath, False, False, False, "")
+                    Dim doc = Commons1.OpenDocument(filepath, False, False, False, "")
                     ' The opened drawing is made active so it comes to the front.
                     Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument = doc
                 End If
