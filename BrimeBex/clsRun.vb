@@ -198,8 +198,7 @@ Public Class clsRun
                         mLogDwg.AddSectionBreak()
                     End Try
                     If errCount > 0 Then
-                        Dim mStatus = errCount.ToString & " error(s) occured."
-                        mLogDwg.Status = mStatus
+                        mLogDwg.Status = errCount.ToString & " error(s) occured."
                     Else
                         mLogDwg.Status = "Done"
                     End If
@@ -255,8 +254,7 @@ Public Class clsRun
                     mLogDwg.AddSectionBreak()
                 End Try
                 If errCount > 0 Then
-                    Dim mStatus = errCount.ToString & " error(s) occured."
-                    mLogDwg.Status = mStatus
+                    mLogDwg.Status = errCount.ToString & " error(s) occured."
                 Else
                     mLogDwg.Status = "Done"
                 End If

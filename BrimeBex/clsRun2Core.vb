@@ -169,8 +169,7 @@ Public Class clsRun2Core
     Public Shared Function FromFile(filepath As String)
         ' The result is cast to clsRun2Core. Content of another shape fails the cast or
         ' deserialization.
-        Dim c = CType(clsRun2Core.JsonSerialize_New(GetType(clsRun2Core), filepath), clsRun2Core)
-        Return c
+        Return CType(clsRun2Core.JsonSerialize_New(GetType(clsRun2Core), filepath), clsRun2Core)
     End Function
 
 #End Region

@@ -204,8 +204,7 @@ Partial Public Class frmDSTPublish
         nod.Text = dwgLayoutOrTitleblock.Name
         Dim warning As Boolean
         If chPreviewFilename.Checked Then
-            Dim TitleBlock_sheetname = pGenFileName(dwgLayoutOrTitleblock, txFormula.Text, warning)
-            nod.Text = TitleBlock_sheetname
+            nod.Text = pGenFileName(dwgLayoutOrTitleblock, txFormula.Text, warning)
         End If
         ' warning can only become True through pGenFileName, so with preview off the node is
         ' always black.

@@ -81,8 +81,7 @@ Partial Public Class frmDSTPublish
 
                 Dim run As New clsRun
 
-                Dim r As clsRun = run
-                With r
+                With run
                     .Parent = DocsControls.ActiveDocument.Data
                     .orderitems = New List(Of Object)
                     GetCheckedSheets(.dwgs, False, .orderitems)

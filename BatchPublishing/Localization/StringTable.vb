@@ -46,13 +46,13 @@ Public Module StringTable
     Public ReadOnly Property GetString54 As String = "secureload 0" & vbCrLf
     ' = "logfileon" & vbCrLf: 010 clsRun2.vb:111
     Public ReadOnly Property GetString55 As String = "logfileon" & vbCrLf
-    ' = "-PLOTSTAMP ON " & vbCrLf: the command 010 frmDSTPublish.5.vb:545 sends to the command line
+    ' = "-PLOTSTAMP ON " & vbCrLf: the command 010 frmDSTPublish.5.vb:544 sends to the command line
     Public ReadOnly Property GetString56 As String = "-PLOTSTAMP ON " & vbCrLf
-    ' = "-PLOTSTAMP OFF " & vbCrLf: 010 frmDSTPublish.5.vb:547
+    ' = "-PLOTSTAMP OFF " & vbCrLf: 010 frmDSTPublish.5.vb:546
     Public ReadOnly Property GetString57 As String = "-PLOTSTAMP OFF " & vbCrLf
-    ' = "PDFSHX 1" & vbCrLf: the system variable and value of 010 frmDSTPublish.5.vb:616, as a script line like clsRun2.vb:110
+    ' = "PDFSHX 1" & vbCrLf: the system variable and value of 010 frmDSTPublish.5.vb:615, as a script line like clsRun2.vb:110
     Public ReadOnly Property GetString58 As String = "PDFSHX 1" & vbCrLf
-    ' = "PDFSHX 0" & vbCrLf: 010 frmDSTPublish.5.vb:618
+    ' = "PDFSHX 0" & vbCrLf: 010 frmDSTPublish.5.vb:617
     Public ReadOnly Property GetString59 As String = "PDFSHX 0" & vbCrLf
     ' = "(command ""._netload"" ""{0}"")": 010 clsRun2.vb:112
     Public ReadOnly Property GetString60 As String = "(command ""._netload"" ""{0}"")"
