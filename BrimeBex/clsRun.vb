@@ -69,10 +69,10 @@ Public Class clsRun
                     md_Commands.async_clsRun = Me
                     RunDwgNext()
                 Else
-                    Run0()
+                    RunSync()
                 End If
             Else
-                Run0()
+                RunSync()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MessageBox.Show(ex.Message & vbCrLf & ex.StackTrace)
@@ -132,7 +132,7 @@ Public Class clsRun
     ''' <summary>
     ''' Synchronous run. Here RunDwgNext does not advance currentIndex; this loop does.
     ''' </summary>
-    Public Sub Run0()
+    Public Sub RunSync()
 
         RunStarts()
 

@@ -529,7 +529,7 @@ Partial Public Class frmDSTPublish
                     End If
                 End If
 
-1:              If Not IO.File.Exists(filepath) Then
+                If Not IO.File.Exists(filepath) Then
                     Commons.MessageBoxShow("Drawing file doesn't exist: " & filepath)
                     Exit Sub
                 Else

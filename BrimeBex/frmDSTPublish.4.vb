@@ -23,15 +23,15 @@ Partial Public Class frmDSTPublish
         cmdOpen.Image =  Toolbox.Icons.GetIcon(Toolbox.Icons.IconName.Open)
         cmdActivate.Visible = Not Not PELREDEX_License.Licensed(False, False, True) <> "13A5W354SF874WER354A341G3D241G3"
 
-        Dim option1 = New AutoCAD_Select.SelectDwgObjectOptions
-        option1.MultiSelect = True
-        option1.ObjectTypeName = "Layout"
-        option1.ObjectImageKey = "Sheet"
-        option1.ObjectNameWildCard = ""
-        option1.NoEmptyFolder = True
-        option1.NoDuplication = True
-        option1.OpenDrawingLater = True
-        treeviewAcadSelect = New AutoCAD_Select.AutoCADSelectTreeView(trvDST, option1)
+        Dim selectOpts = New AutoCAD_Select.SelectDwgObjectOptions
+        selectOpts.MultiSelect = True
+        selectOpts.ObjectTypeName = "Layout"
+        selectOpts.ObjectImageKey = "Sheet"
+        selectOpts.ObjectNameWildCard = ""
+        selectOpts.NoEmptyFolder = True
+        selectOpts.NoDuplication = True
+        selectOpts.OpenDrawingLater = True
+        treeviewAcadSelect = New AutoCAD_Select.AutoCADSelectTreeView(trvDST, selectOpts)
 
         '===== Image "Titleblock" does not exist in ImageList of Tree ======
         If Not trvDST.ImageList.Images.ContainsKey("Titleblock") Then
@@ -405,8 +405,8 @@ Partial Public Class frmDSTPublish
         Dim sheets As Integer = 0
         Dim drawings As Integer = dwgs_.Count
 
-        For Each kvp2 In dwgs_
-            sheets += kvp2.Value.Count
+        For Each dwg In dwgs_
+            sheets += dwg.Value.Count
         Next
 
         If sheets = 0 Then

@@ -409,7 +409,7 @@ Partial Public Class frmDSTPublish
     End Sub
     ''' <summary>
     ''' Returns property name/value pairs for a Sheet, a DrawingObject or a dsdSheet. An item of
-    ''' any other type yields only the date fields. pGenFileName0 uses these names as [NAME]
+    ''' any other type yields only the date fields. pGenFileNameFromFormula uses these names as [NAME]
     ''' placeholders.
     ''' </summary>
     Private Function ShowProperties_Get(item As Object) As List(Of KeyValuePair(Of String, String))
@@ -583,7 +583,7 @@ Partial Public Class frmDSTPublish
             fvalue = dwgname & " - " & layoutname
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(dwglayout, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(dwglayout, fvalue, invalidfilename)
         End If
 
         Return fvalue
@@ -622,7 +622,7 @@ Partial Public Class frmDSTPublish
             fvalue = dwgname & " - " & dsdsh.Name
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(dsdsh, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(dsdsh, fvalue, invalidfilename)
         End If
 
         Return fvalue
@@ -640,13 +640,13 @@ Partial Public Class frmDSTPublish
             End If
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(sh, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(sh, fvalue, invalidfilename)
         End If
 
         Return fvalue
     End Function
 
-    Private Function pGenFileName0(item As Object, fvalue As String, ByRef invalidfilename As Boolean) As String
+    Private Function pGenFileNameFromFormula(item As Object, fvalue As String, ByRef invalidfilename As Boolean) As String
 
         fvalue = pGenFileNameFieldsToUpper(fvalue)
 
