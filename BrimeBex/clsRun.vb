@@ -420,7 +420,7 @@ Public Class clsRun
 
 
             Dim retStr As String = ""
-            Dim pltType As Boolean = False
+            Dim plotted As Boolean = False
             Dim filenameOK As Boolean = False
             Dim createfilename As Boolean = True
 
@@ -496,9 +496,9 @@ Public Class clsRun
                     ' A title block name implies the sheet is a DrawingObject whose XTagObject
                     ' holds the block reference data.
                     Dim brefData As BrefData = TryCast(drawobj.XTagObject, BrefData)
-                    pltType = pRunLayout_TitleBlock(brefData, psVTR, retStr, mDwg, plotResult)
+                    plotted = pRunLayout_TitleBlock(brefData, psVTR, retStr, mDwg, plotResult)
                 Else
-                    pltType = RunPlot(psVTR, retStr, mDwg.Transaction, plotResult, False, 1)
+                    plotted = RunPlot(psVTR, retStr, mDwg.Transaction, plotResult, False, 1)
                 End If
 
                 mLogDwg.AddContent("", False)
@@ -518,7 +518,7 @@ Public Class clsRun
                 mLogDwg.AddContent("Invalid file name: " & retStr, False)
                 mLogDwg.AddContent("File name might contain invalid characters, or file name is too long.", False)
             End If
-            Return pltType
+            Return plotted
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MessageBox.Show(ex.Message & vbCrLf & ex.StackTrace)
         End Try

@@ -393,24 +393,24 @@ Partial Public Class frmDSTPublish
 
         Dim nod As TreeNode = trvDST.SelectedNode
         If Not nod Is Nothing Then
-            Dim spartial As SheetSet = TryCast(nod.Tag, SheetSet)
-            If Not spartial Is Nothing Then
-                filepath = IO.Path.GetDirectoryName(spartial.Path)
+            Dim sset As SheetSet = TryCast(nod.Tag, SheetSet)
+            If Not sset Is Nothing Then
+                filepath = IO.Path.GetDirectoryName(sset.Path)
             Else
 
                 Dim sSub As SubSet = TryCast(nod.Tag, SubSet)
                 If Not sSub Is Nothing Then
-                    spartial = sSub.Owner
-                    filepath = IO.Path.GetDirectoryName(spartial.Path)
+                    sset = sSub.Owner
+                    filepath = IO.Path.GetDirectoryName(sset.Path)
                 Else
                     Dim dwgFolder As DrawingFolder = TryCast(nod.Tag, DrawingFolder)
                     If Not dwgFolder Is Nothing Then
                         filepath = dwgFolder.Path
 
                     Else
-                        Dim dsdPath As dsdSet = TryCast(nod.Tag, dsdSet)
-                        If Not dsdPath Is Nothing Then
-                            filepath = IO.Path.GetDirectoryName(dsdPath.Path)
+                        Dim dsd As dsdSet = TryCast(nod.Tag, dsdSet)
+                        If Not dsd Is Nothing Then
+                            filepath = IO.Path.GetDirectoryName(dsd.Path)
                         Else
                             Dim sheetItem As Sheet = TryCast(nod.Tag, Sheet)
 
@@ -456,10 +456,10 @@ Partial Public Class frmDSTPublish
         ' UseShellExecute must be True for a folder path to open in Explorer. On .NET 8 it
         ' defaults to False, and Process.Start would then try to run the folder as a program.
         If filepath <> "" AndAlso IO.Directory.Exists(filepath) Then
-            Dim folder As New ProcessStartInfo
-            folder.FileName = filepath
-            folder.UseShellExecute = True
-            System.Diagnostics.Process.Start(folder)
+            Dim psi As New ProcessStartInfo
+            psi.FileName = filepath
+            psi.UseShellExecute = True
+            System.Diagnostics.Process.Start(psi)
         Else
 
             Commons.MessageBoxShow("Can't find folder path of selected item: """ & filepath & """")

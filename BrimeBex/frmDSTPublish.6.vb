@@ -41,7 +41,7 @@ Friend Class DocSSPs
     ''' Shadows the base property so callers get a DocSSP without casting. Reads and writes pass
     ''' straight through to the base.
     ''' </summary>
-    Public Shadows Property ActiveDocumet As DocSSP
+    Public Shadows Property ActiveDocument As DocSSP
         Get
             Return MyBase.ActiveDocument
         End Get
@@ -466,11 +466,11 @@ Partial Public Class frmDSTPublish
 
             ' "Folder" is the name of the directory holding the drawing. For example,
             ' C:\Jobs\A\Plan.dwg gives "A".
-            Dim DwgName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dwgObject.Parent.Path))
+            Dim folderName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dwgObject.Parent.Path))
 
             res.Add(New KeyValuePair(Of String, String)("Drawing", dwgObject.Parent.Path))
             res.Add(New KeyValuePair(Of String, String)("Drawing Name", Path.GetFileNameWithoutExtension(dwgObject.Parent.Path)))
-            res.Add(New KeyValuePair(Of String, String)("Folder", DwgName))
+            res.Add(New KeyValuePair(Of String, String)("Folder", folderName))
 
             Dim titleblockname As String = ""
             Dim layoutname As String = pGetLayoutName(dwgObject, titleblockname)
@@ -492,11 +492,11 @@ Partial Public Class frmDSTPublish
             ShowTitleblockAttributes(founds, res)
 
         ElseIf dsdsh IsNot Nothing Then
-            Dim DwgName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dsdsh.Path))
+            Dim folderName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dsdsh.Path))
 
             res.Add(New KeyValuePair(Of String, String)("Drawing", dsdsh.Path))
             res.Add(New KeyValuePair(Of String, String)("Drawing Name", Path.GetFileNameWithoutExtension(dsdsh.Path)))
-            res.Add(New KeyValuePair(Of String, String)("Folder", DwgName))
+            res.Add(New KeyValuePair(Of String, String)("Folder", folderName))
             res.Add(New KeyValuePair(Of String, String)("Layout", dsdsh.Name))
 
             Dim founds = TryCast(dsdsh.XTagObject, List(Of BrefData))
