@@ -1,4 +1,4 @@
-' String table of part 010 (StringDecoding.StringTable): the resource keys ResourceImages reads; each member returns its own name.
+' String table StringDecoding.StringTable: the resource keys ResourceImages reads; each member returns its own name.
 Namespace StringDecoding
 Friend Module StringTable
     Public ReadOnly Property GetText0 As String = "GetText0"
