@@ -11,7 +11,7 @@ Public Module StringTable
     Public ReadOnly Property GetString24 As String = "GetString24"
     Public ReadOnly Property GetString25 As String = "GetString25"
     Public ReadOnly Property GetString26 As String = "GetString26"
-    ' = ".pdf": the merge target's extension, 010 frmDSTPublish.4.vb:602 adds ".pdf" to pdfDestination
+    ' = ".pdf": the merge target's extension, 010 frmDSTPublish.LoadAndCheckedSheets.vb:602 adds ".pdf" to pdfDestination
     Public ReadOnly Property GetString27 As String = ".pdf"
     Public ReadOnly Property GetString28 As String = "GetString28"
     Public ReadOnly Property GetString29 As String = "GetString29"
@@ -46,13 +46,13 @@ Public Module StringTable
     Public ReadOnly Property GetString54 As String = "secureload 0" & vbCrLf
     ' = "logfileon" & vbCrLf: 010 clsRun2.vb:111
     Public ReadOnly Property GetString55 As String = "logfileon" & vbCrLf
-    ' = "-PLOTSTAMP ON " & vbCrLf: the command 010 frmDSTPublish.5.vb:544 sends to the command line
+    ' = "-PLOTSTAMP ON " & vbCrLf: the command 010 frmDSTPublish.Publish.vb:544 sends to the command line
     Public ReadOnly Property GetString56 As String = "-PLOTSTAMP ON " & vbCrLf
-    ' = "-PLOTSTAMP OFF " & vbCrLf: 010 frmDSTPublish.5.vb:546
+    ' = "-PLOTSTAMP OFF " & vbCrLf: 010 frmDSTPublish.Publish.vb:546
     Public ReadOnly Property GetString57 As String = "-PLOTSTAMP OFF " & vbCrLf
-    ' = "PDFSHX 1" & vbCrLf: the system variable and value of 010 frmDSTPublish.5.vb:615, as a script line like clsRun2.vb:110
+    ' = "PDFSHX 1" & vbCrLf: the system variable and value of 010 frmDSTPublish.Publish.vb:615, as a script line like clsRun2.vb:110
     Public ReadOnly Property GetString58 As String = "PDFSHX 1" & vbCrLf
-    ' = "PDFSHX 0" & vbCrLf: 010 frmDSTPublish.5.vb:617
+    ' = "PDFSHX 0" & vbCrLf: 010 frmDSTPublish.Publish.vb:617
     Public ReadOnly Property GetString59 As String = "PDFSHX 0" & vbCrLf
     ' = "(command ""._netload"" ""{0}"")": 010 clsRun2.vb:112
     Public ReadOnly Property GetString60 As String = "(command ""._netload"" ""{0}"")"

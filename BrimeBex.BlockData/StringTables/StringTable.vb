@@ -13,13 +13,13 @@ Public Module StringTable
     ' = "*": the one-char wildcard of the Like pattern the first load applies (DwgData.vb:509), marker on a repeat load, DwgData.vb:233,265
     Public ReadOnly Property LookupString45 As String = "*"
     Public ReadOnly Property LookupString47 As String = "LookupString47"
-    ' = "(": layout wrapper stripped by 010 frmDSTPublish.2.vb:37,148
+    ' = "(": layout wrapper stripped by 010 frmDSTPublish.TreeItems.vb:37,148
     Public ReadOnly Property LookupString51 As String = "("
     Public ReadOnly Property LookupString86 As String = "LookupString86"
     Public ReadOnly Property LookupString87 As String = "LookupString87"
     Public ReadOnly Property LookupString88 As String = "LookupString88"
     Public ReadOnly Property LookupString89 As String = "LookupString89"
-    ' = ")": layout wrapper stripped by 010 frmDSTPublish.2.vb:37,148
+    ' = ")": layout wrapper stripped by 010 frmDSTPublish.TreeItems.vb:37,148
     Public ReadOnly Property LookupString90 As String = ")"
     Public ReadOnly Property LookupString91 As String = "LookupString91"
     Public ReadOnly Property LookupString92 As String = "LookupString92"

@@ -54,10 +54,10 @@ Namespace App.Text
         Public ReadOnly Property ReadString53 As String = "ReadString53"
         Public ReadOnly Property ReadString54 As String = "ReadString54"
         Public ReadOnly Property ReadString55 As String = "ReadString55"
-        Public ReadOnly Property ReadString56 As String = ".dwg" ' default of the extension filter that 010 passes as {".dwg", ".dxf"}, frmDSTPublish.2.vb:285; compared with GetExtension, DrawingFolder.vb:148
-        Public ReadOnly Property ReadString57 As String = "*" ' Directory.GetFiles pattern; the extension filter then picks the files (010 adds ".dxf", frmDSTPublish.2.vb:285), DrawingFolder.vb:146-148
+        Public ReadOnly Property ReadString56 As String = ".dwg" ' default of the extension filter that 010 passes as {".dwg", ".dxf"}, frmDSTPublish.TreeItems.vb:285; compared with GetExtension, DrawingFolder.vb:148
+        Public ReadOnly Property ReadString57 As String = "*" ' Directory.GetFiles pattern; the extension filter then picks the files (010 adds ".dxf", frmDSTPublish.TreeItems.vb:285), DrawingFolder.vb:146-148
         Public ReadOnly Property ReadString58 As String = "*.dwg" ' `Like` test for a lower-cased drawing path (extension as ReadString56), DrawingFolder.vb:387
-        Public ReadOnly Property ReadString59 As String = "LAYOUT" ' 010 passes ObjectTypeName "Layout" for paper-space layouts, frmDSTPublish.4.vb:28; compared upper-cased, DrawingFile.vb:181,355
+        Public ReadOnly Property ReadString59 As String = "LAYOUT" ' 010 passes ObjectTypeName "Layout" for paper-space layouts, frmDSTPublish.LoadAndCheckedSheets.vb:28; compared upper-cased, DrawingFile.vb:181,355
         Public ReadOnly Property ReadString60 As String = "READSTRING60" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,370
         Public ReadOnly Property ReadString61 As String = "READSTRING61" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,380
         Public ReadOnly Property ReadString62 As String = "READSTRING62" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,380
@@ -65,7 +65,7 @@ Namespace App.Text
         Public ReadOnly Property ReadString64 As String = "READSTRING64" ' compared with the upper-cased ObjectTypeName, DrawingFile.vb:181,414
         Public ReadOnly Property ReadString65 As String = "ReadString65"
         Public ReadOnly Property ReadString66 As String = "ReadString66"
-        Public ReadOnly Property ReadString67 As String = "Sheet" ' image key of the sheet icon; 010 sets ObjectImageKey = "Sheet", frmDSTPublish.4.vb:29
+        Public ReadOnly Property ReadString67 As String = "Sheet" ' image key of the sheet icon; 010 sets ObjectImageKey = "Sheet", frmDSTPublish.LoadAndCheckedSheets.vb:29
         Public ReadOnly Property ReadString68 As String = "ReadString68"
         Public ReadOnly Property ReadString69 As String = "ReadString69"
         Public ReadOnly Property ReadString70 As String = "ReadString70"
