@@ -162,7 +162,7 @@ Partial Public Class frmDSTPublish
         If txTitleBlockName.Text <> "" Then
             ' Only Sheet entries of the sheet set are looked up. Other values in AllItems are
             ' passed over.
-            For Each itemValue In CType(shownSheetSet.AllItems, Dictionary(Of String, Object)).Values
+            For Each itemValue In shownSheetSet.AllItems.Values
                 Dim sheetItem As Sheet = TryCast(itemValue, Sheet)
                 If Not sheetItem Is Nothing Then
                     sheetItem.XTagObject = Nothing
