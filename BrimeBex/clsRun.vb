@@ -69,10 +69,10 @@ Public Class clsRun
                     md_Commands.async_clsRun = Me
                     RunDwgNext()
                 Else
-                    Run0()
+                    RunSync()
                 End If
             Else
-                Run0()
+                RunSync()
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MessageBox.Show(ex.Message & vbCrLf & ex.StackTrace)
@@ -132,7 +132,7 @@ Public Class clsRun
     ''' <summary>
     ''' Synchronous run. Here RunDwgNext does not advance currentIndex; this loop does.
     ''' </summary>
-    Public Sub Run0()
+    Public Sub RunSync()
 
         RunStarts()
 
@@ -198,8 +198,7 @@ Public Class clsRun
                         mLogDwg.AddSectionBreak()
                     End Try
                     If errCount > 0 Then
-                        Dim mStatus = errCount.ToString & " error(s) occured."
-                        mLogDwg.Status = mStatus
+                        mLogDwg.Status = errCount.ToString & " error(s) occured."
                     Else
                         mLogDwg.Status = "Done"
                     End If
@@ -255,8 +254,7 @@ Public Class clsRun
                     mLogDwg.AddSectionBreak()
                 End Try
                 If errCount > 0 Then
-                    Dim mStatus = errCount.ToString & " error(s) occured."
-                    mLogDwg.Status = mStatus
+                    mLogDwg.Status = errCount.ToString & " error(s) occured."
                 Else
                     mLogDwg.Status = "Done"
                 End If
@@ -422,7 +420,7 @@ Public Class clsRun
 
 
             Dim retStr As String = ""
-            Dim pltType As Boolean = False
+            Dim plotted As Boolean = False
             Dim filenameOK As Boolean = False
             Dim createfilename As Boolean = True
 
@@ -498,9 +496,9 @@ Public Class clsRun
                     ' A title block name implies the sheet is a DrawingObject whose XTagObject
                     ' holds the block reference data.
                     Dim brefData As BrefData = TryCast(drawobj.XTagObject, BrefData)
-                    pltType = pRunLayout_TitleBlock(brefData, psVTR, retStr, mDwg, plotResult)
+                    plotted = pRunLayout_TitleBlock(brefData, psVTR, retStr, mDwg, plotResult)
                 Else
-                    pltType = RunPlot(psVTR, retStr, mDwg.Transaction, plotResult, False, 1)
+                    plotted = RunPlot(psVTR, retStr, mDwg.Transaction, plotResult, False, 1)
                 End If
 
                 mLogDwg.AddContent("", False)
@@ -520,7 +518,7 @@ Public Class clsRun
                 mLogDwg.AddContent("Invalid file name: " & retStr, False)
                 mLogDwg.AddContent("File name might contain invalid characters, or file name is too long.", False)
             End If
-            Return pltType
+            Return plotted
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MessageBox.Show(ex.Message & vbCrLf & ex.StackTrace)
         End Try

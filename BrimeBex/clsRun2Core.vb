@@ -2,11 +2,7 @@ Imports System.IO
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
-Imports Dynamic_Text_Tool
-Imports PRINENEX.Core
-Imports PRINENEX.Core.clsLayoutLISP
 Imports Newtonsoft.Json
-Imports QuikAccessManager
 
 ''' <summary>
 ''' Job settings and results exchanged with the console through JSON. Public fields are what
@@ -87,7 +83,7 @@ Public Class clsRun2Core
     ''' With T Nothing, the object's runtime type is used. Any existing file is overwritten. The
     ''' missing folder is created first.
     ''' </summary>
-    Public Shared Sub JasonSerialize_ToFile(_Object As Object, T As Type,
+    Public Shared Sub JsonSerialize_ToFile(_Object As Object, T As Type,
              datapath As String, Optional formatting As Formatting = Formatting.Indented)
         If T Is Nothing Then
             T = _Object.GetType()
@@ -111,7 +107,7 @@ Public Class clsRun2Core
 
     End Sub
 
-    Public Shared Function JasonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Formatting = Formatting.Indented) As String
+    Public Shared Function JsonSerialize_ToString(_Object As Object, T As Type, Optional formatting As Formatting = Formatting.Indented) As String
         If T Is Nothing Then
             T = _Object.GetType()
         End If
@@ -166,15 +162,14 @@ Public Class clsRun2Core
     End Function
 
     Sub Save2File(filepath As String)
-        clsRun2Core.JasonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
+        clsRun2Core.JsonSerialize_ToFile(Me, GetType(clsRun2Core), filepath)
     End Sub
 
 
     Public Shared Function FromFile(filepath As String)
         ' The result is cast to clsRun2Core. Content of another shape fails the cast or
         ' deserialization.
-        Dim c = CType(clsRun2Core.JsonSerialize_New(GetType(clsRun2Core), filepath), clsRun2Core)
-        Return c
+        Return CType(clsRun2Core.JsonSerialize_New(GetType(clsRun2Core), filepath), clsRun2Core)
     End Function
 
 #End Region

@@ -12,7 +12,6 @@ Imports Microsoft.VisualBasic.FileIO
 Imports FENROTOR.AutoCAD.Attribute.Spreadsheet
 Imports System.IO
 Imports FENROTOR.AutoCAD
-Imports Toolbox.Plot
 Imports _7cadAppForm
 Imports System.Windows.Forms
 Imports System.ComponentModel
@@ -42,7 +41,7 @@ Friend Class DocSSPs
     ''' Shadows the base property so callers get a DocSSP without casting. Reads and writes pass
     ''' straight through to the base.
     ''' </summary>
-    Public Shadows Property ActiveDocumet As DocSSP
+    Public Shadows Property ActiveDocument As DocSSP
         Get
             Return MyBase.ActiveDocument
         End Get
@@ -65,12 +64,12 @@ Friend Class DocSSP
 
     Protected Overrides Function Read(docPath As String) As Boolean
         ' Data holds whatever the deserializer returns for the file.
-        Data = Json.JsonSerialize_New(GetType(clsRunData), docPath, Nothing)
+        Data = clsRun2Core.JsonSerialize_New(GetType(clsRunData), docPath, Nothing)
         Return True
     End Function
 
     Protected Overrides Function Write(newfilelocation As String) As Boolean
-        Json.JasonSerialize_ToFile(Data, GetType(clsRunData), newfilelocation, False)
+        clsRun2Core.JsonSerialize_ToFile(Data, GetType(clsRunData), newfilelocation, Newtonsoft.Json.Formatting.None)
         Return True
     End Function
 End Class
@@ -410,7 +409,7 @@ Partial Public Class frmDSTPublish
     End Sub
     ''' <summary>
     ''' Returns property name/value pairs for a Sheet, a DrawingObject or a dsdSheet. An item of
-    ''' any other type yields only the date fields. pGenFileName0 uses these names as [NAME]
+    ''' any other type yields only the date fields. pGenFileNameFromFormula uses these names as [NAME]
     ''' placeholders.
     ''' </summary>
     Private Function ShowProperties_Get(item As Object) As List(Of KeyValuePair(Of String, String))
@@ -467,11 +466,11 @@ Partial Public Class frmDSTPublish
 
             ' "Folder" is the name of the directory holding the drawing. For example,
             ' C:\Jobs\A\Plan.dwg gives "A".
-            Dim DwgName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dwgObject.Parent.Path))
+            Dim folderName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dwgObject.Parent.Path))
 
             res.Add(New KeyValuePair(Of String, String)("Drawing", dwgObject.Parent.Path))
             res.Add(New KeyValuePair(Of String, String)("Drawing Name", Path.GetFileNameWithoutExtension(dwgObject.Parent.Path)))
-            res.Add(New KeyValuePair(Of String, String)("Folder", DwgName))
+            res.Add(New KeyValuePair(Of String, String)("Folder", folderName))
 
             Dim titleblockname As String = ""
             Dim layoutname As String = pGetLayoutName(dwgObject, titleblockname)
@@ -493,11 +492,11 @@ Partial Public Class frmDSTPublish
             ShowTitleblockAttributes(founds, res)
 
         ElseIf dsdsh IsNot Nothing Then
-            Dim DwgName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dsdsh.Path))
+            Dim folderName As String = IO.Path.GetFileName(IO.Path.GetDirectoryName(dsdsh.Path))
 
             res.Add(New KeyValuePair(Of String, String)("Drawing", dsdsh.Path))
             res.Add(New KeyValuePair(Of String, String)("Drawing Name", Path.GetFileNameWithoutExtension(dsdsh.Path)))
-            res.Add(New KeyValuePair(Of String, String)("Folder", DwgName))
+            res.Add(New KeyValuePair(Of String, String)("Folder", folderName))
             res.Add(New KeyValuePair(Of String, String)("Layout", dsdsh.Name))
 
             Dim founds = TryCast(dsdsh.XTagObject, List(Of BrefData))
@@ -584,7 +583,7 @@ Partial Public Class frmDSTPublish
             fvalue = dwgname & " - " & layoutname
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(dwglayout, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(dwglayout, fvalue, invalidfilename)
         End If
 
         Return fvalue
@@ -623,7 +622,7 @@ Partial Public Class frmDSTPublish
             fvalue = dwgname & " - " & dsdsh.Name
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(dsdsh, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(dsdsh, fvalue, invalidfilename)
         End If
 
         Return fvalue
@@ -641,13 +640,13 @@ Partial Public Class frmDSTPublish
             End If
             pGenFileName_CheckInvalid(fvalue, invalidfilename)
         Else
-            fvalue = pGenFileName0(sh, fvalue, invalidfilename)
+            fvalue = pGenFileNameFromFormula(sh, fvalue, invalidfilename)
         End If
 
         Return fvalue
     End Function
 
-    Private Function pGenFileName0(item As Object, fvalue As String, ByRef invalidfilename As Boolean) As String
+    Private Function pGenFileNameFromFormula(item As Object, fvalue As String, ByRef invalidfilename As Boolean) As String
 
         fvalue = pGenFileNameFieldsToUpper(fvalue)
 

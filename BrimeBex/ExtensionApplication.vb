@@ -1,14 +1,12 @@
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports PRINENEX.Core
-Imports QuikAccessManager
 Imports Toolbox
 
 #Region "AutoCAD setup"
 
 #Region "Loads"
 
-Public Class StartUp_Class_0
+Public Class ExtensionApplication
     Implements IExtensionApplication
 
 
@@ -17,7 +15,7 @@ Public Class StartUp_Class_0
     ''' StartUp_Class_1.Init, so it is in effect while Init runs.
     ''' </summary>
     Public Sub Initialize() Implements IExtensionApplication.Initialize
-        SharedAssemblyLoadingPatch.Patch(Nothing, Nothing)
+        NorsaFen.LoadSharedDlls.Patch(Nothing, Nothing)
 
         StartUp_Class_1.Init()
 

@@ -2,11 +2,8 @@ Imports System.Drawing.Drawing2D
 Imports System.IO
 
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports AutoCAD_Plot.Core
 Imports FENROTOR.DST.Publish.frmDST_NEW
 Imports BrimeBex.AutoCAD_Select
-Imports BrimeBex.Document0
-Imports BrimeBex.DST.Elements
 Imports BrimeBex.Resources
 
 Partial Public Class frmDSTPublish
@@ -84,8 +81,7 @@ Partial Public Class frmDSTPublish
 
                 Dim run As New clsRun
 
-                Dim r As clsRun = run
-                With r
+                With run
                     .Parent = DocsControls.ActiveDocument.Data
                     .orderitems = New List(Of Object)
                     GetCheckedSheets(.dwgs, False, .orderitems)
@@ -217,7 +213,7 @@ Partial Public Class frmDSTPublish
                 ' Writing this file also creates the lock checked above. It must exist before
                 ' the external app starts, because the app is given no arguments and reads its
                 ' input from this fixed path.
-                clsRun2Core.JasonSerialize_ToFile(lRuns, GetType(List(Of clsRun2Core)), inputjson_all_filepath, Newtonsoft.Json.Formatting.Indented)
+                clsRun2Core.JsonSerialize_ToFile(lRuns, GetType(List(Of clsRun2Core)), inputjson_all_filepath, Newtonsoft.Json.Formatting.Indented)
 
                 Dim FullExternalAppName As String = Path.Combine(ThisAssemblyInfo.DirectoryPath, clsRun2Core.externalappname)
                 If File.Exists(FullExternalAppName) = True Then

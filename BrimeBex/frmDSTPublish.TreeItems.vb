@@ -4,14 +4,11 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.ApplicationServices.Core
-Imports Toolbox_BB
 
 Imports Toolbox
-Imports BrimeBex.AutoCAD_SheetSet
 Imports System.ComponentModel
 
 Imports BrimeBex.AutoCAD_Select
-Imports BrimeBex.AutoCAD_Select.TreeView_Select_Data
 
 Partial Public Class frmDSTPublish
     Inherits System.Windows.Forms.Form
@@ -165,7 +162,7 @@ Partial Public Class frmDSTPublish
         If txTitleBlockName.Text <> "" Then
             ' Only Sheet entries of the sheet set are looked up. Other values in AllItems are
             ' passed over.
-            For Each itemValue In CType(shownSheetSet.AllItems, Dictionary(Of String, Object)).Values
+            For Each itemValue In shownSheetSet.AllItems.Values
                 Dim sheetItem As Sheet = TryCast(itemValue, Sheet)
                 If Not sheetItem Is Nothing Then
                     sheetItem.XTagObject = Nothing
@@ -207,8 +204,7 @@ Partial Public Class frmDSTPublish
         nod.Text = dwgLayoutOrTitleblock.Name
         Dim warning As Boolean
         If chPreviewFilename.Checked Then
-            Dim TitleBlock_sheetname = pGenFileName(dwgLayoutOrTitleblock, txFormula.Text, warning)
-            nod.Text = TitleBlock_sheetname
+            nod.Text = pGenFileName(dwgLayoutOrTitleblock, txFormula.Text, warning)
         End If
         ' warning can only become True through pGenFileName, so with preview off the node is
         ' always black.
@@ -397,24 +393,24 @@ Partial Public Class frmDSTPublish
 
         Dim nod As TreeNode = trvDST.SelectedNode
         If Not nod Is Nothing Then
-            Dim spartial As SheetSet = TryCast(nod.Tag, SheetSet)
-            If Not spartial Is Nothing Then
-                filepath = IO.Path.GetDirectoryName(spartial.Path)
+            Dim sset As SheetSet = TryCast(nod.Tag, SheetSet)
+            If Not sset Is Nothing Then
+                filepath = IO.Path.GetDirectoryName(sset.Path)
             Else
 
                 Dim sSub As SubSet = TryCast(nod.Tag, SubSet)
                 If Not sSub Is Nothing Then
-                    spartial = sSub.Owner
-                    filepath = IO.Path.GetDirectoryName(spartial.Path)
+                    sset = sSub.Owner
+                    filepath = IO.Path.GetDirectoryName(sset.Path)
                 Else
                     Dim dwgFolder As DrawingFolder = TryCast(nod.Tag, DrawingFolder)
                     If Not dwgFolder Is Nothing Then
                         filepath = dwgFolder.Path
 
                     Else
-                        Dim dsdPath As dsdSet = TryCast(nod.Tag, dsdSet)
-                        If Not dsdPath Is Nothing Then
-                            filepath = IO.Path.GetDirectoryName(dsdPath.Path)
+                        Dim dsd As dsdSet = TryCast(nod.Tag, dsdSet)
+                        If Not dsd Is Nothing Then
+                            filepath = IO.Path.GetDirectoryName(dsd.Path)
                         Else
                             Dim sheetItem As Sheet = TryCast(nod.Tag, Sheet)
 
@@ -460,10 +456,10 @@ Partial Public Class frmDSTPublish
         ' UseShellExecute must be True for a folder path to open in Explorer. On .NET 8 it
         ' defaults to False, and Process.Start would then try to run the folder as a program.
         If filepath <> "" AndAlso IO.Directory.Exists(filepath) Then
-            Dim folder As New ProcessStartInfo
-            folder.FileName = filepath
-            folder.UseShellExecute = True
-            System.Diagnostics.Process.Start(folder)
+            Dim psi As New ProcessStartInfo
+            psi.FileName = filepath
+            psi.UseShellExecute = True
+            System.Diagnostics.Process.Start(psi)
         Else
 
             Commons.MessageBoxShow("Can't find folder path of selected item: """ & filepath & """")
@@ -533,11 +529,11 @@ Partial Public Class frmDSTPublish
                     End If
                 End If
 
-1:              If Not IO.File.Exists(filepath) Then
+                If Not IO.File.Exists(filepath) Then
                     Commons.MessageBoxShow("Drawing file doesn't exist: " & filepath)
                     Exit Sub
                 Else
-                    Dim doc = AutoCAD_API.OpenDocument(filepath, False, False, False, "")
+                    Dim doc = Commons1.OpenDocument(filepath, False, False, False, "")
                     ' The opened drawing is made active so it comes to the front.
                     Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument = doc
                 End If
